@@ -1,0 +1,20 @@
+namespace PridaDex {
+    using System;
+
+    /// <summary>
+    /// Carries the status text of a proxy connection change.
+    /// </summary>
+    public class StatusChangedEventArgs : EventArgs {
+        private readonly string status;
+        
+        public StatusChangedEventArgs(string status) {
+            this.status = status;
+        }
+        
+        public string Status {
+            get {
+                return status;
+            }
+        }
+    }
+}
