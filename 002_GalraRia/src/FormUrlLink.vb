@@ -22,7 +22,7 @@ Public Class FormUrlLink
         If String.IsNullOrEmpty(Me.TextBox1.Text) Then Return
         ' Keeps the first ten non-empty lines, dropping extras as they are typed or pasted.
         Me.TextBox1.Text = String.Join(Environment.NewLine, (From l As String In Me.TextBox1.Text.Split(New String() {Environment.NewLine}, StringSplitOptions.RemoveEmptyEntries)
-                                          Take 10).ToArray) & vbCrLf
+                                          Take 10).ToArray) & Environment.NewLine
         ' Assigning Text resets the caret, so it is moved back to the end.
         Me.TextBox1.SelectionStart = Me.TextBox1.TextLength
     End Sub

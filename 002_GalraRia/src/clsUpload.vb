@@ -338,7 +338,7 @@ Public Class clsUpload : Implements IDisposable
     ''' string after strStart, or from strStart when getMid is False. Otherwise getMid True returns
     ''' the text between the markers, and False returns it with both markers included.
     ''' </summary>
-    Private Shared Function ParseMid(ByVal strData As String, ByVal strStart As String, ByVal strEnd As String, Optional ByVal getMid As Boolean = True, Optional ByVal isCaseSensative As Boolean = True) As String
+    Friend Shared Function ParseMid(ByVal strData As String, ByVal strStart As String, ByVal strEnd As String, Optional ByVal getMid As Boolean = True, Optional ByVal isCaseSensative As Boolean = True) As String
         Dim sPos As Integer = -1
         Dim ePos As Integer = -1
         sPos = strData.IndexOf(strStart, CType(IIf(isCaseSensative, StringComparison.OrdinalIgnoreCase, StringComparison.Ordinal), StringComparison))

@@ -31,7 +31,7 @@ Public Class frmDownload
 
         Using dc As New System.Net.WebClient()
             Log("Checking for updates")
-            strHtml = dc.DownloadString("https://www.mirrored.to/updatecheck.txt")
+            strHtml = dc.DownloadString(SiteUrl & "/updatecheck.txt")
             If strHtml.Contains("DOWNLOAD-URL") Then
                 downloadURL = ParseMid(strHtml, "DOWNLOAD-URL[", "]", True, True)
                 latestVersion = ParseMid(strHtml, "VERSION[", "]", True, True)

@@ -36,7 +36,7 @@ Public Class iUpload
 
 
             RaiseEvent Status(Key, "Preparing file upload")
-            strInput = objWC.DownloadString(String.Format("https://www.mirrored.to/fnvalidator.php?fn={0}", Uri.EscapeDataString(IO.Path.GetFileName(File))))
+            strInput = objWC.DownloadString(String.Format("{1}/fnvalidator.php?fn={0}", Uri.EscapeDataString(IO.Path.GetFileName(File)), SiteUrl))
 
             ' The validator reply must contain this marker. Without it the file is refused as
             ' unrecoverable, so FailedCompletely is raised rather than Failed.
@@ -54,7 +54,7 @@ Public Class iUpload
             'Send Upload Request
             RaiseEvent Status(Key, "Uploading...")
 
-            objUpl.Url = "https://www.mirrored.to/uploadify/uploadifive.php"
+            objUpl.Url = SiteUrl & "/uploadify/uploadifive.php"
             objUpl.Timeout = 60000
 
 
@@ -98,7 +98,7 @@ Public Class iUpload
             Dim byData() As Byte = System.Text.Encoding.UTF8.GetBytes(strVar)
 
             RaiseEvent Status(Key, "Upload Complete, Generating Link...")
-            corHTTPRequest = Net.HttpWebRequest.Create("https://www.mirrored.to/process.php?&source=desktop&data=" & Convert.ToBase64String(byData))
+            corHTTPRequest = Net.HttpWebRequest.Create(SiteUrl & "/process.php?&source=desktop&data=" & Convert.ToBase64String(byData))
             corHTTPRequest.Method = "GET"
             corHTTPRequest.Timeout = 30000
             corHTTPRequest.Accept = "*/*"
@@ -178,7 +178,7 @@ Public Class iUpload
                                      Uri.EscapeDataString(File), String.Join("&", mHosts.Select(Function(s As String) s & "=" & s).ToArray))
 
             byData = System.Text.Encoding.UTF8.GetBytes(mVarPost)
-            corHTTPRequest = Net.WebRequest.Create("https://www.mirrored.to/remote.php")
+            corHTTPRequest = Net.WebRequest.Create(SiteUrl & "/remote.php")
             corHTTPRequest.Method = "POST"
             corHTTPRequest.ContentLength = byData.Length
             corHTTPRequest.ContentType = "application/x-www-form-urlencoded; charset=UTF-8"
