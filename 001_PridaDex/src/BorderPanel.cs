@@ -3,7 +3,7 @@ using System.Drawing;
 using System.ComponentModel;
 using System.Windows.Forms;
 
-namespace PridaDex
+namespace PridaDex.Dialogs.Main.MsStyle
 {
 	/// <summary>
 	/// Hidden from the designer toolbox; the border colour is set from code through BorderColor.

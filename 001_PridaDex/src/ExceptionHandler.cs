@@ -9,8 +9,6 @@ using System.Reflection;
 using PridaDex.Dialogs.Main;
 using Microsoft.Win32;
 using PridaDex.Log;
-using PridaDex.Base;
-using PridaDex.Encryption;
 using PridaDex.Ipc;
 
 namespace PridaDex {

@@ -230,7 +230,7 @@ namespace PridaDex
 			       && (htmlExcludeCode == "" || response.Html.ToLower().IndexOf(htmlExcludeCode.ToLower()) == -1);
 		}
 
-		public bool SendRequest(ref HttpResponse requestResponse, bool updateStatus)
+		public bool SendRequest(ref HttpResponse requestResponse, bool updateStatus = false)
 		{
 			try
 			{
@@ -676,7 +676,7 @@ namespace PridaDex
 
 		#region 'Abstract'
 
-		public abstract void SetSendState(SendState sendState, int percent);
+		public abstract void SetSendState(SendState sendState, int percent = 0);
 		#endregion
 
 		#region 'Constructor'

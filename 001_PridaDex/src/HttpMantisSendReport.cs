@@ -228,7 +228,7 @@ public override
 									// result is still OK, so an existing issue is left unchanged.
 									if(sameSummary)
 									{
-										WebTools.GetListDefault(response.Html, "status", ref bugState);
+										WebTools.GetListDefault(response.Html, "status", out bugState);
 										// Status codes 80 and 90 are taken as closed; such an
 										// issue is reported as BugClosed and never reopened.
 										bool closed = bugState == "80" || bugState == "90";

@@ -197,7 +197,7 @@ namespace PridaDex {
                                         // The new bug's id is read from the response page and
                                         // overwrites bugID, so the attachment goes to the bug just
                                         // created.
-                                        WebTools.GetFieldValue(response.Html, "id", ref bugID);
+                                        WebTools.GetFieldValue(response.Html, "id", out bugID);
                                         cn.AddField("bugid", bugID);
                                         cn.AddField("action", "insert");
                                         cn.AddField("description", "FILE");

@@ -195,6 +195,93 @@ namespace PridaDex
             w.Flush();
         }
 
+        /// <summary>
+        /// Reads what SaveToStream writes; a missing tag keeps the current value. The stream is
+        /// left open for the caller.
+        /// </summary>
+        public void LoadFromStream(Stream Stream)
+        {
+            String data = new StreamReader(Stream).ReadToEnd();
+            String v;
+            if ((v = ReadTag(data, "ActivateHandle")) != null) ActivateHandle = bool.Parse(v);
+            if ((v = ReadTag(data, "ActivateLog")) != null) ActivateLog = bool.Parse(v);
+            if ((v = ReadTag(data, "AppendLogs")) != null) AppendLogs = bool.Parse(v);
+            if ((v = ReadTag(data, "AttachedFiles")) != null) AttachedFiles = HttpUtility.HtmlDecode(v);
+            if ((v = ReadTag(data, "AutoCloseDialogSecs")) != null) AutoCloseDialogSecs = int.Parse(v);
+            if ((v = ReadTag(data, "AutoCrashMinutes")) != null) AutoCrashMinutes = int.Parse(v);
+            if ((v = ReadTag(data, "AutoCrashNumber")) != null) AutoCrashNumber = int.Parse(v);
+            if ((v = ReadTag(data, "AutoCrashOperation")) != null) AutoCrashOperation = (TerminateBtnOperation)Enum.Parse(typeof(TerminateBtnOperation), v);
+            if ((v = ReadTag(data, "CommonSendOptions")) != null) CommonSendOptions = (CommonSendOptions)Enum.Parse(typeof(CommonSendOptions), v);
+            if ((v = ReadTag(data, "EMailAddresses")) != null) EMailAddresses = HttpUtility.HtmlDecode(v);
+            if ((v = ReadTag(data, "EMailMessage")) != null) EMailMessage = HttpUtility.HtmlDecode(v);
+            if ((v = ReadTag(data, "EMailSendMode")) != null) EMailSendMode = (EmailSendMode)Enum.Parse(typeof(EmailSendMode), v);
+            if ((v = ReadTag(data, "EMailSubject")) != null) EMailSubject = HttpUtility.HtmlDecode(v);
+            if ((v = ReadTag(data, "ErrorsNumberToSave")) != null) ErrorsNumberToSave = int.Parse(v);
+            if ((v = ReadTag(data, "ErrorsNumberToShowTerminateBtn")) != null) ErrorsNumberToShowTerminateBtn = int.Parse(v);
+            if ((v = ReadTag(data, "ExceptionDialogOptions")) != null) ExceptionDialogOptions = (ExceptionDialogOptions)Enum.Parse(typeof(ExceptionDialogOptions), v);
+            if ((v = ReadTag(data, "ExceptionDialogType")) != null) ExceptionDialogType = (ExceptionDialogType)Enum.Parse(typeof(ExceptionDialogType), v);
+            if ((v = ReadTag(data, "ForegroundTab")) != null) ForegroundTab = (ForegroundType)Enum.Parse(typeof(ForegroundType), v);
+            if ((v = ReadTag(data, "LogOptions")) != null) LogOptions = (LogOptions)Enum.Parse(typeof(LogOptions), v);
+            if ((v = ReadTag(data, "OutputPath")) != null) OutputPath = HttpUtility.HtmlDecode(v);
+            if ((v = ReadTag(data, "ProxyPassword")) != null) ProxyPassword = DecryptPassword(HttpUtility.HtmlDecode(v));
+            if ((v = ReadTag(data, "ProxyPort")) != null) ProxyPort = ushort.Parse(v);
+            if ((v = ReadTag(data, "ProxyURL")) != null) ProxyURL = HttpUtility.HtmlDecode(v);
+            if ((v = ReadTag(data, "ProxyUserID")) != null) ProxyUserID = HttpUtility.HtmlDecode(v);
+            if ((v = ReadTag(data, "SaveLogFile")) != null) SaveLogFile = bool.Parse(v);
+            if ((v = ReadTag(data, "ShowOptions")) != null) ShowOptions = (ShowOption)Enum.Parse(typeof(ShowOption), v);
+            if ((v = ReadTag(data, "SMTPFrom")) != null) SMTPFrom = HttpUtility.HtmlDecode(v);
+            if ((v = ReadTag(data, "SMTPHost")) != null) SMTPHost = HttpUtility.HtmlDecode(v);
+            if ((v = ReadTag(data, "SMTPPassword")) != null) SMTPPassword = DecryptPassword(HttpUtility.HtmlDecode(v));
+            if ((v = ReadTag(data, "SMTPPort")) != null) SMTPPort = ushort.Parse(v);
+            // Written without HtmlEncode, so read as is.
+            if ((v = ReadTag(data, "SMTPUserID")) != null) SMTPUserID = v;
+            if ((v = ReadTag(data, "SupportURL")) != null) SupportURL = HttpUtility.HtmlDecode(v);
+            if ((v = ReadTag(data, "TerminateBtnOperation")) != null) TerminateBtnOperation = (TerminateBtnOperation)Enum.Parse(typeof(TerminateBtnOperation), v);
+            if ((v = ReadTag(data, "TextsCollection")) != null) TextsCollection = HttpUtility.HtmlDecode(v);
+            if ((v = ReadTag(data, "TrakerAssignTo")) != null) TrakerAssignTo = HttpUtility.HtmlDecode(v);
+            if ((v = ReadTag(data, "TrakerCategory")) != null) TrakerCategory = HttpUtility.HtmlDecode(v);
+            if ((v = ReadTag(data, "TrakerPassword")) != null) TrakerPassword = DecryptPassword(HttpUtility.HtmlDecode(v));
+            if ((v = ReadTag(data, "TrakerProject")) != null) TrakerProject = HttpUtility.HtmlDecode(v);
+            if ((v = ReadTag(data, "TrakerTrialID")) != null) TrakerTrialID = HttpUtility.HtmlDecode(v);
+            if ((v = ReadTag(data, "TrakerUserID")) != null) TrakerUserID = HttpUtility.HtmlDecode(v);
+            if ((v = ReadTag(data, "WebPassword")) != null) WebPassword = DecryptPassword(HttpUtility.HtmlDecode(v));
+            if ((v = ReadTag(data, "WebPort")) != null) WebPort = ushort.Parse(v);
+            if ((v = ReadTag(data, "WebSendMode")) != null) WebSendMode = (WebSendMode)Enum.Parse(typeof(WebSendMode), v);
+            if ((v = ReadTag(data, "WebURL")) != null) WebURL = HttpUtility.HtmlDecode(v);
+            if ((v = ReadTag(data, "WebUserID")) != null) WebUserID = HttpUtility.HtmlDecode(v);
+            if ((v = ReadTag(data, "ZipPassword")) != null) ZipPassword = DecryptPassword(HttpUtility.HtmlDecode(v));
+            if ((v = ReadTag(data, "HtmlLayout")) != null) HtmlLayout = HttpUtility.HtmlDecode(v);
+            if ((v = ReadTag(data, "CustomizedTexts")) != null) CustomizedTexts = ParseCustomizedTextsFromString(v);
+            if ((v = ReadTag(data, "ExceptionFilters")) != null)
+            {
+                List<EurekaExceptionFilter> filters = new List<EurekaExceptionFilter>();
+                foreach (Match m in Regex.Matches(v, @"<ExceptionFilter>([\S\s]*?)</ExceptionFilter>"))
+                {
+                    // The filter's strings are written without HtmlEncode too.
+                    String f = m.Groups[1].Value, t;
+                    EurekaExceptionFilter filter = new EurekaExceptionFilter();
+                    if ((t = ReadTag(f, "ActionType")) != null) filter.ActionType = (FilterActionType)Enum.Parse(typeof(FilterActionType), t);
+                    if ((t = ReadTag(f, "Active")) != null) filter.Active = bool.Parse(t);
+                    if ((t = ReadTag(f, "DialogType")) != null) filter.DialogType = (FilterDialogType)Enum.Parse(typeof(FilterDialogType), t);
+                    if ((t = ReadTag(f, "ExceptionClassName")) != null) filter.ExceptionClassName = t;
+                    if ((t = ReadTag(f, "ExceptionMessage")) != null) filter.ExceptionMessage = t;
+                    if ((t = ReadTag(f, "ExceptionType")) != null) filter.ExceptionType = (FilterExceptionType)Enum.Parse(typeof(FilterExceptionType), t);
+                    if ((t = ReadTag(f, "HandlerType")) != null) filter.HandlerType = (FilterHandlerType)Enum.Parse(typeof(FilterHandlerType), t);
+                    filters.Add(filter);
+                }
+                ExceptionFilters = filters;
+            }
+        }
+
+        /// <summary>
+        /// Text between the first &lt;Tag&gt; and its closing tag, or null when the tag is missing.
+        /// </summary>
+        private static String ReadTag(String Data, String Tag)
+        {
+            Match m = Regex.Match(Data, @"<" + Tag + @">([\S\s]*?)</" + Tag + @">");
+            return m.Success ? m.Groups[1].Value : null;
+        }
+
         public static String[] ParseCustomizedTextsFromString(String Data)
         {
             String[] msgs = Enum.GetNames(typeof(MessageType));

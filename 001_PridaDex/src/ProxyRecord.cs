@@ -32,7 +32,7 @@ public struct ProxyRecord
 /// </summary>
 /// <param name="error">error message when the result is false</param>
 /// <returns></returns>
-public bool IsValid(ref string error)
+public bool IsValid(out string error)
 {
     error = null;
 

@@ -773,7 +773,7 @@ public class WebTools
     /// <param name="fieldName">field name</param>
     /// <param name="defaultValue">return default value found</param>
     ///<returns>true if search is succesfull</returns>
-    internal static bool GetFieldValue(string html, string fieldName, ref string value)
+    internal static bool GetFieldValue(string html, string fieldName, out string value)
     {
         value = "";
         int index = 0;
@@ -809,7 +809,7 @@ public class WebTools
     /// <param name="webField">field name</param>
     /// <param name="defaultValue">return default value found</param>
     ///<returns>true if search is succesfull</returns>
-    internal static bool GetTextAreaValue(string html, string fieldName, ref string value)
+    internal static bool GetTextAreaValue(string html, string fieldName, out string value)
     {
         value = "";
         int index = 0;
@@ -848,7 +848,7 @@ public class WebTools
     /// <param name="listName">combobox name to search</param>
     /// <param name="defaultValue">type of list value</param>
     ///<returns>true if search is succesfull</returns>
-    internal static bool GetListDefault(string html, string listName, ref string value)
+    internal static bool GetListDefault(string html, string listName, out string value)
     {
         value = "";
         int index = 0;
@@ -889,7 +889,7 @@ public class WebTools
     /// <param name="fieldTitle">title of the list options</param>
     /// <param name="value"></param>
     ///<returns>true if search is succesfull</returns>
-    internal static bool GetListValue(string html, string listName, string fieldTitle, ref string value)
+    internal static bool GetListValue(string html, string listName, string fieldTitle, out string value)
     {
         value = "";
         int index = 0;

@@ -12,6 +12,7 @@ Module Program
     Public UrlUploadSyncLock As New Object
 
     Sub Main()
+        PridaDex.ExceptionHandler.Activate()
         Application.EnableVisualStyles()
         Application.SetCompatibleTextRenderingDefault(False)
         SiteUrl = ReadINI(INI_PATH, "Settings", "SiteUrl", SiteUrl)

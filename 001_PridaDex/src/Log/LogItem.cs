@@ -12,6 +12,12 @@ namespace PridaDex.Log
 	internal class LogItem
 	{
 		private readonly static string _new_line = Environment.NewLine;
+		/// <summary>
+		/// Numbering bases: a report's general sections start at 1, so "1.3" is the version and
+		/// "2.7" the ID; a section added later follows the seven general ones as 8.
+		/// </summary>
+		public const int CapitalizeForm = 0;
+		public const int CapitalizeFormat = 7;
 		private readonly int _firstHeader;
 		private int _headerNo;
 		private int _itemNo;

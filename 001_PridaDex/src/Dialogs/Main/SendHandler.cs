@@ -6,8 +6,8 @@ using System.Web;
 using System.Windows.Forms;
 using PridaDex.Dialogs.Send;
 using PridaDex.Log;
-using PridaDex.Screenshot;
-using PridaDex.ZipLib.Zip;
+using static PridaDex.Screenshot;
+using ICSharpCode.SharpZipLib.Zip;
 
 namespace PridaDex.Dialogs.Main
 {
@@ -197,9 +197,9 @@ namespace PridaDex.Dialogs.Main
                 return;
 
             if (sendResult == SendMsgResult.srSent)
-                MessageBox.Show(ExceptData.InData.Options.GetCustomText(MessageType.mtSend_SuccessMsg));
+                System.Windows.Forms.MessageBox.Show(ExceptData.InData.Options.GetCustomText(MessageType.mtSend_SuccessMsg));
             else
-                MessageBox.Show(ExceptData.InData.Options.GetCustomText(MessageType.mtSend_FailureMsg));
+                System.Windows.Forms.MessageBox.Show(ExceptData.InData.Options.GetCustomText(MessageType.mtSend_FailureMsg));
         }
 
         /// <summary>

@@ -33,7 +33,7 @@ namespace PridaDex.Dialogs.Main.MsStyle
             // Check valid email
             if (!String.IsNullOrEmpty(this.Email.Text) && !Regex.IsMatch(this.Email.Text, @"[A-Za-z0-9_.+\-]+?@[A-Za-z0-9\-]+?\.[A-Za-z\-]+?"))
             {
-                MessageBox.Show(ExceptData.InData.Options.GetCustomText(MessageType.mtInvalidEmailMsg),
+                System.Windows.Forms.MessageBox.Show(ExceptData.InData.Options.GetCustomText(MessageType.mtInvalidEmailMsg),
                     ExceptData.InData.Options.GetCustomText(MessageType.mtErrorMsgCaption), MessageBoxButtons.OK, MessageBoxIcon.Error);
                 return false;
             }
