@@ -19,7 +19,7 @@ p.add_argument('--key', required=True, help='PEM private key')
 p.add_argument('--base', help='base URL used in links (default https://localhost:PORT)')
 p.add_argument('--version', default='1.0.0', help='version announced by /updatecheck.txt')
 p.add_argument('--installer', help='file served as /new_setup.exe (default: 512 KB generated)')
-p.add_argument('--rate', type=int, default=0, help='download speed limit in KB/s (0: none)')
+p.add_argument('--rate', type=int, default=0, help='speed limit of downloads and uploads in KB/s (0: none)')
 p.add_argument('--ban-name', help='regex: file names refused by fnvalidator.php')
 p.add_argument('--blacklist', help='regex on the original name: "file has been blacklisted"')
 p.add_argument('--error999', help='regex on the original name: "Error code 999"')
@@ -198,7 +198,14 @@ class Handler(BaseHTTPRequestHandler):
 
     def do_POST(self):
         path = urllib.parse.urlsplit(self.path).path
-        body = self.rfile.read(int(self.headers.get('Content-Length') or 0))
+        n, body = int(self.headers.get('Content-Length') or 0), b''
+        while len(body) < n:
+            chunk = self.rfile.read(min(args.rate * 1024 // 10 or n, n - len(body)))
+            if not chunk:
+                break
+            body += chunk
+            if args.rate:
+                time.sleep(0.1)
         if path == '/uploadify/uploadifive.php':
             try:
                 fields, files = parse_multipart(body, self.headers.get('Content-Type', ''))

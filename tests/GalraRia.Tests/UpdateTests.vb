@@ -1,8 +1,42 @@
 Public Class UpdateTests
     Implements IClassFixture(Of SiteFixture)
 
+    Private ReadOnly mSite As SiteFixture
+
     Public Sub New(ByVal site As SiteFixture)
+        mSite = site
         GalraRia.Program.SiteUrl = site.Url
+    End Sub
+
+    <Fact>
+    Public Sub StartReadsTheSiteSettingChecksForUpdatesThenOpensTheMainForm()
+        GalraRia.Program.INI_PATH = Path.Combine(mSite.Store, "GalraRia.ini")
+        GalraRia.WriteINI(GalraRia.Program.INI_PATH, "Settings", "SiteUrl", mSite.Url)
+        GalraRia.Program.SiteUrl = "https://localhost:1"
+        Dim asked, opened As Boolean
+        Using t As New Timer With {.Interval = 100}
+            AddHandler t.Tick, Sub()
+                                   For Each f As Form In Application.OpenForms.Cast(Of Form).ToArray()
+                                       If f.GetType().Name = "MessageBoxForm" Then asked = True : f.DialogResult = DialogResult.No
+                                       If TypeOf f Is GalraRia.frmMain AndAlso f.Visible Then opened = True : f.Close()
+                                   Next
+                               End Sub
+            t.Start()
+            GalraRia.Program.Main()
+        End Using
+        Assert.True(asked)
+        Assert.True(opened)
+    End Sub
+
+    <Fact>
+    Public Sub NewerVersionAcceptedDownloadsTheInstaller()
+        Using f As New GalraRia.frmDownload
+            Dim result As DialogResult
+            AnswerMessageBox(Sub() result = f.ShowDialog(), DialogResult.Yes)
+            Assert.Equal(DialogResult.OK, result)
+        End Using
+        Assert.Equal(New Net.WebClient().DownloadData(mSite.Url & "/new_setup.exe"),
+                     File.ReadAllBytes(Path.Combine(Application.StartupPath, "new_setup.exe")))
     End Sub
 
     <Fact>
