@@ -166,7 +166,9 @@ namespace PridaDex
             ExceptData.OutData.SendScreenshot = false;
             ExceptData.OutData.ReproduceText = "";
             PridaDex.Dialogs.Main.DialogLauncher.RunSend(ExceptData);
-            Close();
+            // Ends the modal dialog as OK does; a plain Close gives Cancel, which takes the
+            // compact view back to the detailed one and would send a second time.
+            DialogResult = DialogResult.OK;
         }
 
         protected override void Dispose(bool disposing)

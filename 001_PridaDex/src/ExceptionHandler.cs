@@ -126,7 +126,7 @@ namespace PridaDex {
 		/// write errors are ignored so the message box still appears, with No as the default.
 		/// </summary>
 		private static void NorteRenUnhandledException(Exception e) {
-			string path = Environment.ExpandEnvironmentVariables(@"%AppData%\NorteRen for Visual Studio\Error Logs");
+			string path = NorteRenMisc.GetNorteRenDataFolder() + "Error Logs";
 			try {
 				string dt = DateTime.Now.ToString("yyyy-MM-dd_hh-mm-ss");
 				if (!Directory.Exists(path))
@@ -363,7 +363,7 @@ namespace PridaDex {
           opts = new NorteRenOptions(optsFile);
         else {
           if (NorteRenMisc.IsAspNetApp())
-            opts = new NorteRenOptions(NorteRenMisc.AspNetAppRoot() + "\\web.eof");
+            opts = new NorteRenOptions(Path.Combine(NorteRenMisc.AspNetAppRoot(), "web.eof"));
           else
             throw new Exception("No Options File Data");
         }
@@ -396,7 +396,9 @@ namespace PridaDex {
       if (error == null)
         error = System.Web.HttpContext.Current.Server.GetLastError().GetBaseException();
 
-      NorteRenOptions opts = _currentOptions;
+      // The web application's options (.eof resource or web.eof in its root) are read on each
+      // error, once the host's assembly is recorded.
+      NorteRenOptions opts = _currentOptions = extractOptionsFile();
       ExceptionData exceptionData = InternalHandleException(error, true);
 
       // Null when an ExceptionNotify handler vetoed; the response is left untouched.

@@ -33,8 +33,8 @@ namespace PridaDex
 
         public static string GetNorteRenDataFolder()
         {
-            // The result ends with a backslash, so file names can be appended directly.
-            return Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) + @"\NorteRen for Visual Studio\";
+            // The result ends with a directory separator, so file names can be appended directly.
+            return Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData), "NorteRen for Visual Studio") + Path.DirectorySeparatorChar;
         }
 
         public static string GetNorteRenCollectionsFolder()

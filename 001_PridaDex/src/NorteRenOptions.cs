@@ -96,7 +96,7 @@ namespace PridaDex
             {
                 if (!NorteRenMisc.IsAspNetApp())
                 {
-                    fPath = Environment.ExpandEnvironmentVariables(NorteRenMisc.GetNorteRenDataFolder() + @"Projects\" + Process.GetCurrentProcess().ProcessName.Replace(".vshost", ""));
+                    fPath = Environment.ExpandEnvironmentVariables(NorteRenMisc.GetNorteRenDataFolder() + "Projects" + Path.DirectorySeparatorChar + Process.GetCurrentProcess().ProcessName.Replace(".vshost", ""));
                     try
                     {
                         Directory.CreateDirectory(fPath);
@@ -106,8 +106,8 @@ namespace PridaDex
                 else
                     fPath = NorteRenMisc.AspNetAppRoot();
             }
-            if (fPath != "" && !fPath.EndsWith(@"\"))
-                fPath += @"\";
+            if (fPath != "" && !fPath.EndsWith(Path.DirectorySeparatorChar.ToString()))
+                fPath += Path.DirectorySeparatorChar;
 
             String lFName;
             if (!NorteRenMisc.IsAspNetApp())

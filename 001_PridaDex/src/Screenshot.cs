@@ -133,7 +133,7 @@ namespace PridaDex
 			gfxScreenshot.FillRectangle(Brushes.Gainsboro, 0, 0, bmpScreenshot.Width, bmpScreenshot.Height);
 
 			ImageQuantizer qu = new ImageQuantizer(255, 8);
-			Bitmap r = qu.Quantize(bmpScreenshot);
+			bmpScreenshot = qu.Quantize(bmpScreenshot);
 
 			gfxScreenshot.Dispose();
 		}
@@ -198,7 +198,7 @@ namespace PridaDex
 			gfxScreenshot.FillRectangle(Brushes.Gainsboro, 0, 0, bmpScreenshot.Width, bmpScreenshot.Height);
 
 			ImageQuantizer qu = new ImageQuantizer(255, 8);
-			Bitmap r = qu.Quantize(bmpScreenshot);
+			bmpScreenshot = qu.Quantize(bmpScreenshot);
 		}
 
 		/// <summary>
@@ -226,7 +226,7 @@ namespace PridaDex
 			gfxScreenshot.CopyFromScreen(Screen.PrimaryScreen.Bounds.X, Screen.PrimaryScreen.Bounds.Y, 0, 0, s, CopyPixelOperation.SourceCopy);
 
 			ImageQuantizer qu = new ImageQuantizer(255, 8);
-			Bitmap r = qu.Quantize(bmpScreenshot);
+			bmpScreenshot = qu.Quantize(bmpScreenshot);
 
 			gfxScreenshot.Dispose();
 		}

@@ -99,9 +99,13 @@ namespace PridaDex
 			return Process.GetCurrentProcess().Modules;
 		}
 
+		/// <summary>
+		/// Processes that have ended since the list was taken (zombies too) are left out, as reading
+		/// them throws.
+		/// </summary>
 		public static Process[] GetProcessesInfo()
 		{
-			return Process.GetProcesses();
+			return Process.GetProcesses().Where(p => { try { return p.ProcessName != null; } catch (InvalidOperationException) { return false; } }).ToArray();
 		}
 
 		#endregion
@@ -165,6 +169,8 @@ namespace PridaDex
 				foreach (StackFrame frame in frames)
 				{
 					MethodBase mb = frame.GetMethod();
+					// Mono gives frames whose method it cannot resolve no method at all.
+					if (mb == null) continue;
 					sb.Append('|').Append(mb.DeclaringType).Append('.').Append(mb).Append('@').Append(frame.GetILOffset());
 				}
 			uint hash = 2166136261;
@@ -365,6 +371,19 @@ namespace PridaDex
 		{
 			using (Graphics g = Graphics.FromHwnd(IntPtr.Zero))
 				return string.Format("{0}x{1}", g.DpiX, g.DpiY);
+		}
+
+		/// <summary>
+		/// Display adapters: on Linux the PCI display controllers (class 03) as vendor:device IDs, e.g.
+		/// "0x1234:0x1111"; elsewhere the first display adapter's driver description; "" when none.
+		/// </summary>
+		public static string GetVideoCard()
+		{
+			const string pci = "/sys/bus/pci/devices";
+			if (Directory.Exists(pci))
+				return string.Join(", ", Directory.GetDirectories(pci).Where(d => File.ReadAllText(d + "/class").StartsWith("0x03"))
+					.Select(d => File.ReadAllText(d + "/vendor").Trim() + ":" + File.ReadAllText(d + "/device").Trim()));
+			return Registry.GetValue(@"HKEY_LOCAL_MACHINE\SYSTEM\CurrentControlSet\Control\Class\{4d36e968-e325-11ce-bfc1-08002be10318}\0000", "DriverDesc", null) as string ?? "";
 		}
 
 		/// <summary>

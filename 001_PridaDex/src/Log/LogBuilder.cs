@@ -71,10 +71,8 @@ namespace PridaDex.Log
 			item.AddItem(opt.GetCustomText(MessageType.mtLog_ExcNote), "", opt.GetShowOption(ShowOption.soExcNote));
 
 			item.AddHeader(opt.GetCustomText(MessageType.mtLog_UserHeader));
-			// The user ID row is filled from GetUserName and the user name row from GetUserId, as
-			// written.
-			item.AddItem(opt.GetCustomText(MessageType.mtLog_UserID), SystemInfo.GetUserName(), opt.GetShowOption(ShowOption.soUserID));
-			item.AddItem(opt.GetCustomText(MessageType.mtLog_UserName), SystemInfo.GetUserId(), opt.GetShowOption(ShowOption.soUserName));
+			item.AddItem(opt.GetCustomText(MessageType.mtLog_UserID), SystemInfo.GetUserId(), opt.GetShowOption(ShowOption.soUserID));
+			item.AddItem(opt.GetCustomText(MessageType.mtLog_UserName), SystemInfo.GetUserName(), opt.GetShowOption(ShowOption.soUserName));
 
 			// Advanced.xml is opened on every report so that the email shown is whatever the file
 			// holds at crash time.
@@ -100,7 +98,7 @@ namespace PridaDex.Log
 			item.AddItem(opt.GetCustomText(MessageType.mtLog_CmpProcessor), SystemInfo.GetProcessorInfo(), opt.GetShowOption(ShowOption.soCmpProcessor));
 			item.AddItem(opt.GetCustomText(MessageType.mtLog_CmpDisplayMode), SystemInfo.GetScreenSize(), opt.GetShowOption(ShowOption.soCmpDisplayMode));
 			item.AddItem(opt.GetCustomText(MessageType.mtLog_CmpDisplayDPI), SystemInfo.GetScreenDpi(), opt.GetShowOption(ShowOption.soCmpDisplayDPI));
-			item.AddItem(opt.GetCustomText(MessageType.mtLog_CmpVideoCard), "", opt.GetShowOption(ShowOption.soCmpVideoCard));
+			item.AddItem(opt.GetCustomText(MessageType.mtLog_CmpVideoCard), SystemInfo.GetVideoCard(), opt.GetShowOption(ShowOption.soCmpVideoCard));
 			item.AddItem(opt.GetCustomText(MessageType.mtLog_CmpPrinter), SystemInfo.GetDefaultPrinter(), opt.GetShowOption(ShowOption.soCmpPrinter));
 
 			item.AddHeader(opt.GetCustomText(MessageType.mtLog_OSHeader));
@@ -148,6 +146,8 @@ namespace PridaDex.Log
 					{
 						//Unit, Class, Procedure
 						MethodBase mb = frame.GetMethod();
+						// A frame whose method the runtime cannot resolve (Mono) has no row.
+						if (mb == null) continue;
 
 						string procName = mb.Name;
 						// Global or dynamic methods have no declaring type, so they are labelled

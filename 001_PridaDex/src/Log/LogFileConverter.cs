@@ -1,6 +1,7 @@
 using System;
 using System.Collections.Generic;
 using System.IO;
+using System.Security;
 
 namespace PridaDex.Log
 {
@@ -78,7 +79,7 @@ namespace PridaDex.Log
 			while (!lines.Peek().EndsWith(":"))
 				lines.Dequeue();
 
-			string groupTitle = lines.Dequeue().TrimEnd(new[] { ':' }).Trim();
+			string groupTitle = SecurityElement.Escape(lines.Dequeue().TrimEnd(new[] { ':' }).Trim());
 			lines.Dequeue();
 
 			string groupID = "";
@@ -106,12 +107,12 @@ namespace PridaDex.Log
 
 			int splitTitleIndex = title.IndexOf(" ");
 			string lineID = title.Substring(0, splitTitleIndex).Trim();
-			string lineLabel = title.Substring(splitTitleIndex).Trim();
+			string lineLabel = SecurityElement.Escape(title.Substring(splitTitleIndex).Trim());
 
-			string lineValue = line.Substring(splitIndex + 1).Trim();
+			string lineValue = SecurityElement.Escape(line.Substring(splitIndex + 1).Trim());
 
 			while (lines.Count > 0 && IsValuePart(lines.Peek()))
-				lineValue = lineValue + "&#013;&#010;" + lines.Dequeue().Trim();
+				lineValue = lineValue + "&#013;&#010;" + SecurityElement.Escape(lines.Dequeue().Trim());
 
 			sw.WriteLine(string.Format("\t\t\t<Line ID=\"{0}\" Label=\"{1}\" Value=\"{2}\"/>", lineID, lineLabel, lineValue));
 		}
@@ -147,8 +148,13 @@ namespace PridaDex.Log
 
 			_exception_counter = 0;
 			// Rows end at the first line not starting with '|', which is consumed and must exist.
+			// The dashed bands around each exception caption hold no data and are skipped.
 			while (lines.Peek().StartsWith("|"))
-				sw.WriteLine(GetCallStackLine(lines.Dequeue()));
+			{
+				string row = lines.Dequeue();
+				if (row.Trim('|', '-') != "")
+					sw.WriteLine(GetCallStackLine(row));
+			}
 
 			lines.Dequeue();
 
@@ -176,7 +182,7 @@ namespace PridaDex.Log
 			string[] values = line.Split(new[] { '|' });
 
 			for (int i = 0; i < values.Length; i++)
-				values[i] = values[i].Trim();
+				values[i] = SecurityElement.Escape(values[i].Trim());
 
 			if (values.Length < 6)
 			{
@@ -233,7 +239,7 @@ namespace PridaDex.Log
 		{
 			string[] values = line.Split(new[] { '|' });
 			for (int i = 0; i < values.Length; i++)
-				values[i] = values[i].Trim();
+				values[i] = SecurityElement.Escape(values[i].Trim());
 
 			return
 				string.Format(
@@ -268,7 +274,7 @@ namespace PridaDex.Log
 		{
 			string[] values = line.Split(new[] { '|' });
 			for (int i = 0; i < values.Length; i++)
-				values[i] = values[i].Trim();
+				values[i] = SecurityElement.Escape(values[i].Trim());
 
 			return string.Format(
 				"\t\t<Process ID=\"{0}\" Name=\"{1}\" Description=\"{2}\" Version=\"{3}\" Memory=\"{4}\" Priority=\"{5}\" Threads=\"{6}\" Path=\"{7}\"/>",

@@ -123,6 +123,10 @@ namespace PridaDex.Dialogs.Main
                 // this thread blocks inside the senders.
                 var showThreadSend = new Thread(CreateSendDialog);
                 showThreadSend.Start();
+                // Waits for the form's handle: a close posted before it exists would be dropped
+                // and the dialog would stay open.
+                while (showThreadSend.IsAlive && (indicator == null || !indicator.IsHandleCreated))
+                    Thread.Sleep(10);
             }
 
             Application.DoEvents();
@@ -253,7 +257,7 @@ namespace PridaDex.Dialogs.Main
             //=============================================================
             if (!String.IsNullOrEmpty(ExceptData.OutData.UserEmail))
             {
-                ExceptData.InData.Log.SetSingleLineItemValue("", ExceptData.OutData.UserEmail, ExceptData.InData.Log.Count - 1);
+                ExceptData.InData.Log.SetSingleLineItemValue("3.3", ExceptData.OutData.UserEmail, ExceptData.InData.Log.Count - 1);
             }
             //=============================================================
 
@@ -354,11 +358,13 @@ namespace PridaDex.Dialogs.Main
         private void SetEnvironmentVariables()
         {
             // A long log can exceed what Windows allows for one variable. The failure is ignored
-            // so the remaining variables are still set.
+            // so the remaining variables are still set. Mono takes any length, but then no program
+            // can be started (E2BIG), so Windows' limit of 32767 characters is kept there too.
             try
             {
-                Environment.SetEnvironmentVariable("_BugReport",
-                    ExceptData.InData.Log.Text);
+                if (ExceptData.InData.Log.Text.Length < 32767)
+                    Environment.SetEnvironmentVariable("_BugReport",
+                        ExceptData.InData.Log.Text);
             }
             catch
             {
@@ -385,7 +391,7 @@ namespace PridaDex.Dialogs.Main
                 (System.Reflection.AssemblyDescriptionAttribute)Attribute.GetCustomAttribute(
                     System.Reflection.Assembly.GetExecutingAssembly(), typeof(System.Reflection.AssemblyDescriptionAttribute));
 
-            Environment.SetEnvironmentVariable("_MainModuleDesc", aboutAssembly.Description);
+            Environment.SetEnvironmentVariable("_MainModuleDesc", aboutAssembly?.Description);
             // Keeps the part after the last backslash, e.g. "C:\App\Tool.dll" gives "Tool.dll".
             Environment.SetEnvironmentVariable("_MainModuleName", System.Reflection.Assembly.GetExecutingAssembly().Location.Substring(System.Reflection.Assembly.GetExecutingAssembly().Location.LastIndexOf("\\") + 1));
             Environment.SetEnvironmentVariable("_MainModuleVer", System.Reflection.Assembly.GetExecutingAssembly().GetName().Version.ToString());

@@ -288,7 +288,8 @@ namespace PridaDex.Dialogs.Main.NorteRen
 					ListViewItem item = new ListViewItem(new string[8]);
 					item.ImageIndex = 0;
 					item.SubItems[0].Text = p.Id.ToString();
-					item.SubItems[1].Text = p.ProcessName;
+					// A process that has ended since GetProcesses has no name to read and gets no row.
+					try { item.SubItems[1].Text = p.ProcessName; } catch (InvalidOperationException) { continue; }
 					// MainModule and its version info throw for processes the caller cannot open,
 					// such as system processes or those of other users. Each column then falls
 					// back to an empty string on its own.
@@ -336,6 +337,8 @@ namespace PridaDex.Dialogs.Main.NorteRen
 				}
 
 				//Modules Info
+				// Clearing also removes the designer's sample row.
+				ModulesInfoList.Items.Clear();
 				ProcessModuleCollection modules = Process.GetCurrentProcess().Modules;
 				// The modules are copied into an array so Array.Sort can order them by base
 				// address.
@@ -355,7 +358,8 @@ namespace PridaDex.Dialogs.Main.NorteRen
 					item.SubItems[1].Text = m.ModuleName;
 					item.SubItems[2].Text = m.FileVersionInfo.FileDescription;
 					item.SubItems[3].Text = m.FileVersionInfo.FileVersion;
-					item.SubItems[4].Text = (new FileInfo(m.FileName).Length / 1024) + " Kb";
+					// Modules without a file (Mono's "[In Memory] ..." names) get no size.
+					item.SubItems[4].Text = File.Exists(m.FileName) ? (new FileInfo(m.FileName).Length / 1024) + " Kb" : "";
 					item.SubItems[5].Text = File.GetLastWriteTime(m.FileName).ToString();
 					item.SubItems[6].Text = Regex.Match(m.FileName, "(.+)\\\\").Groups[1].Value;
 
@@ -469,8 +473,9 @@ namespace PridaDex.Dialogs.Main.NorteRen
 
 		/// <summary>
 		/// Switches to the simple view and copies the checkbox states both ways. Load also calls
-		/// this with null arguments when detailed mode is not requested. This dialog stays hidden
-		/// unless the simple dialog returns Cancel.
+		/// this with null arguments when detailed mode is not requested. This dialog ends with the
+		/// simple dialog's result unless that is Cancel (Mono would show it again or keep it hidden
+		/// and open).
 		/// </summary>
 		private void details_Click(object sender, EventArgs e)
 		{
@@ -483,6 +488,8 @@ namespace PridaDex.Dialogs.Main.NorteRen
 			DialogResult resultDilog = detailsDialog.ShowDialog();
 			if (resultDilog == DialogResult.Cancel)
 				Visible = true;
+			else
+				DialogResult = resultDilog;
 			SendErrorReport.Checked = detailsDialog.CheckBox_SendChecked;
 			SendErrorReportAttachScreenshot.Checked = detailsDialog.CheckBox_AttachScreenshotChecked;
 			// The screenshot option is usable only while sending is checked.
@@ -500,8 +507,8 @@ namespace PridaDex.Dialogs.Main.NorteRen
 			ExceptData.OutData.CopyToClipboard = CopyToClipboard.Checked;
 			ExceptData.OutData.SendError = SendErrorReport.Checked;
 			ExceptData.OutData.SendScreenshot = SendErrorReportAttachScreenshot.Checked;
-			// Asks for reproduction steps only when the event-log option is set.
-			if ((int)LogOptions.loEventLog == ((int)ExceptData.InData.Options.LogOptions & (int)LogOptions.loEventLog))
+			// Asks for reproduction steps only when the reproduce-steps option is set.
+			if ((int)LogOptions.loReproduceSteps == ((int)ExceptData.InData.Options.LogOptions & (int)LogOptions.loReproduceSteps))
 			{
 				var requestDialog = new RequestDialog(ExceptData.InData.Options.GetCustomText(MessageType.mtReproduceDialog_Caption), ExceptData.InData.Options.GetCustomText(MessageType.mtReproduceDialog_Request), ExceptData.InData.Options.GetCustomText(MessageType.mtReproduceDialog_OKButtonCaption));
 				requestDialog.ShowDialog();
