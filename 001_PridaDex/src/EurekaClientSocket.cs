@@ -356,7 +356,8 @@ namespace PridaDex
     /// </summary>   
     protected void StartTls()
     {
-      socket.CreateSslSession();
+      // The certificate is checked against the host name asked for, not its IP address.
+      socket.CreateSslSession(host);
     }
 
     #endregion

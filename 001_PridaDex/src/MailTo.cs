@@ -56,6 +56,13 @@ namespace PridaDex
         // The mailto URI is given as the file to start, so the shell opens it with the registered
         // mail client.
         eMailProcess.StartInfo.FileName = sendData;
+        // Debian's Mono opens no URI itself (it fails with "file not found"); xdg-open passes it to
+        // the desktop's mail client.
+        if (Environment.OSVersion.Platform == PlatformID.Unix)
+        {
+          eMailProcess.StartInfo.FileName = "xdg-open";
+          eMailProcess.StartInfo.Arguments = "\"" + sendData + "\"";
+        }
 
         try
         {

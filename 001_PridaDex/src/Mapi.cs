@@ -233,8 +233,10 @@ internal class Mapi {
 			catch (Exception ex)
 			{
 				success = false;
+#if DEBUG
 				MessageBox.Show("This information is showed only if the project is compiled on Debug mode\r\n\r\n" + log
 					 + ex.Message);
+#endif
 			}
 			finally
 			{

@@ -89,7 +89,8 @@ namespace PridaDex
 			if (port == 0)
 				throw new ArgumentException("Invalid port", "port");
 
-			// This IP text is the host name later passed to AuthenticateAsClient.
+			// This IP text is the host name passed to AuthenticateAsClient when CreateSslSession gets
+			// none.
 			remoteHost = address.ToString();
 
 			Log += String.Format("Connecting to remote host: {0}:{1}\r\n", address, port);
@@ -107,7 +108,7 @@ namespace PridaDex
 		/// <summary>
 		/// Convert to encrypted session
 		/// </summary>
-		public void CreateSslSession()
+		public void CreateSslSession(string targetHost = null)
 		{
 			if (dataStream == null)
 				throw new InvalidOperationException("Connection to remote host is not open");
@@ -118,7 +119,7 @@ namespace PridaDex
 			// leaveInnerStreamOpen false, closing the SslStream also closes the NetworkStream.
 			dataStream = new SslStream(dataStream, false, ValidateCertificate);
 
-			((SslStream) dataStream).AuthenticateAsClient(remoteHost);
+			((SslStream) dataStream).AuthenticateAsClient(targetHost ?? remoteHost);
 
 			log += "SSL chanel is open \r\n";
 		}

@@ -65,7 +65,8 @@ namespace PridaDex
 			bool result = false;
 
 			subject = Utility.ExpandEnvVars(subject);
-			body = Utility.ExpandEnvVars(body);
+			// SMTP lines end in CRLF; under Mono the log and NewLine give a bare LF.
+			body = Utility.ExpandEnvVars(body).Replace("\r\n", "\n").Replace("\n", "\r\n");
 
 			List<string> emails = new List<string>();
 			// Addresses are split on commas and semicolons, and each one gets its own separate
@@ -278,7 +279,9 @@ namespace PridaDex
 				}
 				catch (Exception ex)
 				{
+#if DEBUG
 					MessageBox.Show("This information is showed only if the project is compiled on Debug mode\r\n\r\n" + ex.Message);
+#endif
 					throw ex;
 				}
 			}
@@ -329,11 +332,12 @@ namespace PridaDex
 			if (Path.GetExtension(fileName).ToUpper() == ".PNG")
 				type = "image/png";
 
-			// The whole file is read into memory and encoded as one unbroken base64 line.
+			// The whole file is read into memory and encoded as base64 in lines of 76 characters, since
+			// SMTP allows no line over 1000.
 			return String.Format
 				("\r\n--{0}\r\nContent-Type: {1};\r\n        name=\"{2}\"\r\nContent-Transfer-Encoding: base64\r\nContent-Disposition: attachment;\r\n        filename=\"{2}\"\r\n\r\n{3}\r\n",
 
-				 boundary, type, name, Convert.ToBase64String(File.ReadAllBytes(fileName)));
+				 boundary, type, name, Convert.ToBase64String(File.ReadAllBytes(fileName), Base64FormattingOptions.InsertLineBreaks));
 		}
 
 		/// <summary>
