@@ -653,8 +653,10 @@ namespace PridaDex
 
 		internal void OpenResponseHtmlPage()
 		{
-			File.WriteAllText(@"c:\ResultPage.html", response.Html);
-			System.Diagnostics.Process.Start(@"c:\ResultPage.html");
+			string page = System.IO.Path.Combine(System.IO.Path.GetTempPath(), "ResultPage.html");
+			File.WriteAllText(page, response.Html);
+			// Without a program for .html files (Mono with no xdg-open) the page stays in the temp folder.
+			try { System.Diagnostics.Process.Start(page); } catch (System.ComponentModel.Win32Exception) { }
 		}
 
 		private string CompleteNumber(int number)
@@ -786,6 +788,8 @@ namespace PridaDex
 		public override void Customize(object data)
 		{
 			var dialog = (Dialogs.Send.SendDialog) data;
+			if (dialog == null) // no send dialog is shown
+				return;
 			StatusChanged += dialog.onStatusChanged;
 			DataSent += dialog.onDataSent;
 		}

@@ -302,7 +302,7 @@ public class WebTools
                 {
                     using (System.IO.StreamReader reader = new System.IO.StreamReader(stream))
                     {
-                        System.IO.File.WriteAllText(@"c:\result.txt", reader.ReadToEnd());
+                        System.IO.File.WriteAllText(Path.Combine(Path.GetTempPath(), "result.txt"), reader.ReadToEnd());
                     }
                 }
             }
@@ -1046,7 +1046,7 @@ public class WebTools
     /// </summary>
     internal static void SendToDebug(string s, string title)
     {
-        File.WriteAllText(@"c:\" + title + ".html", s);
+        File.WriteAllText(Path.Combine(Path.GetTempPath(), title + ".html"), s);
     }
 
     /// <summary>
