@@ -374,19 +374,6 @@ namespace PridaDex
 		}
 
 		/// <summary>
-		/// Display adapters: on Linux the PCI display controllers (class 03) as vendor:device IDs, e.g.
-		/// "0x1234:0x1111"; elsewhere the first display adapter's driver description; "" when none.
-		/// </summary>
-		public static string GetVideoCard()
-		{
-			const string pci = "/sys/bus/pci/devices";
-			if (Directory.Exists(pci))
-				return string.Join(", ", Directory.GetDirectories(pci).Where(d => File.ReadAllText(d + "/class").StartsWith("0x03"))
-					.Select(d => File.ReadAllText(d + "/vendor").Trim() + ":" + File.ReadAllText(d + "/device").Trim()));
-			return Registry.GetValue(@"HKEY_LOCAL_MACHINE\SYSTEM\CurrentControlSet\Control\Class\{4d36e968-e325-11ce-bfc1-08002be10318}\0000", "DriverDesc", null) as string ?? "";
-		}
-
-		/// <summary>
 		/// Name of the default printer; "" when there is none.
 		/// </summary>
 		public static string GetDefaultPrinter()

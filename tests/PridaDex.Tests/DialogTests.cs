@@ -134,7 +134,7 @@ namespace PridaDex.Tests
 		{
 			opt.ExceptionDialogType = ExceptionDialogType.edtNorteRen;
 			opt.ExceptionDialogOptions |= ExceptionDialogOptions.edoShowInDetailedMode;
-			opt.LogOptions |= LogOptions.loReproduceSteps;
+			opt.LogOptions |= LogOptions.loReproduceSteps | LogOptions.loEventLog;
 			string[] tabs = null;
 			int[] rows = null;
 			string[] modules = null;

@@ -87,7 +87,8 @@ namespace PridaDex.Tests
 			{
 				string url = "http://127.0.0.1:" + webPort + "/Throw.aspx?msg=" + Uri.EscapeDataString("Order 42 & \"rush\"");
 				string page = null;
-				for (var clock = Stopwatch.StartNew(); page == null && clock.ElapsedMilliseconds < 20000; Thread.Sleep(200))
+				// lighttpd answers 503 until fastcgi-mono-server4 listens.
+				for (var clock = Stopwatch.StartNew(); (page == null || page.Contains("<title>503 ")) && clock.ElapsedMilliseconds < 20000; Thread.Sleep(200))
 					page = Get(url);
 
 				Assert.Contains("<h1>Site error</h1>", page);

@@ -98,7 +98,7 @@ namespace PridaDex.Log
 			item.AddItem(opt.GetCustomText(MessageType.mtLog_CmpProcessor), SystemInfo.GetProcessorInfo(), opt.GetShowOption(ShowOption.soCmpProcessor));
 			item.AddItem(opt.GetCustomText(MessageType.mtLog_CmpDisplayMode), SystemInfo.GetScreenSize(), opt.GetShowOption(ShowOption.soCmpDisplayMode));
 			item.AddItem(opt.GetCustomText(MessageType.mtLog_CmpDisplayDPI), SystemInfo.GetScreenDpi(), opt.GetShowOption(ShowOption.soCmpDisplayDPI));
-			item.AddItem(opt.GetCustomText(MessageType.mtLog_CmpVideoCard), SystemInfo.GetVideoCard(), opt.GetShowOption(ShowOption.soCmpVideoCard));
+			item.AddItem(opt.GetCustomText(MessageType.mtLog_CmpVideoCard), "", opt.GetShowOption(ShowOption.soCmpVideoCard));
 			item.AddItem(opt.GetCustomText(MessageType.mtLog_CmpPrinter), SystemInfo.GetDefaultPrinter(), opt.GetShowOption(ShowOption.soCmpPrinter));
 
 			item.AddHeader(opt.GetCustomText(MessageType.mtLog_OSHeader));

@@ -507,8 +507,8 @@ namespace PridaDex.Dialogs.Main.NorteRen
 			ExceptData.OutData.CopyToClipboard = CopyToClipboard.Checked;
 			ExceptData.OutData.SendError = SendErrorReport.Checked;
 			ExceptData.OutData.SendScreenshot = SendErrorReportAttachScreenshot.Checked;
-			// Asks for reproduction steps only when the reproduce-steps option is set.
-			if ((int)LogOptions.loReproduceSteps == ((int)ExceptData.InData.Options.LogOptions & (int)LogOptions.loReproduceSteps))
+			// Asks for reproduction steps only when the event-log option is set.
+			if ((int)LogOptions.loEventLog == ((int)ExceptData.InData.Options.LogOptions & (int)LogOptions.loEventLog))
 			{
 				var requestDialog = new RequestDialog(ExceptData.InData.Options.GetCustomText(MessageType.mtReproduceDialog_Caption), ExceptData.InData.Options.GetCustomText(MessageType.mtReproduceDialog_Request), ExceptData.InData.Options.GetCustomText(MessageType.mtReproduceDialog_OKButtonCaption));
 				requestDialog.ShowDialog();
