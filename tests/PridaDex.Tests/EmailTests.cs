@@ -20,7 +20,7 @@ using Xunit;
 /// </summary>
 public class EmailTests : IDisposable
 {
-    static readonly string Root = FindRoot();
+    static readonly string Root = StandIns.Root;
     readonly string store = Path.Combine(Path.GetTempPath(), "mails-" + Guid.NewGuid().ToString("N"));
     readonly List<Process> servers = new List<Process>();
     readonly List<EurekaActionType> failures = new List<EurekaActionType>();
@@ -194,22 +194,6 @@ public class EmailTests : IDisposable
 
     // ---- helpers ----
 
-    static string FindRoot()
-    {
-        var dir = AppDomain.CurrentDomain.BaseDirectory;
-        while (!Directory.Exists(Path.Combine(dir, "stubs"))) dir = Path.GetDirectoryName(dir.TrimEnd('/'));
-        return dir;
-    }
-
-    static int FreePort()
-    {
-        var l = new TcpListener(IPAddress.Loopback, 0);
-        l.Start();
-        int port = ((IPEndPoint)l.LocalEndpoint).Port;
-        l.Stop();
-        return port;
-    }
-
     Process Start(string file, string args)
     {
         var p = Process.Start(new ProcessStartInfo(file, args) { UseShellExecute = false });
@@ -219,7 +203,7 @@ public class EmailTests : IDisposable
 
     int StartSmtp(string args, int port = 0)
     {
-        if (port == 0) port = FreePort();
+        if (port == 0) port = StandIns.FreePort();
         var p = Start("/usr/bin/python3", $"\"{Root}/stubs/smtp/server.py\" --port {port} --store \"{store}\" {args}");
         for (var sw = Stopwatch.StartNew(); sw.Elapsed.TotalSeconds < 10 && !p.HasExited; Thread.Sleep(100))
             try { new TcpClient("127.0.0.1", port).Close(); return port; } catch (SocketException) { }

@@ -116,10 +116,7 @@ namespace PridaDex.Tests
 		[Fact]
 		public void WebSendFailure_IsRetried_WithCustomWebFields()
 		{
-			var free = new TcpListener(IPAddress.Loopback, 0);
-			free.Start();
-			int port = ((IPEndPoint)free.LocalEndpoint).Port;
-			free.Stop();
+			int port = StandIns.FreePort();
 			// The stand-in report endpoint answers the first post with 500, the second with 200.
 			var http = new HttpListener();
 			http.Prefixes.Add("http://127.0.0.1:" + port + "/");

@@ -11,21 +11,13 @@ namespace PridaDex.Tests
 {
 	public class IpcTests
 	{
-		/// <summary>Repository root, found upward from the test's output folder.</summary>
-		internal static string RepoRoot()
-		{
-			string dir = AppContext.BaseDirectory;
-			while (!Directory.Exists(Path.Combine(dir, "stubs"))) dir = Path.GetDirectoryName(dir.TrimEnd('/'));
-			return dir;
-		}
-
 		[Fact]
 		public void DoubleClickOnCallStackRowSendsTheFrameToTheListener()
 		{
 			string dir = Path.Combine(Path.GetTempPath(), "pridadex-ipc");
 			Directory.CreateDirectory(dir);
 			string exe = Path.Combine(dir, "Listener.exe");
-			Process.Start("mcs", "-out:" + exe + " " + Path.Combine(RepoRoot(), "stubs", "ipc-listener", "Listener.cs")).WaitForExit(60000);
+			Process.Start("mcs", "-out:" + exe + " " + Path.Combine(StandIns.Root, "stubs", "ipc-listener", "Listener.cs")).WaitForExit(60000);
 			var listener = Process.Start(new ProcessStartInfo("mono", exe) { RedirectStandardOutput = true, UseShellExecute = false });
 			NorteRenOptions opts = ExceptionHandler.CurrentNorteRenOptions;
 			NorteRenOptions saved = new NorteRenOptions("");

@@ -13,15 +13,6 @@ namespace PridaDex.Tests
 {
 	public class WebHostTests
 	{
-		private static int FreePort()
-		{
-			var l = new TcpListener(IPAddress.Loopback, 0);
-			l.Start();
-			int port = ((IPEndPoint)l.LocalEndpoint).Port;
-			l.Stop();
-			return port;
-		}
-
 		private static Process Start(string file, string args, string site, int webPort, int fcgiPort)
 		{
 			var psi = new ProcessStartInfo(file, args) { UseShellExecute = false, RedirectStandardOutput = true, RedirectStandardError = true };
@@ -62,7 +53,7 @@ namespace PridaDex.Tests
 			string site = Path.Combine(Path.GetTempPath(), "pridadex-site-" + Guid.NewGuid().ToString("N"));
 			string bin = Path.Combine(site, "bin");
 			Directory.CreateDirectory(bin);
-			foreach (string f in Directory.GetFiles(Path.Combine(IpcTests.RepoRoot(), "stubs", "aspnet-site", "app")))
+			foreach (string f in Directory.GetFiles(Path.Combine(StandIns.Root, "stubs", "aspnet-site", "app")))
 				File.Copy(f, Path.Combine(site, Path.GetFileName(f)));
 			// bin/ gets the freshly built library and the assemblies it needs from the build output.
 			var names = new Queue<AssemblyName>(new[] { typeof(ExceptionHandler).Assembly.GetName() });
@@ -80,9 +71,9 @@ namespace PridaDex.Tests
 
 			// Debian's lighttpd in front of its fastcgi-mono-server4 (xsp4 4.2 does not start under
 			// Mono 6.8). The server keeps the test's X display: the report reads the screen.
-			int webPort = FreePort(), fcgiPort = FreePort();
+			int webPort = StandIns.FreePort(), fcgiPort = StandIns.FreePort();
 			Process fcgi = Start("fastcgi-mono-server4", "--applications=/:" + site + " --socket=tcp:127.0.0.1:" + fcgiPort, site, webPort, fcgiPort);
-			Process web = Start("/usr/sbin/lighttpd", "-D -f " + Path.Combine(IpcTests.RepoRoot(), "stubs", "aspnet-site", "lighttpd.conf"), site, webPort, fcgiPort);
+			Process web = Start("/usr/sbin/lighttpd", "-D -f " + Path.Combine(StandIns.Root, "stubs", "aspnet-site", "lighttpd.conf"), site, webPort, fcgiPort);
 			try
 			{
 				string url = "http://127.0.0.1:" + webPort + "/Throw.aspx?msg=" + Uri.EscapeDataString("Order 42 & \"rush\"");

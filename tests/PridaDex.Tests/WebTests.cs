@@ -146,13 +146,19 @@ sealed class StandIns : IDisposable
 
     public static string NewFolder() => Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "web-" + Guid.NewGuid().ToString("N"))).FullName;
 
-    /// <summary>Starts the program with its arguments ({0}: a free port) and waits until the port accepts.</summary>
-    public int Start(string file, string args)
+    public static int FreePort()
     {
         var free = new TcpListener(IPAddress.Loopback, 0);
         free.Start();
         int port = ((IPEndPoint)free.LocalEndpoint).Port;
         free.Stop();
+        return port;
+    }
+
+    /// <summary>Starts the program with its arguments ({0}: a free port) and waits until the port accepts.</summary>
+    public int Start(string file, string args)
+    {
+        int port = FreePort();
         var start = new ProcessStartInfo(file, string.Format(args, port)) { UseShellExecute = false };
         // A report puts the whole log into _BugReport, often past Linux's 128 KB for one variable.
         start.EnvironmentVariables.Remove("_BugReport");
