@@ -19,12 +19,11 @@ namespace PridaDex.Tests
 			string exe = Path.Combine(dir, "Listener.exe");
 			Process.Start("mcs", "-out:" + exe + " " + Path.Combine(StandIns.Root, "stubs", "ipc-listener", "Listener.cs")).WaitForExit(60000);
 			var listener = Process.Start(new ProcessStartInfo("mono", exe) { RedirectStandardOutput = true, UseShellExecute = false });
-			NorteRenOptions opts = ExceptionHandler.CurrentNorteRenOptions;
-			NorteRenOptions saved = new NorteRenOptions("");
-			saved.Assign(opts);
 			try
 			{
 				Assert.StartsWith("listening", listener.StandardOutput.ReadLine());
+				// From fresh options: one left by another test (an exception filter, say) would change the dialog.
+				NorteRenOptions opts = Report.Fresh();
 				opts.ExceptionDialogType = ExceptionDialogType.edtNorteRen;
 				opts.ExceptionDialogOptions |= ExceptionDialogOptions.edoShowInDetailedMode;
 				opts.AutoCloseDialogSecs = 15;
@@ -65,7 +64,6 @@ namespace PridaDex.Tests
 			}
 			finally
 			{
-				opts.Assign(saved);
 				listener.Kill();
 			}
 		}
