@@ -1,10 +1,7 @@
 using System;
 using System.Collections.Generic;
-using System.Diagnostics;
 using System.IO;
 using System.Linq;
-using System.Net;
-using System.Net.Sockets;
 using System.Runtime.InteropServices;
 using System.Text.RegularExpressions;
 using System.Threading;
@@ -22,7 +19,7 @@ public class EmailTests : IDisposable
 {
     static readonly string Root = StandIns.Root;
     readonly string store = Path.Combine(Path.GetTempPath(), "mails-" + Guid.NewGuid().ToString("N"));
-    readonly List<Process> servers = new List<Process>();
+    readonly StandIns standIns = new StandIns();
     readonly List<EurekaActionType> failures = new List<EurekaActionType>();
     readonly NorteRen host = new NorteRen();
     static NorteRenOptions Options => ExceptionHandler.CurrentNorteRenOptions;
@@ -45,7 +42,7 @@ public class EmailTests : IDisposable
     {
         Options.Assign(new NorteRenOptions(""));
         host.Dispose();
-        foreach (var p in servers) if (!p.HasExited) { p.Kill(); p.WaitForExit(); }
+        standIns.Dispose();
         Directory.Delete(store, true);
     }
 
@@ -74,13 +71,12 @@ public class EmailTests : IDisposable
     [Fact]
     public void DirectDeliveryAsksTheMxOfTheDomainAndDeliversOnPort25()
     {
-        // dnsmasq on 127.0.0.1:53 knows MX pridadex.test -> mx.pridadex.test -> 127.0.0.1; it
-        // daemonizes once its socket is bound and leaves its pid in a file.
-        string pidFile = store + "/dnsmasq.pid", resolv = store + "/resolv.conf";
+        // dnsmasq on 127.0.0.1:53 (UDP, and TCP, which tells that it is up) knows MX pridadex.test ->
+        // mx.pridadex.test -> 127.0.0.1.
+        string resolv = store + "/resolv.conf";
         File.WriteAllText(resolv, "nameserver 127.0.0.1\n");
-        Start("/usr/sbin/dnsmasq", $"-C /dev/null --no-resolv --no-hosts -u root --bind-interfaces --listen-address=127.0.0.1 --pid-file={pidFile} " +
-            "--mx-host=pridadex.test,mx.pridadex.test,10 --host-record=mx.pridadex.test,127.0.0.1").WaitForExit();
-        servers.Add(Process.GetProcessById(int.Parse(File.ReadAllText(pidFile).Trim())));
+        standIns.Start("/usr/sbin/dnsmasq", "-k -C /dev/null --no-resolv --no-hosts -u root --bind-interfaces --listen-address=127.0.0.1 " +
+            "--mx-host=pridadex.test,mx.pridadex.test,10 --host-record=mx.pridadex.test,127.0.0.1", 53);
         StartSmtp("", 25);
         Use(EmailSendMode.esmSMTPServer);
         List<string> boxes = null;
@@ -194,21 +190,8 @@ public class EmailTests : IDisposable
 
     // ---- helpers ----
 
-    Process Start(string file, string args)
-    {
-        var p = Process.Start(new ProcessStartInfo(file, args) { UseShellExecute = false });
-        servers.Add(p);
-        return p;
-    }
-
-    int StartSmtp(string args, int port = 0)
-    {
-        if (port == 0) port = StandIns.FreePort();
-        var p = Start("/usr/bin/python3", $"\"{Root}/stubs/smtp/server.py\" --port {port} --store \"{store}\" {args}");
-        for (var sw = Stopwatch.StartNew(); sw.Elapsed.TotalSeconds < 10 && !p.HasExited; Thread.Sleep(100))
-            try { new TcpClient("127.0.0.1", port).Close(); return port; } catch (SocketException) { }
-        throw new InvalidOperationException("the SMTP stand-in did not start on port " + port);
-    }
+    int StartSmtp(string args, int port = 0) =>
+        standIns.Start("/usr/bin/python3", $"\"{Root}/stubs/smtp/server.py\" --port {{0}} --store \"{store}\" {args}", port);
 
     static void Use(EmailSendMode mode, string host = "", int port = 25, string user = "", string password = "")
     {

@@ -155,10 +155,10 @@ sealed class StandIns : IDisposable
         return port;
     }
 
-    /// <summary>Starts the program with its arguments ({0}: a free port) and waits until the port accepts.</summary>
-    public int Start(string file, string args)
+    /// <summary>Starts the program with its arguments ({0}: the port, a free one when none is given) and waits until the port accepts.</summary>
+    public int Start(string file, string args, int port = 0)
     {
-        int port = FreePort();
+        if (port == 0) port = FreePort();
         var start = new ProcessStartInfo(file, string.Format(args, port)) { UseShellExecute = false };
         // A report puts the whole log into _BugReport, often past Linux's 128 KB for one variable.
         start.EnvironmentVariables.Remove("_BugReport");

@@ -276,7 +276,8 @@ namespace PridaDex.Dialogs.Main.NorteRen
 			if ((int)LogOptions.loProcessesInfo == ((int)ExceptData.InData.Options.LogOptions & (int)LogOptions.loProcessesInfo))
 			{
 				//Processes Info
-				Process[] processes = Process.GetProcesses();
+				// Processes that have ended since the list was taken are already left out.
+				Process[] processes = SystemInfo.GetProcessesInfo();
 				var processesIds = new int[processes.Length];
 				for (int i = 0; i < processes.Length; i++) processesIds[i] = processes[i].Id;
 				// Sorts the processes by ascending Id, using the Id array as keys.
@@ -288,8 +289,7 @@ namespace PridaDex.Dialogs.Main.NorteRen
 					ListViewItem item = new ListViewItem(new string[8]);
 					item.ImageIndex = 0;
 					item.SubItems[0].Text = p.Id.ToString();
-					// A process that has ended since GetProcesses has no name to read and gets no row.
-					try { item.SubItems[1].Text = p.ProcessName; } catch (InvalidOperationException) { continue; }
+					item.SubItems[1].Text = p.ProcessName;
 					// MainModule and its version info throw for processes the caller cannot open,
 					// such as system processes or those of other users. Each column then falls
 					// back to an empty string on its own.
