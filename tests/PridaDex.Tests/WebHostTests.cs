@@ -3,7 +3,6 @@ using System.Collections.Generic;
 using System.Diagnostics;
 using System.IO;
 using System.Net;
-using System.Net.Sockets;
 using System.Reflection;
 using System.Threading;
 using PridaDex;
@@ -13,21 +12,7 @@ namespace PridaDex.Tests
 {
 	public class WebHostTests
 	{
-		private static Process Start(string file, string args, string site, int webPort, int fcgiPort)
-		{
-			var psi = new ProcessStartInfo(file, args) { UseShellExecute = false, RedirectStandardOutput = true, RedirectStandardError = true };
-			// The library's paths must not rely on Mono's backslash mapping.
-			psi.EnvironmentVariables.Remove("MONO_IOMAP");
-			psi.EnvironmentVariables["WEB_PORT"] = webPort.ToString();
-			psi.EnvironmentVariables["FCGI_PORT"] = fcgiPort.ToString();
-			psi.EnvironmentVariables["WEB_ROOT"] = site;
-			var p = Process.Start(psi);
-			p.BeginOutputReadLine();
-			p.BeginErrorReadLine();
-			return p;
-		}
-
-		/// <summary>The page's body, also for an error status; null while nothing answers.</summary>
+		/// <summary>The page's body, also for an error status.</summary>
 		private static string Get(string url)
 		{
 			var request = WebRequest.Create(url);
@@ -40,10 +25,6 @@ namespace PridaDex.Tests
 			catch (WebException e) when (e.Response != null)
 			{
 				return new StreamReader(e.Response.GetResponseStream()).ReadToEnd();
-			}
-			catch (WebException)
-			{
-				return null;
 			}
 		}
 
@@ -70,17 +51,16 @@ namespace PridaDex.Tests
 			options.SaveToFile(Path.Combine(site, "web.eof"));
 
 			// Debian's lighttpd in front of its fastcgi-mono-server4 (xsp4 4.2 does not start under
-			// Mono 6.8). The server keeps the test's X display: the report reads the screen.
-			int webPort = StandIns.FreePort(), fcgiPort = StandIns.FreePort();
-			Process fcgi = Start("fastcgi-mono-server4", "--applications=/:" + site + " --socket=tcp:127.0.0.1:" + fcgiPort, site, webPort, fcgiPort);
-			Process web = Start("/usr/sbin/lighttpd", "-D -f " + Path.Combine(StandIns.Root, "stubs", "aspnet-site", "lighttpd.conf"), site, webPort, fcgiPort);
+			// Mono 6.8). The server keeps the test's X display: the report reads the screen. The
+			// library's paths must not rely on Mono's backslash mapping.
+			var standIns = new StandIns();
 			try
 			{
-				string url = "http://127.0.0.1:" + webPort + "/Throw.aspx?msg=" + Uri.EscapeDataString("Order 42 & \"rush\"");
-				string page = null;
-				// lighttpd answers 503 until fastcgi-mono-server4 listens.
-				for (var clock = Stopwatch.StartNew(); (page == null || page.Contains("<title>503 ")) && clock.ElapsedMilliseconds < 20000; Thread.Sleep(200))
-					page = Get(url);
+				int webPort = StandIns.FreePort(), fcgiPort = StandIns.FreePort();
+				var environment = new Dictionary<string, string> { ["MONO_IOMAP"] = null, ["WEB_PORT"] = webPort.ToString(), ["FCGI_PORT"] = fcgiPort.ToString(), ["WEB_ROOT"] = site };
+				standIns.Start("fastcgi-mono-server4", "--applications=/:" + site + " --socket=tcp:127.0.0.1:{0}", fcgiPort, environment);
+				standIns.Start("/usr/sbin/lighttpd", "-D -f " + Path.Combine(StandIns.Root, "stubs", "aspnet-site", "lighttpd.conf"), webPort, environment);
+				string page = Get("http://127.0.0.1:" + webPort + "/Throw.aspx?msg=" + Uri.EscapeDataString("Order 42 & \"rush\""));
 
 				Assert.Contains("<h1>Site error</h1>", page);
 				Assert.Contains("Order 42 &amp; &quot;rush&quot;", page);
@@ -90,8 +70,7 @@ namespace PridaDex.Tests
 			}
 			finally
 			{
-				web.Kill();
-				fcgi.Kill();
+				standIns.Dispose();
 				Directory.Delete(site, true);
 			}
 		}

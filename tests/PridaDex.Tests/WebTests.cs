@@ -155,13 +155,19 @@ sealed class StandIns : IDisposable
         return port;
     }
 
-    /// <summary>Starts the program with its arguments ({0}: the port, a free one when none is given) and waits until the port accepts.</summary>
-    public int Start(string file, string args, int port = 0)
+    /// <summary>
+    /// Starts the program with its arguments ({0}: the port, a free one when none is given) and
+    /// waits until the port accepts. Each variable given is set, or removed when its value is null.
+    /// </summary>
+    public int Start(string file, string args, int port = 0, IDictionary<string, string> environment = null)
     {
         if (port == 0) port = FreePort();
         var start = new ProcessStartInfo(file, string.Format(args, port)) { UseShellExecute = false };
         // A report puts the whole log into _BugReport, often past Linux's 128 KB for one variable.
         start.EnvironmentVariables.Remove("_BugReport");
+        foreach (var variable in environment ?? new Dictionary<string, string>())
+            if (variable.Value == null) start.EnvironmentVariables.Remove(variable.Key);
+            else start.EnvironmentVariables[variable.Key] = variable.Value;
         processes.Add(Process.Start(start));
         for (var sw = Stopwatch.StartNew(); sw.Elapsed.TotalSeconds < 10; Thread.Sleep(50))
             try { new TcpClient("127.0.0.1", port).Close(); return port; } catch (SocketException) { }
