@@ -178,9 +178,6 @@ namespace PridaDex.Tests
 		[Fact]
 		public void WorkerThreadException_InHostWithEof_IsLoggedAndProfiled()
 		{
-			// A report sent by an earlier test leaves the whole log in _BugReport, which can pass
-			// Linux's 128 KB for one variable and stop the programs started here from running.
-			Environment.SetEnvironmentVariable("_BugReport", null);
 			string dir = Path.Combine(Path.GetTempPath(), "pridadex-host-" + Guid.NewGuid().ToString("N"));
 			Directory.CreateDirectory(dir);
 			var eof = new NorteRenOptions("") { ExceptionDialogType = ExceptionDialogType.edtNone };

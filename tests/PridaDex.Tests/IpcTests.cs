@@ -14,9 +14,6 @@ namespace PridaDex.Tests
 		[Fact]
 		public void DoubleClickOnCallStackRowSendsTheFrameToTheListener()
 		{
-			// A report sent by an earlier test leaves the whole log in _BugReport, which can pass
-			// Linux's 128 KB for one variable and stop the programs started here from running.
-			Environment.SetEnvironmentVariable("_BugReport", null);
 			string dir = Path.Combine(Path.GetTempPath(), "pridadex-ipc");
 			Directory.CreateDirectory(dir);
 			string exe = Path.Combine(dir, "Listener.exe");

@@ -163,8 +163,6 @@ sealed class StandIns : IDisposable
     {
         if (port == 0) port = FreePort();
         var start = new ProcessStartInfo(file, string.Format(args, port)) { UseShellExecute = false };
-        // A report puts the whole log into _BugReport, often past Linux's 128 KB for one variable.
-        start.EnvironmentVariables.Remove("_BugReport");
         foreach (var variable in environment ?? new Dictionary<string, string>())
             if (variable.Value == null) start.EnvironmentVariables.Remove(variable.Key);
             else start.EnvironmentVariables[variable.Key] = variable.Value;
