@@ -161,6 +161,27 @@ namespace PridaDex.Tests
 		}
 
 		[Fact]
+		public void NorteRenDialog_ListsTheCallStack_OfAFailedDownloadOnAThreadStartedWithAParameter()
+		{
+			// As the program's update check makes it: under Mono one of its frames has no method.
+			Exception error = null;
+			var thread = new Thread(state =>
+			{
+				try { using (var client = new System.Net.WebClient()) client.DownloadString("http://localhost:" + StandIns.FreePort() + "/updatecheck.txt"); }
+				catch (Exception e) { error = e; }
+			});
+			thread.Start(null);
+			thread.Join();
+			opt.ExceptionDialogType = ExceptionDialogType.edtNorteRen;
+			opt.ExceptionDialogOptions |= ExceptionDialogOptions.edoShowInDetailedMode;
+			int rows = 0;
+			Ui.Play(Ui.On<NorteRenDialog>(d => { rows = ((ListView)Ui.Find(d, "CallStackInfoList")).Items.Count; Ui.Click(d, "OK"); }));
+			ExceptionHandler.HandleException(error);
+
+			Assert.True(rows > 0);
+		}
+
+		[Fact]
 		public void MessageBoxDialog_IsTheNorteRenDialogsFirstView_AndItsOkEndsTheDialog()
 		{
 			opt.ExceptionDialogType = ExceptionDialogType.edtNorteRen;

@@ -395,6 +395,8 @@ namespace PridaDex.Dialogs.Main.NorteRen
 				foreach (StackFrame stackFrame in stackTrace.GetFrames())
 				{
 					MethodBase methodBase = stackFrame.GetMethod();
+					// A frame whose method the runtime cannot resolve (Mono) has no row.
+					if (methodBase == null) continue;
 					string methodName = methodBase.Name;
 					string methodClassName;
 					// Methods with no declaring type, such as module-level or dynamic methods, are
