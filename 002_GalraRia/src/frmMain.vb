@@ -4,14 +4,16 @@ Public Class frmMain
     ' Running and finished uploads by list index; the item's Tag holds its state.
     Private mUploads As New Dictionary(Of Integer, iUpload)
     Private mHeader As ListViewHeader
+    Private Const LVM_GETHEADER As Integer = &H101F
+    Private Declare Auto Function SendMessage Lib "user32" (ByVal hWnd As IntPtr, ByVal msg As Integer, ByVal wParam As IntPtr, ByVal lParam As IntPtr) As IntPtr
 
     Private Sub frmMain_Load(sender As Object, e As EventArgs) Handles MyBase.Load
         Me.Text = APP_NAME
         Me.Icon = Icon.FromHandle(My.Resources.MAIN_ICON.GetHicon())
         ' The column header is a child window of the list: on Windows LVM_GETHEADER gives its
         ' handle, on Mono the list keeps it as its header_control.
-        Dim hdr As Control = GetType(ListView).GetField("header_control", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(lvUpload)
-        mHeader = New ListViewHeader(hdr.Handle)
+        Dim hdr As FieldInfo = GetType(ListView).GetField("header_control", BindingFlags.NonPublic Or BindingFlags.Instance)
+        mHeader = New ListViewHeader(If(hdr Is Nothing, SendMessage(lvUpload.Handle, LVM_GETHEADER, IntPtr.Zero, IntPtr.Zero), CType(hdr.GetValue(lvUpload), Control).Handle))
     End Sub
 
     Friend Sub AddItems(ByVal Items As IEnumerable(Of String))
