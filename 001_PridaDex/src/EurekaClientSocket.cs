@@ -87,12 +87,12 @@ namespace PridaDex
                 }
 
                 /// <summary>
-    /// Closes the connection if it is open.
+    /// Closes the socket if it was not closed yet, also after a failed Open.
     /// </summary>
     /// <filterpriority>2</filterpriority>
     public void Dispose()
     {
-      if (connected) Close();
+      if (socket != null) Close();
     }
 
     /// <summary>
@@ -111,13 +111,15 @@ namespace PridaDex
       }
       catch (SocketException ex)
       {
-        // ProcessError throws EurekaSocketException unless QuietErrors is set. Only in quiet mode
-        // does execution go on to the lines below.
+        // ProcessError throws EurekaSocketException unless QuietErrors is set. In quiet mode the
+        // instance stays unconnected.
         ProcessError("Connection error: \"{0}\"", ex.Message);
+        return;
       }
       catch (ProxyException ex)
       {
         ProcessError("{0}", ex.Message);
+        return;
       }
 
       connected = true;
@@ -144,7 +146,6 @@ namespace PridaDex
       socket = null;
 
       connected = false;
-                    log = "";
     }
     
     #region Sending of socket commands
@@ -178,6 +179,8 @@ namespace PridaDex
           // out on the next pass.
           offset += sent;
           RaiseDataSentEvent(countSent, text.Length);
+          // Nothing sent (not connected, or a quiet send error): the rest cannot go out.
+          if (sent == 0) break;
         }
       }
       while (k > 0);

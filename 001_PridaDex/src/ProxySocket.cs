@@ -194,7 +194,15 @@ namespace PridaDex
 		{
 			Socket socket = new Socket(AddressFamily.InterNetwork, SocketType.Stream, ProtocolType.Tcp);
 
-			socket.Connect(new IPEndPoint(address, port));
+			try
+			{
+				socket.Connect(new IPEndPoint(address, port));
+			}
+			catch
+			{
+				socket.Close();
+				throw;
+			}
 
 			if (!socket.Connected)
 				throw new ProxyException(String.Format("Can not connect to remote host {0}:{1}", address, port));
@@ -234,29 +242,15 @@ namespace PridaDex
 		#endregion
 
 		/// <summary>
-		/// With no handler, the certificate passes if there are no policy errors, or if the chain
-		/// lists no status or only NoError entries. With handlers, the first one leaving IsValid
-		/// false rejects it.
+		/// With no handler, the certificate passes only if there are no policy errors. With handlers,
+		/// the first one leaving IsValid false rejects it.
 		/// </summary>
 		private Boolean ValidateCertificate(object sender, X509Certificate certificate, X509Chain chain,
 		                                    SslPolicyErrors sslPolicyErrors)
 		{
 			if (ServerCertificateValidate == null)
 			{
-				if (sslPolicyErrors == SslPolicyErrors.None)
-					return true;
-
-				if (chain.ChainStatus == null)
-					return true;
-
-				if (chain.ChainStatus.Length == 0)
-					return true;
-
-				foreach (X509ChainStatus status in chain.ChainStatus)
-				{
-					if (status.Status != X509ChainStatusFlags.NoError)
-						return false;
-				}
+				return sslPolicyErrors == SslPolicyErrors.None;
 			}
 			else
 			{

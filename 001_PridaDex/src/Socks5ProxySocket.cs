@@ -18,8 +18,8 @@ namespace PridaDex {
         public Socks5ProxySocket(IPAddress proxyHost, int proxyPort, string userName, string password) {
             this.proxyHost = proxyHost;
             this.proxyPort = proxyPort;
-            this.userName  = userName;
-            this.password  = password;
+            this.userName  = userName ?? "";
+            this.password  = password ?? "";
         }
 
         protected override void Connect(IPAddress remoteHost, int remotePort) {
@@ -63,6 +63,7 @@ namespace PridaDex {
                     break;
                 }
                 case 0x00: {
+                    proxy.Close();
                     throw new ProxyException("SOCKS5 is not supported");
                 }
                 default  : {
