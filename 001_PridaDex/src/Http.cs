@@ -150,7 +150,8 @@ namespace PridaDex
 			if (fieldValue == null) 
 				throw new ArgumentNullException("fieldValue");
 
-			Fields.Add(fieldName, fieldValue);
+			// A field that an edit page holds twice, or that is added again, keeps the last value.
+			Fields[fieldName] = fieldValue;
 		}
 
 		public void AddFieldValue(string fieldName)
@@ -345,13 +346,11 @@ namespace PridaDex
 					{
 						if (RequestMethod == RequestMethod.BinaryPost)
 						{
-						    Stream reqStream = webReq.GetRequestStream();
+						    using (Stream reqStream = webReq.GetRequestStream())
 							foreach (byte[] item in bytes)
 							{
 								reqStream.Write(item, 0, item.Length);
 							}
-
-							reqStream.Close();
 						}
 						else
 						{
@@ -462,6 +461,7 @@ namespace PridaDex
 					requestResponse.Header = Encoding.UTF8.GetString(httpWebResponse.Headers.ToByteArray());
 					requestResponse.ErrorCode = (int) httpWebResponse.StatusCode;
 					requestResponse.ErrorMessage = httpWebResponse.StatusDescription;
+					httpWebResponse.Close();
 				}
 				else
 				{
@@ -510,7 +510,7 @@ namespace PridaDex
 			int start = startGrp.Length;
 			int end = fieldValue.IndexOf(']', ini);
 			if (end == -1)
-				end = fieldValue.Length + 1;
+				end = fieldValue.Length;
 
 			try
 			{
@@ -601,7 +601,6 @@ namespace PridaDex
 		{
 			var food = new ASCIIEncoding();
 			var utfd = new UTF8Encoding();
-			int num;
 
 			Bytes = new Queue();
 
@@ -626,23 +625,20 @@ namespace PridaDex
 				{
 					string k = ffield;
 					
-					for (num = 0; num < files.Count; num++)
-					{
-						Bytes.Enqueue(food.GetBytes(string.Format("--{0}\r\nContent-Disposition: form-data; name=\"", boundary)));
+					Bytes.Enqueue(food.GetBytes(string.Format("--{0}\r\nContent-Disposition: form-data; name=\"", boundary)));
 
-						Bytes.Enqueue(utfd.GetBytes(k));
+					Bytes.Enqueue(utfd.GetBytes(k));
 
-						Bytes.Enqueue(food.GetBytes("\"; filename=\""));
+					Bytes.Enqueue(food.GetBytes("\"; filename=\""));
 
-						Bytes.Enqueue(utfd.GetBytes(System.IO.Path.GetFileName(files[k])));
-					
-						Bytes.Enqueue(food.GetBytes("\";\r\nContent-Type: application/octet-stream\r\n\r\n"));
+					Bytes.Enqueue(utfd.GetBytes(System.IO.Path.GetFileName(files[k])));
+				
+					Bytes.Enqueue(food.GetBytes("\";\r\nContent-Type: application/octet-stream\r\n\r\n"));
 
-						if (files[k] != "" && File.Exists(files[k]))
-							Bytes.Enqueue(File.ReadAllBytes(files[k]));
+					if (files[k] != "" && File.Exists(files[k]))
+						Bytes.Enqueue(File.ReadAllBytes(files[k]));
 
-						Bytes.Enqueue(food.GetBytes("\r\n"));
-					}
+					Bytes.Enqueue(food.GetBytes("\r\n"));
 				}
 			}
 

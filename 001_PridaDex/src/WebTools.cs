@@ -116,9 +116,9 @@ public class WebTools
         }
 
         string accesSection = null;
-        // User data is the text before "@", split on ":" into user and password; with no ":" the
-        // whole part is the user.
-        SearchWord("@", ref url, ref accesSection);
+        // User data is the text before an "@" that comes before the first "/", split on ":" into
+        // user and password; with no ":" the whole part is the user.
+        if (url.IndexOf('@') < url.IndexOf('/')) SearchWord("@", ref url, ref accesSection);
         if (accesSection != null)
         {
             SearchWord(":", ref accesSection, ref userID);
@@ -274,14 +274,13 @@ public class WebTools
             // Write the stream
             if (length > 0)
             {
-                Stream requestStream = request.GetRequestStream();
+                using (Stream requestStream = request.GetRequestStream())
                 //Write the body of the request
                 foreach (Object o in streamToSend)
                 {
                     byte[] buffer = (byte[])o;
                     requestStream.Write(buffer, 0, buffer.Length);
                 }
-                requestStream.Close();
             }
 
             // Process the reply
@@ -758,10 +757,9 @@ public class WebTools
     /// <returns>string without apice</returns>
     internal static string PurgeQuotes(string s)
     {
-        // At most one quote is removed from each end; a lone quote string gives "" because both
-        // tests are true.
+        // At most one quote is removed from each end; a lone quote is removed once and gives "".
         int pstart = s.StartsWith("'") || s.StartsWith("\"") ? 1 : 0;
-        int pend = s.EndsWith("'") || s.EndsWith("\"") ? 1 : 0;
+        int pend = s.Length > pstart && (s.EndsWith("'") || s.EndsWith("\"")) ? 1 : 0;
         return s.Substring(pstart, s.Length - pstart - pend);
     }
 
@@ -786,6 +784,7 @@ public class WebTools
             {
                 int valueIndex = 0;
                 string name = PurgeQuotes(GetTagValue(tag, "name=", htmlDelimiters, ref valueIndex));
+                valueIndex = 0;
                 string defVal = PurgeQuotes(GetTagValue(tag, "value=", htmlDelimiters, ref valueIndex));
 
                 // A field whose value is empty counts as not found, and the search goes on to the

@@ -69,10 +69,11 @@ class FogBugz(common.Handler):
         notes = '' if c['status'] == 'Active' else \
             '<p><a href="default.asp?pg=pgEditReleaseNotes&amp;ixBug=%d">Release notes</a></p>' % c['id']
         self.html('<h1>%s case</h1>\n<form method="post" enctype="multipart/form-data" '
-                  'action="default.asp?pre=preSubmitBug&amp;sActionToken=%s">\n%s\n%s\n'
+                  'action="default.asp?pre=preSubmitBug&amp;sActionToken=%s">\n%s\n%s\n%s\n'
                   'Title: <input type="text" name="sTitle" value="%s">\nProject: %s\nArea: %s\nAssigned to: %s\n'
                   'Category: %s\n<textarea name="sEvent"></textarea>\n%s<input type="submit" name="OK" value="OK">\n</form>\n%s' % (
                       command.title(), self.session['token'], hidden('command', command), hidden('ixBug', case['id'] if case else 0),
+                      hidden('sOriginalTitle', c['summary']) + hidden('ixDiscussTopic', 0),
                       escape(c['summary']), select('ixProject', [(i + 1, p) for i, (p, _) in enumerate(self.projects)],
                                                    [p for p, _ in self.projects].index(c['project']) + 1),
                       select('ixArea', self.areas(), dict((t, v) for v, t in self.areas())[c['area']]),

@@ -26,19 +26,19 @@ public class WebTests : IDisposable
     }
 
     [Fact]
-    public void HttpUploadPostsTheZipAndTheHostsFields() => Upload("http://127.0.0.1", "");
+    public void HttpUploadPostsTheZipAndTheHostsFields() => Upload("http://127.0.0.1", "", "/reports/v2@team"); // "@" in the path is no user
 
     [Fact]
     public void HttpsUploadPostsTheZipOverTls() =>
         Upload("https://localhost", $"--cert {StandIns.Root}/stubs/upload-site/cert/cert.pem --key {StandIns.Root}/stubs/upload-site/cert/key.pem");
 
-    void Upload(string site, string args)
+    void Upload(string site, string args, string path = "/reports/new")
     {
         int port = standIns.Python("upload.py", $"--store {store} {args}");
-        WebReports.Use(site.StartsWith("https") ? WebSendMode.wsmHTTPS : WebSendMode.wsmHTTP, site + "/reports/new", port);
+        WebReports.Use(site.StartsWith("https") ? WebSendMode.wsmHTTPS : WebSendMode.wsmHTTP, site + path, port);
         var steps = WebReports.Report("disk on fire");
         var upload = StandIns.State($"{site}:{port}/").Element("upload");
-        Assert.Equal("/reports/new", upload.Attribute("path").Value);
+        Assert.Equal(path, upload.Attribute("path").Value);
         Assert.Equal("ACME", upload.Elements("field").Single(f => f.Attribute("name").Value == "Customer").Value);
         WebReports.CheckZip(File.ReadAllBytes(Path.Combine(store, "1", "BugReport.zip")), "disk on fire");
         Assert.Equal(new[] { WebReports.Text(MessageType.mtSendDialog_Connecting) }, steps);
@@ -61,7 +61,7 @@ public class WebTests : IDisposable
         const string html = "<input type=\"hidden\" name=\"id\" value=\"\"><input name=\"id\" value=\"7\" />" +
             "<select name=\"st\"><option value=\"a\" title=\"selected\">A</option><option value=\"b\" selected>B</option></select>" +
             "<select name=\"who\"><option value=\"0\"></option><option value=\"3\">&nbsp;dev</option></select>" +
-            "<textarea name=\"t\"> x &amp; y </textarea>";
+            "<textarea name=\"t\"> x &amp; y </textarea><input value=\"9\" name=\"v\">";
         Assert.True(WebTools.GetFieldValue(html, "id", out var id));
         Assert.Equal("7", id); // an input with an empty value counts as missing
         Assert.True(WebTools.GetListDefault(html, "st", out var st));
@@ -70,6 +70,8 @@ public class WebTests : IDisposable
         Assert.Equal("3", who); // entities are dropped from option titles
         Assert.True(WebTools.GetTextAreaValue(html, "t", out var t));
         Assert.Equal("x & y", t);
+        Assert.True(WebTools.GetFieldValue(html, "v", out var v));
+        Assert.Equal("9", v); // the value may come before the name
     }
 }
 
