@@ -51,11 +51,12 @@ namespace PridaDex
             sock.SetSocketOption(SocketOptionLevel.Socket, SocketOptionName.ReceiveTimeout, timeout + i * 100);
             IPEndPoint dns = new IPEndPoint(dnss[j], 53);
             byte[] query = CreateMXQuery(domain);
-            sock.SendTo(query, query.Length, SocketFlags.None, dns);
             // Replies longer than 512 bytes are cut off at 512.
             byte[] response = new byte[512];
             try
             {
+              // A server this socket cannot reach (an IPv6 address) fails this try only.
+              sock.SendTo(query, query.Length, SocketFlags.None, dns);
               sock.Receive(response);
               // A reply is accepted only when its two ID bytes match the random ID of the query.
               if (response[0] == query[0] && response[1] == query[1])

@@ -214,7 +214,13 @@ internal class Mapi {
 					// Win32Exception takes its text from the last Win32 error, not from the MAPI
 					// result, which appears only in the log.
 					if (!success)
-						throw new Win32Exception();
+					{
+						// The buffers and the session are released before the failure is reported.
+						Win32Exception error = new Win32Exception();
+						Cleanup(ref message);
+						Logoff(session, IntPtr.Zero, 0, 0);
+						throw error;
+					}
 
 					// Buffers are freed only after SendMail returns, because MAPI reads them
 					// during the call.
@@ -265,7 +271,7 @@ internal class Mapi {
 			Int32 size = Marshal.SizeOf(typeof(T));
 			IntPtr ptr = Marshal.AllocHGlobal(data.Length * size);
 
-			Int32 ptrIterator = (Int32)ptr;
+			Int64 ptrIterator = (Int64)ptr;
 			foreach (T t in data)
 			{
 				// fDeleteOld is false because freshly allocated memory holds no earlier structures
@@ -289,11 +295,11 @@ internal class Mapi {
 			// before the block itself is freed. The counts must match what Allocate wrote.
 			log += "Memory disposing ...\r\n";
 
-			Int32 ptr;
+			Int64 ptr;
 			if (msg.lpRecips != IntPtr.Zero)
 			{
 				Int32 size = Marshal.SizeOf(typeof (MapiRecipDesc));
-				ptr = (Int32)msg.lpRecips;
+				ptr = (Int64)msg.lpRecips;
 				for (Int32 i = 0; i < msg.nRecipCount; i++)
 				{
 					Marshal.DestroyStructure((IntPtr)ptr, typeof (MapiRecipDesc));
@@ -306,7 +312,7 @@ internal class Mapi {
 			{
 				Int32 size = Marshal.SizeOf(typeof (MapiFileDesc));
 
-				ptr = (Int32)msg.lpFiles;
+				ptr = (Int64)msg.lpFiles;
 				for (Int32 i = 0; i < msg.nFileCount; i++)
 				{
 					Marshal.DestroyStructure((IntPtr)ptr, typeof (MapiFileDesc));
@@ -349,7 +355,7 @@ internal class Mapi {
 		public String lpszSubject;
 		public String lpszNoteText;
 		public String lpszMessageType;
-		public String lpszDateReceived = DateTime.Now.ToString("yyyy/MM/dd hh:mm");
+		public String lpszDateReceived = DateTime.Now.ToString("yyyy/MM/dd HH:mm");
 		public String lpszConversationID;
 		public UInt32 flFlags;
 		public IntPtr lpOriginator = IntPtr.Zero;

@@ -156,7 +156,7 @@ namespace PridaDex
 					ChangeStatus(SmtpStatus.Connecting, host, mailTo);
 
 					MailAddress mfrom = new MailAddress(from);
-					if (mfrom.DisplayName == null)
+					if (string.IsNullOrEmpty(mfrom.DisplayName))
 						mfrom = new MailAddress(from, loggedUser);
 
 					from = mfrom.ToString();
@@ -230,7 +230,8 @@ namespace PridaDex
 						return false;
 
 					// gavus patvirtinimƒÖ tikrinama ar nenurodytas, nenulinis siuntejo paðtas
-					if (!client.SendCommand("MAIL FROM:<" + from + ">", 250))
+					// The envelope takes the bare address; the display name goes in the From header.
+					if (!client.SendCommand("MAIL FROM:<" + mfrom.Address + ">", 250))
 						return false;
 
 					// The body ends with the closing boundary and CRLF, followed by ".", the SMTP
@@ -251,7 +252,8 @@ namespace PridaDex
 							 Utility.OneString(mailTo),
 							 contentType,
 							 Environment.TickCount,
-							 message
+							 // A line starting with "." gets a second one, which the server removes.
+							 message.Replace("\r\n.", "\r\n..")
 								);
 
 					// 251 means the server accepts the recipient and will forward it, so it also

@@ -73,8 +73,9 @@ public class EmailTests : IDisposable
     {
         // dnsmasq on 127.0.0.1:53 (UDP, and TCP, which tells that it is up) knows MX pridadex.test ->
         // mx.pridadex.test -> 127.0.0.1.
+        // An IPv6 server listed first cannot be asked from the IPv4 socket; the next one is.
         string resolv = store + "/resolv.conf";
-        File.WriteAllText(resolv, "nameserver 127.0.0.1\n");
+        File.WriteAllText(resolv, "nameserver ::1\nnameserver 127.0.0.1\n");
         standIns.Start("/usr/sbin/dnsmasq", "-k -C /dev/null --no-resolv --no-hosts -u root --bind-interfaces --listen-address=127.0.0.1 " +
             "--mx-host=pridadex.test,mx.pridadex.test,10 --host-record=mx.pridadex.test,127.0.0.1", 53);
         StartSmtp("", 25);
@@ -90,7 +91,7 @@ public class EmailTests : IDisposable
                 if (unshare(0x20000) != 0 || mount("none", "/", null, (IntPtr)0x44000, IntPtr.Zero) != 0 || // CLONE_NEWNS; MS_REC|MS_PRIVATE
                     mount(resolv, "/etc/resolv.conf", null, (IntPtr)0x1000, IntPtr.Zero) != 0)            // MS_BIND
                     throw new InvalidOperationException("mount namespace: errno " + Marshal.GetLastWin32Error());
-                Assert.Equal("nameserver 127.0.0.1\n", File.ReadAllText("/etc/resolv.conf"));
+                Assert.Equal("nameserver ::1\nnameserver 127.0.0.1\n", File.ReadAllText("/etc/resolv.conf"));
                 boxes = Report("mx on fire");
             }
             catch (Exception e) { error = e; }
@@ -164,6 +165,14 @@ public class EmailTests : IDisposable
             Assert.False(client.SendCommand("DATA", 354));
             Assert.False(client.SendCommand("", 250));
         }
+        // Quiet, with nothing listening: the client stays unconnected and a command fails at once.
+        using (var client = new EurekaSmtpClient("127.0.0.1", StandIns.FreePort(), 5000, new NoProxySocket()) { QuietErrors = true })
+        {
+            client.Open();
+            var send = System.Threading.Tasks.Task.Run(() => client.SendCommand("NOOP", 250));
+            Assert.True(send.Wait(5000), "the send ends");
+            Assert.False(send.Result);
+        }
     }
 
     [Fact]
@@ -236,6 +245,7 @@ public class EmailTests : IDisposable
         string mail = File.ReadAllText(files[0]);
         Assert.Matches("(?m)^Subject: Crash: " + error + "\r$", mail);
         Assert.Matches("(?m)^To: <dev@pridadex.test>\r$", mail);
+        Assert.Contains($"\r\nFrom: \"{Environment.UserName}\" <app@pridadex.test>\r\n", mail); // the user's name is shown
         string body = Regex.Match(mail, "7bit\r\n\r\n(.*?)\r\n--=_", RegexOptions.Singleline).Groups[1].Value;
         Assert.StartsWith("Module PridaDex.Tests.dll\r\nSteps: none\r\n\r\n", body);
         Assert.Contains(error, body);
