@@ -306,11 +306,15 @@ namespace PridaDex.Log
 						cols[i][3] = Regex.Match(cols[i][3], @"(.+) \(").Groups[1].Value;
 
 					cols[i][4] = p.WorkingSet64.ToString();
-					// Only base priorities 8, 13 and 24 get their own names. Every other value,
-					// including 4 and 6, is shown as "Idle".
+					// Base priorities 6, 8, 10, 13 and 24 get their own names. Every other value,
+					// including 4, is shown as "Idle".
 					switch (p.BasePriority)
 					{
+					case 6: cols[i][5] = "Below Normal";
+						break;
 					case 8: cols[i][5] = "Normal";
+						break;
+					case 10: cols[i][5] = "Above Normal";
 						break;
 					case 13: cols[i][5] = "High";
 						break;

@@ -132,8 +132,7 @@ namespace PridaDex.Log
 
 		public void SetSingleLineItemValue(string id, string value, int itemNumber)
 		{
-			// The upper check allows itemNumber == Count, which the indexer below rejects.
-			if (itemNumber < 0 || itemNumber > this._items.Count)
+			if (itemNumber < 0 || itemNumber >= this._items.Count)
 				return;
 
 			if (id == null || id.Length == 0)
@@ -166,7 +165,7 @@ namespace PridaDex.Log
 
 		public string GetItemValue(string id, int itemNumber)
 		{
-			if (itemNumber < 0 || itemNumber > this._items.Count)
+			if (itemNumber < 0 || itemNumber >= this._items.Count)
 				return null;
 
 			if (id.Length == 0)

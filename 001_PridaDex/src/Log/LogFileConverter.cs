@@ -172,7 +172,7 @@ namespace PridaDex.Log
 			string threadClass = infos[2].Substring(infos[2].IndexOf('=') + 1).Trim();
 			string isMainThread = infos[3].Trim().StartsWith("[Main]") ? "True" : "False";
 
-			return string.Format("\t\t<ExceptionThread ID=\"{0}\" Priority=\"{1}\" Class=\"{2}\" MainThread=\"{3}\">",
+			return string.Format("\t\t<ExceptionThread ID=\"{0}\" Priority=\"{1}\" Class=\"{2}\" MainThread=\"{3}\"/>",
 				id, priority, threadClass, isMainThread);
 		}
 

@@ -109,13 +109,14 @@ namespace PridaDex.Log
 			normalizeSpaces(stringList);
 			normalizeLines(stringList);
 
-			_string = new StringBuilder("");
+			// The result is built apart, so the items stay as added and each call gives the same text.
+			StringBuilder result = new StringBuilder("");
 			for (int i = 0; i < stringList.Count; i++)
 			{
-				_string.Append(stringList[i] + _new_line);
+				result.Append(stringList[i] + _new_line);
 			}
 
-			return withHeader ? string.Concat("NorteRen 6.5.9", _new_line, _new_line, _string) : _string.ToString();
+			return withHeader ? string.Concat("NorteRen 6.5.9", _new_line, _new_line, result) : result.ToString();
 		}
 
 		private static void removeEmptySections(List<string> stringList)
