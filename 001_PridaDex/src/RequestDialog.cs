@@ -43,10 +43,10 @@ namespace PridaDex {
     }   
 
     /// <summary>
-    /// OK only closes the form and leaves DialogResult as it is. Escape sets Cancel explicitly, so
-    /// callers can tell the two apart.
+    /// OK sets OK and Escape sets Cancel, so callers can tell the two apart.
     /// </summary>
     private void btnOK_Click(object sender, EventArgs e) {
+      DialogResult = DialogResult.OK;
       Close();
     }
 		/// <summary>

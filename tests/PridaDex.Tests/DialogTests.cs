@@ -139,6 +139,7 @@ namespace PridaDex.Tests
 			int[] rows = null;
 			string[] modules = null;
 			bool switched = false, back = false;
+			RequestDialog request = null;
 			Ui.Play(Ui.On<NorteRenDialog>(d =>
 				{
 					tabs = ((TabControl)Ui.Find(d, "ExceptionTab")).TabPages.Cast<TabPage>().Select(p => p.Text).ToArray();
@@ -148,8 +149,9 @@ namespace PridaDex.Tests
 				}),
 				Ui.On<MessageBoxDialog>(m => { switched = !DialogLauncher._advanced.Visible; Ui.Click(m, "Details"); }),
 				Ui.On<NorteRenDialog>(d => { back = true; ((CheckBox)Ui.Find(d, "CopyToClipboard")).Checked = true; Ui.Click(d, "OK"); }),
-				Ui.On<RequestDialog>(r => { r.txtReproduce.Text = "opened the file"; Ui.Click(r, "OK"); }));
+				Ui.On<RequestDialog>(r => { request = r; r.txtReproduce.Text = "opened the file"; Ui.Click(r, "OK"); }));
 			ExceptionHandler.HandleException(Thrown("advanced"));
+			Assert.Equal(DialogResult.OK, request.DialogResult);
 
 			Assert.Equal(new[] { "General", "Call Stack", "Modules", "Processes" }, tabs);
 			Assert.All(rows, n => Assert.True(n > 0));

@@ -91,8 +91,10 @@ namespace PridaDex.Tests
 			File.WriteAllText(fromOptions, "a=1");
 			File.WriteAllText(fromEvent, "data");
 			opt.AttachedFiles = fromOptions;
+			opt.ZipPassword = "zip-secret";
 			var actions = new List<EurekaActionType>();
 			string[] entries = null;
+			bool encrypted = false;
 			using (var comp = new NorteRen())
 			{
 				comp.AttachedFilesRequest += (e, o, files) => files.Add(fromEvent);
@@ -102,13 +104,17 @@ namespace PridaDex.Tests
 					// Showing the dialog and sending the mail are vetoed; the zip exists while sending.
 					if (a == EurekaActionType.atSendingEmail)
 						using (var zip = new ICSharpCode.SharpZipLib.Zip.ZipFile(Path.Combine(Path.GetTempPath(), "BugReport.zip")))
+						{
 							entries = zip.Cast<ICSharpCode.SharpZipLib.Zip.ZipEntry>().Select(z => z.Name).ToArray();
+							encrypted = zip.Cast<ICSharpCode.SharpZipLib.Zip.ZipEntry>().All(z => z.IsCrypted);
+						}
 					run = a != EurekaActionType.atShowingExceptionInfo && a != EurekaActionType.atSendingEmail;
 				};
 				ExceptionHandler.HandleException(Report.Thrown("zipped"));
 			}
 			string name = Path.GetFileNameWithoutExtension(opt.LogFileName());
 			Assert.Equal(new[] { "data.txt", name + ".el", "Screenshot.png", name + ".xml", "settings.ini" }.OrderBy(n => n), entries.OrderBy(n => n));
+			Assert.True(encrypted, "the zip password of the options encrypts every entry");
 			Assert.DoesNotContain(EurekaActionType.atShowedExceptionInfo, actions);
 			Assert.DoesNotContain(EurekaActionType.atSentEmail, actions);
 		}

@@ -12,7 +12,7 @@ namespace PridaDex.Dialogs.Main
     public static class DialogLauncher
     {
         /// <summary>
-        /// Each holds the last dialog created. A new one replaces it on every showing.
+        /// Each holds the last dialog created. A new one replaces and disposes it on every showing.
         /// </summary>
         public static NorteRenDialog _advanced;
         public static MSDialog _simple;
@@ -42,19 +42,19 @@ namespace PridaDex.Dialogs.Main
             bool runOnSeparateThread = RunOnSeparatedThread();
             if (runOnSeparateThread)
             {
-                // EntireSends reads threadExceptData when it runs, not when the thread is created.
+                // The thread gets its own report, so a later RunSend cannot swap it.
                 sendThread = new Thread(EntireSends);
-                sendThread.Start();
+                sendThread.Start(exceptData);
             }
             else
             {
-                EntireSends();
+                EntireSends(exceptData);
             }
         }
 
-        private static void EntireSends()
+        private static void EntireSends(object exceptData)
         {
-            SendHandler handler = new SendHandler(threadExceptData);
+            SendHandler handler = new SendHandler((ExceptionData)exceptData);
             handler.SendMessage();
         }
 
@@ -257,7 +257,7 @@ namespace PridaDex.Dialogs.Main
         private static void createAdvancedDialog(ExceptionData exceptData)
         {
             if (_advanced != null)
-                _advanced = null;
+                _advanced.Dispose();
             // A fresh dialog is built for every exception.
             _advanced = new NorteRenDialog(exceptData);
         }
@@ -265,7 +265,7 @@ namespace PridaDex.Dialogs.Main
         private static void createSimpleDialog(ExceptionData exceptData)
         {
             if (_simple != null)
-                _simple = null;
+                _simple.Dispose();
             _simple = new MSDialog(exceptData);
         }
     }

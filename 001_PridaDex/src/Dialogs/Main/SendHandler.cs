@@ -414,7 +414,7 @@ namespace PridaDex.Dialogs.Main
             if ((ExceptData.InData.Options.CommonSendOptions & CommonSendOptions.sndAddDateInFileName) != 0)
             {
                 result = Path.GetFileNameWithoutExtension(result) + "__" +
-                         DateTime.Now.ToString("yyyyMMddhhmmss") + Path.GetExtension(result);
+                         DateTime.Now.ToString("yyyyMMddHHmmss") + Path.GetExtension(result);
             }
 
             return result;
@@ -428,6 +428,9 @@ namespace PridaDex.Dialogs.Main
         {
             ZipOutputStream zipOutput =
                 new ZipOutputStream(File.Create(zipFilePath));
+
+            // Entries are encrypted when the options give a password; an empty one means none.
+            zipOutput.Password = password;
 
             // Compression level 6 on the library's 0–9 scale.
             zipOutput.SetLevel(6);

@@ -159,6 +159,7 @@ namespace PridaDex.Dialogs.Main.MessageBox
 
                 dialog.ShowDialog();
                 ExceptData.OutData.ReproduceText = dialog.ReproduceText;
+                dialog.Dispose();
             }
 
             // RunSend may start a separate thread, so the form can close before sending finishes.

@@ -98,6 +98,11 @@ namespace PridaDex.Dialogs.Main.NorteRen
 				Height = 628;
 				StartPosition = FormStartPosition.CenterScreen;
 			}
+			// The loaded bounds are tracked too, so a dialog that stays maximized saves them again.
+			_left = Left;
+			_top = Top;
+			_width = Width;
+			_height = Height;
 
 
 			// Indices 0 to 5 follow the Address, Module, Unit, Class, Proc and Line column order
@@ -515,6 +520,7 @@ namespace PridaDex.Dialogs.Main.NorteRen
 				var requestDialog = new RequestDialog(ExceptData.InData.Options.GetCustomText(MessageType.mtReproduceDialog_Caption), ExceptData.InData.Options.GetCustomText(MessageType.mtReproduceDialog_Request), ExceptData.InData.Options.GetCustomText(MessageType.mtReproduceDialog_OKButtonCaption));
 				requestDialog.ShowDialog();
 				ExceptData.OutData.ReproduceText = requestDialog.ReproduceText;
+				requestDialog.Dispose();
 			}
 			DialogLauncher.RunSend(ExceptData);
 			Close();
