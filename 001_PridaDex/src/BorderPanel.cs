@@ -52,6 +52,7 @@ namespace PridaDex.Dialogs.Main.MsStyle
 			// Width - 1 and Height - 1 keep the right and bottom edges inside the client area; a
 			// 100x50 panel gets a rectangle from (0,0) to (99,49).
 			g.DrawRectangle(p, new Rectangle(0, 0, this.Width - 1, this.Height - 1));
+			p.Dispose();
 
 			// Raises Paint for subscribers after the border is drawn, so their drawing lands on
 			// top of it.

@@ -128,7 +128,7 @@ namespace PridaDex {
 		private static void NorteRenUnhandledException(Exception e) {
 			string path = NorteRenMisc.GetNorteRenDataFolder() + "Error Logs";
 			try {
-				string dt = DateTime.Now.ToString("yyyy-MM-dd_hh-mm-ss");
+				string dt = DateTime.Now.ToString("yyyy-MM-dd_HH-mm-ss");
 				if (!Directory.Exists(path))
 					Directory.CreateDirectory(path);
 				StringBuilder sb = new StringBuilder("NorteRen.NET crash dump on: ");
@@ -242,6 +242,8 @@ namespace PridaDex {
       // be called before any form is shown.
       Application.SetUnhandledExceptionMode(UnhandledExceptionMode.CatchException);
       AppDomain.CurrentDomain.UnhandledException += unhandledExceptionFunction;
+      // In ASP.NET the options are looked up in the host's assembly, the one calling Activate.
+      exceptionAssembly = Assembly.GetCallingAssembly();
       _currentOptions = extractOptionsFile();
     }
 

@@ -156,7 +156,7 @@ namespace PridaDex
             w.WriteLine("  <SMTPHost>" + HttpUtility.HtmlEncode(SMTPHost) + @"</SMTPHost>");
             w.WriteLine("  <SMTPPassword>" + HttpUtility.HtmlEncode(EncryptPassword(SMTPPassword)) + @"</SMTPPassword>");
             w.WriteLine("  <SMTPPort>" + SMTPPort + @"</SMTPPort>");
-            w.WriteLine("  <SMTPUserID>" + SMTPUserID + @"</SMTPUserID>");
+            w.WriteLine("  <SMTPUserID>" + HttpUtility.HtmlEncode(SMTPUserID) + @"</SMTPUserID>");
             w.WriteLine("  <SupportURL>" + HttpUtility.HtmlEncode(SupportURL) + @"</SupportURL>");
             w.WriteLine("  <TerminateBtnOperation>" + TerminateBtnOperation + @"</TerminateBtnOperation>");
             w.WriteLine("  <TextsCollection>" + HttpUtility.HtmlEncode(TextsCollection) + @"</TextsCollection>");
@@ -184,8 +184,8 @@ namespace PridaDex
                 w.WriteLine(@"      <ActionType>" + ExceptionFilters[i].ActionType + @"</ActionType>");
                 w.WriteLine(@"      <Active>" + ExceptionFilters[i].Active + @"</Active>");
                 w.WriteLine(@"      <DialogType>" + ExceptionFilters[i].DialogType + @"</DialogType>");
-                w.WriteLine(@"      <ExceptionClassName>" + ExceptionFilters[i].ExceptionClassName + @"</ExceptionClassName>");
-                w.WriteLine(@"      <ExceptionMessage>" + ExceptionFilters[i].ExceptionMessage + @"</ExceptionMessage>");
+                w.WriteLine(@"      <ExceptionClassName>" + HttpUtility.HtmlEncode(ExceptionFilters[i].ExceptionClassName) + @"</ExceptionClassName>");
+                w.WriteLine(@"      <ExceptionMessage>" + HttpUtility.HtmlEncode(ExceptionFilters[i].ExceptionMessage) + @"</ExceptionMessage>");
                 w.WriteLine(@"      <ExceptionType>" + ExceptionFilters[i].ExceptionType + @"</ExceptionType>");
                 w.WriteLine(@"      <HandlerType>" + ExceptionFilters[i].HandlerType + @"</HandlerType>");
                 w.WriteLine(@"    </ExceptionFilter>");
@@ -233,8 +233,7 @@ namespace PridaDex
             if ((v = ReadTag(data, "SMTPHost")) != null) SMTPHost = HttpUtility.HtmlDecode(v);
             if ((v = ReadTag(data, "SMTPPassword")) != null) SMTPPassword = DecryptPassword(HttpUtility.HtmlDecode(v));
             if ((v = ReadTag(data, "SMTPPort")) != null) SMTPPort = ushort.Parse(v);
-            // Written without HtmlEncode, so read as is.
-            if ((v = ReadTag(data, "SMTPUserID")) != null) SMTPUserID = v;
+            if ((v = ReadTag(data, "SMTPUserID")) != null) SMTPUserID = HttpUtility.HtmlDecode(v);
             if ((v = ReadTag(data, "SupportURL")) != null) SupportURL = HttpUtility.HtmlDecode(v);
             if ((v = ReadTag(data, "TerminateBtnOperation")) != null) TerminateBtnOperation = (TerminateBtnOperation)Enum.Parse(typeof(TerminateBtnOperation), v);
             if ((v = ReadTag(data, "TextsCollection")) != null) TextsCollection = HttpUtility.HtmlDecode(v);
@@ -257,14 +256,13 @@ namespace PridaDex
                 List<EurekaExceptionFilter> filters = new List<EurekaExceptionFilter>();
                 foreach (Match m in Regex.Matches(v, @"<ExceptionFilter>([\S\s]*?)</ExceptionFilter>"))
                 {
-                    // The filter's strings are written without HtmlEncode too.
                     String f = m.Groups[1].Value, t;
                     EurekaExceptionFilter filter = new EurekaExceptionFilter();
                     if ((t = ReadTag(f, "ActionType")) != null) filter.ActionType = (FilterActionType)Enum.Parse(typeof(FilterActionType), t);
                     if ((t = ReadTag(f, "Active")) != null) filter.Active = bool.Parse(t);
                     if ((t = ReadTag(f, "DialogType")) != null) filter.DialogType = (FilterDialogType)Enum.Parse(typeof(FilterDialogType), t);
-                    if ((t = ReadTag(f, "ExceptionClassName")) != null) filter.ExceptionClassName = t;
-                    if ((t = ReadTag(f, "ExceptionMessage")) != null) filter.ExceptionMessage = t;
+                    if ((t = ReadTag(f, "ExceptionClassName")) != null) filter.ExceptionClassName = HttpUtility.HtmlDecode(t);
+                    if ((t = ReadTag(f, "ExceptionMessage")) != null) filter.ExceptionMessage = HttpUtility.HtmlDecode(t);
                     if ((t = ReadTag(f, "ExceptionType")) != null) filter.ExceptionType = (FilterExceptionType)Enum.Parse(typeof(FilterExceptionType), t);
                     if ((t = ReadTag(f, "HandlerType")) != null) filter.HandlerType = (FilterHandlerType)Enum.Parse(typeof(FilterHandlerType), t);
                     filters.Add(filter);

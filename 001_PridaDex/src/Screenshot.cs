@@ -43,6 +43,8 @@ namespace PridaDex
 					continue;
 
 				atLeastOneWindowOpen = true;
+				width = 0;
+				height = 0;
 				// Repaints before the screen copy so the captured content is current.
 				f.Refresh();
 
@@ -66,7 +68,7 @@ namespace PridaDex
 				}
 
 				// When the box starts left of or above 0, the overhang is clamped away and
-				// subtracted from the size of this and every later window rectangle.
+				// subtracted from the size of this window's rectangle.
 				if (left < 0)
 				{
 					width = Math.Abs(left);
@@ -199,6 +201,8 @@ namespace PridaDex
 
 			ImageQuantizer qu = new ImageQuantizer(255, 8);
 			bmpScreenshot = qu.Quantize(bmpScreenshot);
+
+			gfxScreenshot.Dispose();
 		}
 
 		/// <summary>
@@ -206,15 +210,15 @@ namespace PridaDex
 		/// </summary>
 		public static void CreateFullScreenShot()
 		{
-			int multiWidth = 0;
-			int multiHeigth = 0;
+			Rectangle bounds = Rectangle.Empty;
 			foreach (Screen screen in Screen.AllScreens)
 			{
-				// Sizes add up on both axes: two 1920x1080 screens give 3840x2160, copied from the
-				// primary screen's origin.
-				multiWidth += screen.Bounds.Width;
-				multiHeigth += screen.Bounds.Height;
+				// The capture covers the box around all screens: two 1920x1080 screens side by
+				// side give 3840x1080, copied from the box's origin.
+				bounds = Rectangle.Union(bounds, screen.Bounds);
 			}
+			int multiWidth = bounds.Width;
+			int multiHeigth = bounds.Height;
 
 			Size s = new Size(multiWidth, multiHeigth);
 
@@ -223,7 +227,7 @@ namespace PridaDex
 
 			gfxScreenshot = Graphics.FromImage(bmpScreenshot);
 
-			gfxScreenshot.CopyFromScreen(Screen.PrimaryScreen.Bounds.X, Screen.PrimaryScreen.Bounds.Y, 0, 0, s, CopyPixelOperation.SourceCopy);
+			gfxScreenshot.CopyFromScreen(bounds.X, bounds.Y, 0, 0, s, CopyPixelOperation.SourceCopy);
 
 			ImageQuantizer qu = new ImageQuantizer(255, 8);
 			bmpScreenshot = qu.Quantize(bmpScreenshot);
