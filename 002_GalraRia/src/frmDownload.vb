@@ -29,46 +29,52 @@ Public Class frmDownload
         Dim currentProduct As String() = New String(2) {}
         Dim updateProduct As String()
 
-        Using dc As New System.Net.WebClient()
-            Log("Checking for updates")
-            strHtml = dc.DownloadString(SiteUrl & "/updatecheck.txt")
-            If strHtml.Contains("DOWNLOAD-URL") Then
-                downloadURL = ParseMid(strHtml, "DOWNLOAD-URL[", "]", True, True)
-                latestVersion = ParseMid(strHtml, "VERSION[", "]", True, True)
+        Try
+            Using dc As New System.Net.WebClient()
+                Log("Checking for updates")
+                strHtml = dc.DownloadString(SiteUrl & "/updatecheck.txt")
+                If strHtml.Contains("DOWNLOAD-URL") Then
+                    downloadURL = ParseMid(strHtml, "DOWNLOAD-URL[", "]", True, True)
+                    latestVersion = ParseMid(strHtml, "VERSION[", "]", True, True)
 
-                updateProduct = latestVersion.Split("."c)
-                Dim updateVersion As Integer = CInt(updateProduct(0)) * 100 + CInt(updateProduct(1)) * 10 + CInt(updateProduct(2))
+                    updateProduct = latestVersion.Split("."c)
+                    Dim updateVersion As Integer = CInt(updateProduct(0)) * 100 + CInt(updateProduct(1)) * 10 + CInt(updateProduct(2))
 
-                currentProduct = Application.ProductVersion.Split("."c)
-                Dim currentVersion As Integer = CInt(currentProduct(0)) * 100 + CInt(currentProduct(1)) * 10 + CInt(currentProduct(2))
+                    currentProduct = Application.ProductVersion.Split("."c)
+                    Dim currentVersion As Integer = CInt(currentProduct(0)) * 100 + CInt(currentProduct(1)) * 10 + CInt(currentProduct(2))
 
-                Log("Comparing Executables")
+                    Log("Comparing Executables")
 
-                If updateVersion > currentVersion Then
-                    If MessageBox.Show("New updates found. Download now?", "Mirrored.to", MessageBoxButtons.YesNo) =
-                       Windows.Forms.DialogResult.Yes Then
-                        If File.Exists(Application.StartupPath + "\new_setup.exe") Then
-                            File.Delete(Application.StartupPath + "\new_setup.exe")
+                    If updateVersion > currentVersion Then
+                        If MessageBox.Show("New updates found. Download now?", "Mirrored.to", MessageBoxButtons.YesNo) =
+                           Windows.Forms.DialogResult.Yes Then
+                            If File.Exists(Application.StartupPath + "\new_setup.exe") Then
+                                File.Delete(Application.StartupPath + "\new_setup.exe")
+                            End If
+
+                            Using Client As New System.Net.WebClient()
+                                Log("Downloading latest installer")
+                                AddHandler Client.DownloadProgressChanged, AddressOf myProgress
+                                AddHandler Client.DownloadFileCompleted, AddressOf DownloadDone
+                                Client.DownloadFileAsync(New Uri(downloadURL), Application.StartupPath + "\new_setup.exe")
+                            End Using
+                        Else
+                            Log("Update Cancelled")
+                            Thread.Sleep(1000)
+                            NoUpdates()
                         End If
-
-                        Using Client As New System.Net.WebClient()
-                            Log("Downloading latest installer")
-                            AddHandler Client.DownloadProgressChanged, AddressOf myProgress
-                            AddHandler Client.DownloadFileCompleted, AddressOf DownloadDone
-                            Client.DownloadFileAsync(New Uri(downloadURL), Application.StartupPath + "\new_setup.exe")
-                        End Using
                     Else
-                        Log("Update Cancelled")
-                        Thread.Sleep(1000)
+                        Log("No Updates Found")
+                        Thread.Sleep(2500)
                         NoUpdates()
                     End If
-                Else
-                    Log("No Updates Found")
-                    Thread.Sleep(2500)
-                    NoUpdates()
                 End If
-            End If
-        End Using
+            End Using
+        Catch ex As Exception
+            ' An unreachable site or an unreadable version is no update: the main form opens.
+            Log("Update Check Failed: " & ex.Message)
+            NoUpdates()
+        End Try
     End Sub
 
     Private Sub myProgress(ByVal sender As Object, ByVal e As System.Net.DownloadProgressChangedEventArgs)

@@ -48,4 +48,21 @@ Public Class UpdateTests
             Assert.Equal(DialogResult.Ignore, result)
         End Using
     End Sub
+
+    ''' <summary>Runs the update check on the given updatecheck.txt (or a closed port when Nothing); says Yes if asked.</summary>
+    Private Function Check(ByVal reply As String, Optional ByRef asked As String = Nothing) As DialogResult
+        File.WriteAllText(Path.Combine(mSite.Store, "static", "updatecheck.txt"), reply)
+        GalraRia.Program.SiteUrl = If(reply Is Nothing, "https://localhost:1", mSite.Url & "/static")
+        Dim result As DialogResult
+        Using f As New GalraRia.frmDownload
+            asked = AnswerMessageBox(Sub() result = f.ShowDialog(), DialogResult.Yes)
+        End Using
+        Return result
+    End Function
+
+    <Fact>
+    Public Sub FailedCheckOpensTheMainForm()
+        Assert.Equal(DialogResult.Ignore, Check(Nothing))
+        Assert.Equal(DialogResult.Ignore, Check("DOWNLOAD-URL[x] VERSION[2.0]"))
+    End Sub
 End Class
