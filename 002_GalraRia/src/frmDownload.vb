@@ -88,7 +88,11 @@ Public Class frmDownload
     End Sub
 
     Private Sub DownloadDone(ByVal sender As Object, ByVal e As System.ComponentModel.AsyncCompletedEventArgs)
-        If InvokeRequired Then
+        If e.Error IsNot Nothing Then
+            ' A missing or partial installer is not run: the main form opens.
+            Log("Download Failed: " & e.Error.Message)
+            NoUpdates()
+        ElseIf InvokeRequired Then
             Log("Download Complete")
             Thread.Sleep(1000)
             BeginInvoke(New downloadDel(AddressOf DownloadDone), New Object() {sender, e})

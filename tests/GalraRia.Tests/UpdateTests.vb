@@ -65,4 +65,9 @@ Public Class UpdateTests
         Assert.Equal(DialogResult.Ignore, Check(Nothing))
         Assert.Equal(DialogResult.Ignore, Check("DOWNLOAD-URL[x] VERSION[2.0]"))
     End Sub
+
+    <Fact>
+    Public Sub FailedDownloadIsNotRun()
+        Assert.Equal(DialogResult.Ignore, Check("DOWNLOAD-URL[" & mSite.Url & "/static/none.exe] VERSION[9.9.9]"))
+    End Sub
 End Class
