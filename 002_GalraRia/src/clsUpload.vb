@@ -282,7 +282,12 @@ Public Class clsUpload : Implements IDisposable
             End Using
         Catch ex As SocketException
             ' Only socket errors are wrapped. TLS and file errors pass up unchanged.
+            isBusy = False
             Throw New RecoverableException(ex.Message)
+        Catch ex As Exception
+            ' A failed call frees the instance, so a later Execute runs.
+            isBusy = False
+            Throw
         End Try
         Return strData
     End Function

@@ -61,6 +61,15 @@ Public Class UploadTests
     End Sub
 
     <Fact>
+    Public Sub UploadRunsAgainAfterAFailedAttempt()
+        Dim u As New GalraRia.clsUpload With {.Url = "https://localhost:1/uploadify/uploadifive.php"}
+        u.FileReference(MakeFile(mDir, "again.bin", 100), "Filedata")
+        Assert.Throws(Of GalraRia.RecoverableException)(Function() u.Execute())
+        u.Url = mSite.Url & "/uploadify/uploadifive.php"
+        Assert.Contains("200 OK", u.Execute())
+    End Sub
+
+    <Fact>
     Public Sub StartAgainRetriesFailedItemsOnly()
         Using f As New GalraRia.frmMain
             f.Show()
