@@ -38,10 +38,10 @@ Public Class frmDownload
                     latestVersion = ParseMid(strHtml, "VERSION[", "]", True, True)
 
                     updateProduct = latestVersion.Split("."c)
-                    Dim updateVersion As Integer = CInt(updateProduct(0)) * 100 + CInt(updateProduct(1)) * 10 + CInt(updateProduct(2))
+                    Dim updateVersion As New Version(CInt(updateProduct(0)), CInt(updateProduct(1)), CInt(updateProduct(2)))
 
                     currentProduct = Application.ProductVersion.Split("."c)
-                    Dim currentVersion As Integer = CInt(currentProduct(0)) * 100 + CInt(currentProduct(1)) * 10 + CInt(currentProduct(2))
+                    Dim currentVersion As New Version(CInt(currentProduct(0)), CInt(currentProduct(1)), CInt(currentProduct(2)))
 
                     Log("Comparing Executables")
 

@@ -70,4 +70,11 @@ Public Class UpdateTests
     Public Sub FailedDownloadIsNotRun()
         Assert.Equal(DialogResult.Ignore, Check("DOWNLOAD-URL[" & mSite.Url & "/static/none.exe] VERSION[9.9.9]"))
     End Sub
+
+    <Fact>
+    Public Sub OlderVersionWithTwoDigitPartIsNotOffered()
+        Dim asked As String = Nothing
+        Assert.Equal(DialogResult.Ignore, Check("DOWNLOAD-URL[" & mSite.Url & "/new_setup.exe] VERSION[0.11.0]", asked))
+        Assert.Null(asked)
+    End Sub
 End Class
