@@ -21,6 +21,8 @@ Public Class FormUrlLink
     Private Sub TextBox1_TextChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles TextBox1.TextChanged
         If String.IsNullOrEmpty(Me.TextBox1.Text) Then Return
         ' Keeps the first ten non-empty lines, dropping extras as they are typed or pasted.
+        ' Ten or fewer are left as they are, so typing goes on at the caret.
+        If Me.TextBox1.Text.Split(New String() {Environment.NewLine}, StringSplitOptions.RemoveEmptyEntries).Length <= 10 Then Return
         Me.TextBox1.Text = String.Join(Environment.NewLine, (From l As String In Me.TextBox1.Text.Split(New String() {Environment.NewLine}, StringSplitOptions.RemoveEmptyEntries)
                                           Take 10).ToArray) & Environment.NewLine
         ' Assigning Text resets the caret, so it is moved back to the end.

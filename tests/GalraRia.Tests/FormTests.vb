@@ -24,6 +24,16 @@ Public Class FormTests
     End Sub
 
     <Fact>
+    Public Sub UrlFormTakesTypedKeys()
+        Using f As New GalraRia.FormUrlLink
+            For Each c As Char In "http://a/1"
+                f.TextBox1.SelectedText = c
+            Next
+            Assert.Equal("http://a/1", f.TextBox1.Text)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub MainFormAddsExportsAndClearsItems()
         GalraRia.Program.frmProgress = New GalraRia.FormProgress
         Using f As New GalraRia.frmMain
