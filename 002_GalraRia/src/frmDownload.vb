@@ -68,6 +68,8 @@ Public Class frmDownload
                         Thread.Sleep(2500)
                         NoUpdates()
                     End If
+                Else
+                    NoUpdates()
                 End If
             End Using
         Catch ex As Exception
