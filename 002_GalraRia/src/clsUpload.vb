@@ -257,6 +257,8 @@ Public Class clsUpload : Implements IDisposable
                 Dim bytesRead As Integer = 0
 
                 Array.Resize(incomingData, 8129)
+                ' The bytes are decoded once all are in, so no character is split between two reads.
+                Dim incomingReply As New MemoryStream()
                 RaiseEvent Status(Me.Key, $"Receiving Data From {Domain} . . .")
 
                 ' The loop runs until Read returns 0, which happens when the server closes the
@@ -266,9 +268,10 @@ Public Class clsUpload : Implements IDisposable
                     'Read could return anything from 0 to 8129
                     bytesRead = sslStream.Read(incomingData, 0, 8129)
 
-                    strData &= Encoding.UTF8.GetString(incomingData, 0, bytesRead)
+                    incomingReply.Write(incomingData, 0, bytesRead)
 
                 Loop While bytesRead <> 0
+                strData = Encoding.UTF8.GetString(incomingReply.ToArray())
                 sslStream.Close()
                 ' Fields must be added again before the next Execute. The file reference and the
                 ' dummy part are kept.
