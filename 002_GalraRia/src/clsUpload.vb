@@ -205,7 +205,7 @@ Public Class clsUpload : Implements IDisposable
                 If Me.Method = MethodType.POST Then
                     sslStream.Write(MultipartHeader)
                 End If
-                Array.Resize(inputBuffer, 32768)
+                Array.Resize(inputBuffer, BufferCapacity)
 
                 Dim sw As Stopwatch = New Stopwatch()
                 sw.Start()
