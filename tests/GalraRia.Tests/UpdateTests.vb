@@ -49,12 +49,13 @@ Public Class UpdateTests
         End Using
     End Sub
 
-    ''' <summary>Runs the update check on the given updatecheck.txt (or a closed port when Nothing); says Yes if asked.</summary>
+    ''' <summary>Runs the update check on the given updatecheck.txt (or a closed port when Nothing); says Yes if asked; closes a dialog left open after 20 s.</summary>
     Private Function Check(ByVal reply As String, Optional ByRef asked As String = Nothing) As DialogResult
         File.WriteAllText(Path.Combine(mSite.Store, "static", "updatecheck.txt"), reply)
         GalraRia.Program.SiteUrl = If(reply Is Nothing, "https://localhost:1", mSite.Url & "/static")
         Dim result As DialogResult
-        Using f As New GalraRia.frmDownload
+        Using f As New GalraRia.frmDownload, t As New Timer With {.Interval = 20000, .Enabled = True}
+            AddHandler t.Tick, Sub() f.Close()
             asked = AnswerMessageBox(Sub() result = f.ShowDialog(), DialogResult.Yes)
         End Using
         Return result
