@@ -48,4 +48,34 @@ Public Class UpdateTests
             Assert.Equal(DialogResult.Ignore, result)
         End Using
     End Sub
+
+    ''' <summary>Runs the update check on the given updatecheck.txt (or a closed port when Nothing); says Yes if asked; closes a dialog left open after 20 s.</summary>
+    Private Function Check(ByVal reply As String, Optional ByRef asked As String = Nothing) As DialogResult
+        File.WriteAllText(Path.Combine(mSite.Store, "static", "updatecheck.txt"), reply)
+        GalraRia.Program.SiteUrl = If(reply Is Nothing, "https://localhost:1", mSite.Url & "/static")
+        Dim result As DialogResult
+        Using f As New GalraRia.frmDownload, t As New Timer With {.Interval = 20000, .Enabled = True}
+            AddHandler t.Tick, Sub() f.Close()
+            asked = AnswerMessageBox(Sub() result = f.ShowDialog(), DialogResult.Yes)
+        End Using
+        Return result
+    End Function
+
+    <Fact>
+    Public Sub FailedCheckOpensTheMainForm()
+        Assert.Equal(DialogResult.Ignore, Check(Nothing))
+        Assert.Equal(DialogResult.Ignore, Check("DOWNLOAD-URL[x] VERSION[2.0]"))
+    End Sub
+
+    <Fact>
+    Public Sub FailedDownloadIsNotRun()
+        Assert.Equal(DialogResult.Ignore, Check("DOWNLOAD-URL[" & mSite.Url & "/static/none.exe] VERSION[9.9.9]"))
+    End Sub
+
+    <Fact>
+    Public Sub OlderVersionWithTwoDigitPartIsNotOffered()
+        Dim asked As String = Nothing
+        Assert.Equal(DialogResult.Ignore, Check("DOWNLOAD-URL[" & mSite.Url & "/new_setup.exe] VERSION[0.11.0]", asked))
+        Assert.Null(asked)
+    End Sub
 End Class
