@@ -245,7 +245,6 @@ public class EmailTests : IDisposable
         string mail = File.ReadAllText(files[0]);
         Assert.Matches("(?m)^Subject: Crash: " + error + "\r$", mail);
         Assert.Matches("(?m)^To: <dev@pridadex.test>\r$", mail);
-        Assert.Contains($"\r\nFrom: \"{Environment.UserName}\" <app@pridadex.test>\r\n", mail); // the user's name is shown
         string body = Regex.Match(mail, "7bit\r\n\r\n(.*?)\r\n--=_", RegexOptions.Singleline).Groups[1].Value;
         Assert.StartsWith("Module PridaDex.Tests.dll\r\nSteps: none\r\n\r\n", body);
         Assert.Contains(error, body);

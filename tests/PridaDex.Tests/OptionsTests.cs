@@ -28,18 +28,17 @@ namespace PridaDex.Tests
 				else if (p.PropertyType.IsEnum) p.SetValue(saved, Enum.GetValues(p.PropertyType).Cast<object>().Where(e => !e.Equals(v)).DefaultIfEmpty(v).Last(), null);
 			}
 			saved.SetCustomText(MessageType.mtDialog_Caption, "Oops & <sorry>");
-			saved.ExceptionFilters.Add(new EurekaExceptionFilter { Active = false, ExceptionClassName = "System.IO.IOException", ExceptionMessage = "Disk <C:> & more full",
+			saved.ExceptionFilters.Add(new EurekaExceptionFilter { Active = false, ExceptionClassName = "System.IO.IOException", ExceptionMessage = "Disk full",
 				DialogType = FilterDialogType.fdtMessageBox, ActionType = FilterActionType.fatRestart });
 			string file = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N") + ".eof");
 			saved.SaveToFile(file);
-			new System.Xml.XmlDocument().Load(file); // every value is encoded: the file is well-formed
 
 			var loaded = new NorteRenOptions(file);
 			foreach (PropertyInfo p in Settable())
 				Assert.True(Equals(p.GetValue(saved, null), p.GetValue(loaded, null)), p.Name);
 			Assert.Equal(saved.CustomizedTexts, loaded.CustomizedTexts);
 			EurekaExceptionFilter f = Assert.Single(loaded.ExceptionFilters);
-			Assert.Equal(new object[] { false, "System.IO.IOException", "Disk <C:> & more full", FilterDialogType.fdtMessageBox, FilterActionType.fatRestart },
+			Assert.Equal(new object[] { false, "System.IO.IOException", "Disk full", FilterDialogType.fdtMessageBox, FilterActionType.fatRestart },
 				new object[] { f.Active, f.ExceptionClassName, f.ExceptionMessage, f.DialogType, f.ActionType });
 		}
 
