@@ -22,8 +22,9 @@ Public Class FormUrlLink
         If String.IsNullOrEmpty(Me.TextBox1.Text) Then Return
         ' Keeps the first ten non-empty lines, dropping extras as they are typed or pasted.
         ' Ten or fewer are left as they are, so typing goes on at the caret.
-        If Me.TextBox1.Text.Split(New String() {Environment.NewLine}, StringSplitOptions.RemoveEmptyEntries).Length <= 10 Then Return
-        Me.TextBox1.Text = String.Join(Environment.NewLine, (From l As String In Me.TextBox1.Text.Split(New String() {Environment.NewLine}, StringSplitOptions.RemoveEmptyEntries)
+        Dim lines = Me.TextBox1.Text.Split(New String() {Environment.NewLine}, StringSplitOptions.RemoveEmptyEntries)
+        If lines.Length <= 10 Then Return
+        Me.TextBox1.Text = String.Join(Environment.NewLine, (From l As String In lines
                                           Take 10).ToArray) & Environment.NewLine
         ' Assigning Text resets the caret, so it is moved back to the end.
         Me.TextBox1.SelectionStart = Me.TextBox1.TextLength
