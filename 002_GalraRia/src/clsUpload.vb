@@ -51,7 +51,7 @@ Public Class clsUpload : Implements IDisposable
     Private _DummyName As String = String.Empty
     Private _DummyFile As String = String.Empty
 
-    Public Property HasDunmmy As Boolean
+    Public Property HasDummy As Boolean
     Public Property Method As MethodType = MethodType.POST
     Public Property Port As Integer = 443
     Public Property Referer As String = String.Empty
@@ -70,11 +70,11 @@ Public Class clsUpload : Implements IDisposable
     End Sub
 
     Public Sub AddDummy(ByVal strParam As String, ByVal strFileName As String)
-        _Dummyname = strParam
-        _Dummyfile = strFileName
+        _DummyName = strParam
+        _DummyFile = strFileName
     End Sub
     Public Function Execute() As String
-        Dim receivedSize As Long
+        Dim sentSize As Long
         Dim result As Integer
         Dim strData As String = String.Empty
         Try
@@ -108,7 +108,7 @@ Public Class clsUpload : Implements IDisposable
 
                         ' The triple newline ends the part headers and then the empty body, so
                         ' this part carries no bytes.
-                        If Me.HasDunmmy Then
+                        If Me.HasDummy Then
                             .Append(String.Format("--{0}{1}", Boundary, vbNewLine))
                             .Append(String.Format("Content-Disposition: form-data; name=""{0}""; filename=""{1}""{2}", Me._DummyName, Me._DummyFile, vbNewLine))
                             .Append(String.Format("Content-Type: application/octet-stream{0}{0}{0}", vbNewLine))
@@ -216,13 +216,13 @@ Public Class clsUpload : Implements IDisposable
                     While True
                         ' An empty file exits here at once, so only the form part and footer are
                         ' sent.
-                        If receivedSize >= FileStream.Length Then
+                        If sentSize >= FileStream.Length Then
                             FileStream.Close()
                             Exit While
                         End If
                         result = FileStream.Read(inputBuffer, 0, inputBuffer.Length)
                         If result > 0 Then
-                            receivedSize = receivedSize + result
+                            sentSize = sentSize + result
                             sslStream.Write(inputBuffer, 0, result)
                             ' Progress and Speed fire at most once per second. Speed is in bytes
                             ' per second: 3,000,000 bytes after 1500 ms gives 2,000,000.
@@ -230,13 +230,13 @@ Public Class clsUpload : Implements IDisposable
                                 If sw.ElapsedMilliseconds - ticks >= 1000 Then
                                     ticks = sw.ElapsedMilliseconds
                                     ' Percent sent: 1,500,000 of 6,000,000 bytes gives 25.
-                                    RaiseEvent Progress(Math.Round(receivedSize / FileStream.Length * 100, 2))
-                                    RaiseEvent Speed(Math.Round(receivedSize * 1000 / sw.ElapsedMilliseconds, 2))
+                                    RaiseEvent Progress(Math.Round(sentSize / FileStream.Length * 100, 2))
+                                    RaiseEvent Speed(Math.Round(sentSize * 1000 / sw.ElapsedMilliseconds, 2))
                                 End If
                             End If
 
                         End If
-                        If receivedSize >= FileStream.Length Then
+                        If sentSize >= FileStream.Length Then
                             FileStream.Close()
                             Exit While
                         End If
@@ -266,7 +266,7 @@ Public Class clsUpload : Implements IDisposable
                 ' including the status line and headers.
                 Do
                     'Read could return anything from 0 to 8129
-                    bytesRead = sslStream.Read(incomingData, 0, 8129)
+                    bytesRead = sslStream.Read(incomingData, 0, incomingData.Length)
 
                     incomingReply.Write(incomingData, 0, bytesRead)
 
@@ -327,7 +327,7 @@ Public Class clsUpload : Implements IDisposable
     ''' <summary>
     ''' Next(0, 9) excludes 9, so each of the 14 digits is 0 to 8.
     ''' </summary>
-    Private Shared Function GenerateBoundary()
+    Private Shared Function GenerateBoundary() As String
         Dim boundary As String = ""
         Dim rnd As New Random()
         Dim num As Integer = 0
@@ -341,22 +341,22 @@ Public Class clsUpload : Implements IDisposable
         Return "---------------------------" & boundary
     End Function
     ''' <summary>
-    ''' Passing True for isCaseSensative selects a case-insensitive search. The method returns ""
+    ''' Passing True for ignoreCase selects a case-insensitive search. The method returns ""
     ''' when strStart is not found. When strEnd is empty or not found, it returns the rest of the
     ''' string after strStart, or from strStart when getMid is False. Otherwise getMid True returns
     ''' the text between the markers, and False returns it with both markers included.
     ''' </summary>
-    Friend Shared Function ParseMid(ByVal strData As String, ByVal strStart As String, ByVal strEnd As String, Optional ByVal getMid As Boolean = True, Optional ByVal isCaseSensative As Boolean = True) As String
+    Friend Shared Function ParseMid(ByVal strData As String, ByVal strStart As String, ByVal strEnd As String, Optional ByVal getMid As Boolean = True, Optional ByVal ignoreCase As Boolean = True) As String
         Dim sPos As Integer = -1
         Dim ePos As Integer = -1
-        sPos = strData.IndexOf(strStart, CType(IIf(isCaseSensative, StringComparison.OrdinalIgnoreCase, StringComparison.Ordinal), StringComparison))
+        sPos = strData.IndexOf(strStart, If(ignoreCase, StringComparison.OrdinalIgnoreCase, StringComparison.Ordinal))
         If sPos <= -1 Then
             GoTo NoMatch
         End If
         If strEnd.Length = 0 Then
             ePos = -1
         Else
-            ePos = strData.IndexOf(strEnd, sPos + strStart.Length, CType(IIf(isCaseSensative, StringComparison.OrdinalIgnoreCase, StringComparison.Ordinal), StringComparison))
+            ePos = strData.IndexOf(strEnd, sPos + strStart.Length, If(ignoreCase, StringComparison.OrdinalIgnoreCase, StringComparison.Ordinal))
         End If
         If ePos <= -1 Then
             GoTo DoneEnd
