@@ -1,11 +1,9 @@
 Public Class FormProgress
-    Private Delegate Sub strstr(ByVal s As String, ByVal i As String)
-
     ''' <summary>
     ''' Items are keyed by file name without folder; UpdateProgress and RemoveProgress look them up
     ''' the same way.
     ''' </summary>
-    Public Sub AddNew(ByVal strFile)
+    Public Sub AddNew(ByVal strFile As String)
         Dim l As New ListViewItem
         l.Name = IO.Path.GetFileName(strFile)
         l.Text = IO.Path.GetFileName(strFile)
