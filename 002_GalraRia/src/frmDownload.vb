@@ -22,11 +22,11 @@ Public Class frmDownload
         End If
     End Sub
 
-    Private Sub CheckForUpdate(ByVal state As [Object])
+    Private Sub CheckForUpdate(ByVal state As Object)
         Dim strHtml As String
         Dim downloadURL As String
         Dim latestVersion As String
-        Dim currentProduct As String() = New String(2) {}
+        Dim currentProduct As String()
         Dim updateProduct As String()
 
         Try
@@ -54,7 +54,7 @@ Public Class frmDownload
 
                             Using Client As New System.Net.WebClient()
                                 Log("Downloading latest installer")
-                                AddHandler Client.DownloadProgressChanged, AddressOf myProgress
+                                AddHandler Client.DownloadProgressChanged, AddressOf DownloadProgress
                                 AddHandler Client.DownloadFileCompleted, AddressOf DownloadDone
                                 Client.DownloadFileAsync(New Uri(downloadURL), Application.StartupPath + "\new_setup.exe")
                             End Using
@@ -79,9 +79,9 @@ Public Class frmDownload
         End Try
     End Sub
 
-    Private Sub myProgress(ByVal sender As Object, ByVal e As System.Net.DownloadProgressChangedEventArgs)
+    Private Sub DownloadProgress(ByVal sender As Object, ByVal e As System.Net.DownloadProgressChangedEventArgs)
         If InvokeRequired Then
-            BeginInvoke(New progressDel(AddressOf myProgress), New Object() {sender, e})
+            BeginInvoke(New progressDel(AddressOf DownloadProgress), New Object() {sender, e})
         Else
             pBar.Value = e.ProgressPercentage
             lbl.Text = String.Format("Received : {0} KB of {1} KB", Math.Round((e.BytesReceived / 1024), 2),
@@ -106,13 +106,13 @@ Public Class frmDownload
     End Sub
 
 #Region "ThreadSafeOperations"
-    Private Delegate Sub str(ByVal strtext As String)
+    Private Delegate Sub logDel(ByVal strtext As String)
 
-    Private Delegate Sub [null]()
+    Private Delegate Sub noUpdatesDel()
 
-    Private Sub Log(ByVal strText As [Object])
+    Private Sub Log(ByVal strText As Object)
         If InvokeRequired Then
-            BeginInvoke(New str(AddressOf Log), New Object() {strText})
+            BeginInvoke(New logDel(AddressOf Log), New Object() {strText})
         Else
             lstEvent.Items.Add(strText)
             lstEvent.SelectedIndex = lstEvent.Items.Count - 1
@@ -121,7 +121,7 @@ Public Class frmDownload
 
     Private Sub NoUpdates()
         If InvokeRequired Then
-            BeginInvoke(New [null](AddressOf NoUpdates))
+            BeginInvoke(New noUpdatesDel(AddressOf NoUpdates))
         Else
             DialogResult = Windows.Forms.DialogResult.Ignore
             MyBase.Dispose()
