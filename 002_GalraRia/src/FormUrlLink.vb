@@ -5,10 +5,10 @@ Public Class FormUrlLink
             MessageBox.Show("Please add url's", Program.APP_NAME, MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
             Return
         End If
-        Dim str() = Me.TextBox1.Text.Split(New String() {Environment.NewLine}, StringSplitOptions.RemoveEmptyEntries)
+        Dim lines() = Me.TextBox1.Text.Split(New String() {Environment.NewLine}, StringSplitOptions.RemoveEmptyEntries)
         ' The prefix test is case sensitive and leading spaces fail it, so "HTTP:" lines are
         ' dropped.
-        Me.Urls = (From l As String In str
+        Me.Urls = (From l As String In lines
                   Where l.StartsWith("http:") Or l.StartsWith("https:")).ToArray
         If Me.Urls.Length = 0 Then
             MessageBox.Show("No valid Url, add valid url", Program.APP_NAME, MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
