@@ -49,7 +49,7 @@ Public Class iUpload
 
             Dim objUpl As New clsUpload
             Dim objInput As Net.HttpWebResponse
-            Dim corHTTPRequest As Net.HttpWebRequest
+            Dim objRequest As Net.HttpWebRequest
 
             'Send Upload Request
             RaiseEvent Status(Key, "Uploading...")
@@ -64,8 +64,8 @@ Public Class iUpload
 
             ' Handlers are attached before Execute so progress and speed reach listeners while the
             ' upload runs, tagged with Key.
-            AddHandler objUpl.Progress, AddressOf SubProg
-            AddHandler objUpl.Speed, AddressOf SubSpeed
+            AddHandler objUpl.Progress, AddressOf OnProgress
+            AddHandler objUpl.Speed, AddressOf OnSpeed
 
             strInput = objUpl.Execute()
             objUpl.Dispose()
@@ -93,22 +93,21 @@ Public Class iUpload
             ' The payload carries the returned name, the local file size in bytes, the Hosts list
             ' and UrlPass. It is Base64 encoded into the query string below.
             strVar = String.Format("{0}#0#{1};0;@e@#H#{2}#P#{3}", strLink, FinfoUpload.Length, Hosts, UrlPass)
-            FinfoUpload = Nothing
 
             Dim byData() As Byte = System.Text.Encoding.UTF8.GetBytes(strVar)
 
             RaiseEvent Status(Key, "Upload Complete, Generating Link...")
-            corHTTPRequest = Net.HttpWebRequest.Create(SiteUrl & "/process.php?&source=desktop&data=" & Convert.ToBase64String(byData))
-            corHTTPRequest.Method = "GET"
-            corHTTPRequest.Timeout = 30000
-            corHTTPRequest.Accept = "*/*"
-            corHTTPRequest.AutomaticDecompression = Net.DecompressionMethods.GZip Or Net.DecompressionMethods.Deflate
-            corHTTPRequest.UserAgent = "Mozilla/5.0 (Windows NT 6.1; rv:7.0.1) Gecko/20100101 Firefox/7.0.1"
-            corHTTPRequest.KeepAlive = False
+            objRequest = Net.HttpWebRequest.Create(SiteUrl & "/process.php?&source=desktop&data=" & Convert.ToBase64String(byData))
+            objRequest.Method = "GET"
+            objRequest.Timeout = 30000
+            objRequest.Accept = "*/*"
+            objRequest.AutomaticDecompression = Net.DecompressionMethods.GZip Or Net.DecompressionMethods.Deflate
+            objRequest.UserAgent = "Mozilla/5.0 (Windows NT 6.1; rv:7.0.1) Gecko/20100101 Firefox/7.0.1"
+            objRequest.KeepAlive = False
             ' This uses the same Cookies container as UploadUrl, so cookies set by one request are
             ' sent with the next.
-            corHTTPRequest.CookieContainer = Cookies
-            objInput = corHTTPRequest.GetResponse()
+            objRequest.CookieContainer = Cookies
+            objInput = objRequest.GetResponse()
 
             Using objRDR As New IO.StreamReader(objInput.GetResponseStream)
                 strInput = objRDR.ReadToEnd()
@@ -164,35 +163,32 @@ Public Class iUpload
             Dim mHosts() As String
             Dim mVarPost As String
             Dim byData() As Byte
-            Dim corHTTPRequest As Net.HttpWebRequest
+            Dim objRequest As Net.HttpWebRequest
             Dim objInput As Net.HttpWebResponse
 
             RaiseEvent Status(Key, "Uploading ...")
 
             ' Empty entries are dropped, so "a;b;" becomes "a=a&b=b" in the form body below.
             mHosts = Hosts.Split(New String() {";"}, StringSplitOptions.RemoveEmptyEntries)
-            mVarPost = ""
-            byData = Nothing
-
             mVarPost = String.Format("url={0}&mail=&pass=&flashorhtml=html5&enableflash=0&{1}",
                                      Uri.EscapeDataString(File), String.Join("&", mHosts.Select(Function(s As String) s & "=" & s).ToArray))
 
             byData = System.Text.Encoding.UTF8.GetBytes(mVarPost)
-            corHTTPRequest = Net.WebRequest.Create(SiteUrl & "/remote.php")
-            corHTTPRequest.Method = "POST"
-            corHTTPRequest.ContentLength = byData.Length
-            corHTTPRequest.ContentType = "application/x-www-form-urlencoded; charset=UTF-8"
-            corHTTPRequest.KeepAlive = True
-            corHTTPRequest.Accept = "*/*"
-            corHTTPRequest.AutomaticDecompression = Net.DecompressionMethods.GZip Or Net.DecompressionMethods.Deflate
-            corHTTPRequest.CookieContainer = Cookies
-            corHTTPRequest.UserAgent = "Mozilla/5.0 (Windows NT 6.1; rv:7.0.1) Gecko/20100101 Firefox/7.0.1"
+            objRequest = Net.WebRequest.Create(SiteUrl & "/remote.php")
+            objRequest.Method = "POST"
+            objRequest.ContentLength = byData.Length
+            objRequest.ContentType = "application/x-www-form-urlencoded; charset=UTF-8"
+            objRequest.KeepAlive = True
+            objRequest.Accept = "*/*"
+            objRequest.AutomaticDecompression = Net.DecompressionMethods.GZip Or Net.DecompressionMethods.Deflate
+            objRequest.CookieContainer = Cookies
+            objRequest.UserAgent = "Mozilla/5.0 (Windows NT 6.1; rv:7.0.1) Gecko/20100101 Firefox/7.0.1"
 
             ' The body must be written before GetResponse, and its length must equal
             ' ContentLength.
-            corHTTPRequest.GetRequestStream.Write(byData, 0, byData.Length)
+            objRequest.GetRequestStream.Write(byData, 0, byData.Length)
 
-            objInput = corHTTPRequest.GetResponse()
+            objInput = objRequest.GetResponse()
 
             Using objRDR As New IO.StreamReader(objInput.GetResponseStream)
 
@@ -230,11 +226,11 @@ Public Class iUpload
         End SyncLock
     End Sub
 
-    Private Sub SubProg(ByVal mmProg As Double)
-        RaiseEvent UploadProgress(Key, mmProg)
+    Private Sub OnProgress(ByVal mProg As Double)
+        RaiseEvent UploadProgress(Key, mProg)
     End Sub
-    Private Sub SubSpeed(ByVal mmSpeed As Double)
-        RaiseEvent UploadSpeed(Key, mmSpeed)
+    Private Sub OnSpeed(ByVal mSpeed As Double)
+        RaiseEvent UploadSpeed(Key, mSpeed)
     End Sub
 
     ''' <summary>
