@@ -72,7 +72,7 @@ namespace PridaDex {
     /// </summary>
     public bool CopyToClipboard;
     /// <summary>
-    /// If not TbNone, tries to restart the application after the exception dialog has been closed
+    /// If not tbNone, tries to restart the application after the exception dialog has been closed
     /// </summary>
     public TerminateBtnOperation TerminateOrRestart;
     /// <summary>
@@ -138,7 +138,7 @@ namespace PridaDex {
 				sb.AppendLine("Call stack:");
 				sb.Append(e.StackTrace);
 				string file = path + "/NorteRen_ErrorDump_" + dt + ".log";
-				File.WriteAllText(path + "/NorteRen_ErrorDump_" + dt + ".log", sb.ToString());
+				File.WriteAllText(file, sb.ToString());
 			} catch {
 			}
 			if (MessageBox.Show(string.Format("NorteRen has encountered an internall error and a log is saved in\n{0}.\nDo you want to see the complete call stack now?\n", path),
@@ -435,7 +435,7 @@ namespace PridaDex {
 
     /// <summary>
     /// Analyze the exception and start the thread which will do the processing work.
-    /// Don't call this function manually, call ActivateEx handlers instead
+    /// Don't call this function manually; the handlers installed by Activate and HandleException call it
     /// </summary>
     private static ExceptionData InternalHandleException(Exception ex, bool isAspNet) {
       string[] commandLine = Environment.GetCommandLineArgs();
@@ -444,7 +444,6 @@ namespace PridaDex {
       _is_profiler_active = commandLine.Length > 1 && commandLine[1] == "/EL_PROFILE";
 
       if (_is_profiler_active) {
-        if (_profiler_checkpoints != null) _profiler_checkpoints = null;
         _profiler_checkpoints = new Dictionary<string, DateTime>();
         _profiler_checkpoints.Add("Start", DateTime.Now);
       }
