@@ -28,7 +28,7 @@ namespace PridaDex
 		/// </summary>
 		public static void CreateAllWinsowsScreenShot()
 		{
-			int left = 0, top = 0, bottom = 0, width = 0, right = 0, height = 0;
+			int left = 0, top = 0, bottom = 0, cutWidth = 0, right = 0, cutHeight = 0;
 			GraphicsPath gp = new GraphicsPath();
 			List<Rectangle> windowRectangles = new List<Rectangle>();
 			bool init = false;
@@ -43,8 +43,8 @@ namespace PridaDex
 					continue;
 
 				atLeastOneWindowOpen = true;
-				width = 0;
-				height = 0;
+				cutWidth = 0;
+				cutHeight = 0;
 				// Repaints before the screen copy so the captured content is current.
 				f.Refresh();
 
@@ -71,13 +71,13 @@ namespace PridaDex
 				// subtracted from the size of this window's rectangle.
 				if (left < 0)
 				{
-					width = Math.Abs(left);
+					cutWidth = Math.Abs(left);
 					left = 0;
 				}
 
 				if (top < 0)
 				{
-					height = Math.Abs(top);
+					cutHeight = Math.Abs(top);
 					top = 0;
 				}
 
@@ -91,7 +91,7 @@ namespace PridaDex
 					bottom = Screen.FromControl(f).WorkingArea.Bottom;
 				}
 
-				windowRectangles.Add(new Rectangle(f.Left, f.Top, f.Width - width, f.Height - height));
+				windowRectangles.Add(new Rectangle(f.Left, f.Top, f.Width - cutWidth, f.Height - cutHeight));
 			}
 
 			// With no visible window, the previous capture is kept.
@@ -134,8 +134,7 @@ namespace PridaDex
 
 			gfxScreenshot.FillRectangle(Brushes.Gainsboro, 0, 0, bmpScreenshot.Width, bmpScreenshot.Height);
 
-			ImageQuantizer qu = new ImageQuantizer(255, 8);
-			bmpScreenshot = qu.Quantize(bmpScreenshot);
+			bmpScreenshot = new ImageQuantizer(255, 8).Quantize(bmpScreenshot);
 
 			gfxScreenshot.Dispose();
 		}
@@ -199,8 +198,7 @@ namespace PridaDex
 
 			gfxScreenshot.FillRectangle(Brushes.Gainsboro, 0, 0, bmpScreenshot.Width, bmpScreenshot.Height);
 
-			ImageQuantizer qu = new ImageQuantizer(255, 8);
-			bmpScreenshot = qu.Quantize(bmpScreenshot);
+			bmpScreenshot = new ImageQuantizer(255, 8).Quantize(bmpScreenshot);
 
 			gfxScreenshot.Dispose();
 		}
@@ -218,19 +216,18 @@ namespace PridaDex
 				bounds = Rectangle.Union(bounds, screen.Bounds);
 			}
 			int multiWidth = bounds.Width;
-			int multiHeigth = bounds.Height;
+			int multiHeight = bounds.Height;
 
-			Size s = new Size(multiWidth, multiHeigth);
+			Size s = new Size(multiWidth, multiHeight);
 
-			bmpScreenshot = new Bitmap(multiWidth, multiHeigth,
+			bmpScreenshot = new Bitmap(multiWidth, multiHeight,
 				PixelFormat.Format32bppArgb);
 
 			gfxScreenshot = Graphics.FromImage(bmpScreenshot);
 
 			gfxScreenshot.CopyFromScreen(bounds.X, bounds.Y, 0, 0, s, CopyPixelOperation.SourceCopy);
 
-			ImageQuantizer qu = new ImageQuantizer(255, 8);
-			bmpScreenshot = qu.Quantize(bmpScreenshot);
+			bmpScreenshot = new ImageQuantizer(255, 8).Quantize(bmpScreenshot);
 
 			gfxScreenshot.Dispose();
 		}
