@@ -25,9 +25,9 @@ namespace PridaDex
                 // "\t<Key>Value</Key>" splits on angle brackets into "\t", "Key", "Value", "/Key",
                 // ""; lines with fewer than four parts are skipped, and a repeated key keeps the
                 // last value.
-                string[] s = lines[i].Split(new char[] { '<', '>' });
-                if (s.Length > 3)
-                    data[s[1]] = s[2];
+                string[] parts = lines[i].Split(new char[] { '<', '>' });
+                if (parts.Length > 3)
+                    data[parts[1]] = parts[2];
             }
         }
 
