@@ -26,9 +26,9 @@ namespace PridaDex
     /// <param name="port">Remote host port</param>
     /// <param name="isTcp">Connect via TCP, otherwise - UDP protocol will be used</param>
     /// <param name="timeout">Socket receive timeout</param>
-    /// <param name="socket">Socket used to reach the remote host, directly or through a proxy</param>
+    /// <param name="proxy">Socket used to reach the remote host, directly or through a proxy</param>
     /// <exception cref="ArgumentNullException">
-    /// If <paramref name="host"/> or <paramref name="socket"/> is <see langword="null"/>.
+    /// If <paramref name="host"/> or <paramref name="proxy"/> is <see langword="null"/>.
     /// </exception>
     /// <exception cref="ArgumentException">
     /// If <paramref name="port"/> is less than 1.
@@ -36,13 +36,13 @@ namespace PridaDex
     /// If <paramref name="isTcp"/> is <see langword="false"/> and a proxy is used.
     /// </exception>
     public EurekaClientSocket(string host, int port, bool isTcp,
-      int timeout, ProxySocket socket)
+      int timeout, ProxySocket proxy)
     {
       // Both the socket and the host are required, and UDP is accepted only with a direct
       // NoProxySocket.
-      if (socket == null) throw new ArgumentNullException("proxy");
+      if (proxy == null) throw new ArgumentNullException("proxy");
       if (host == null) throw new ArgumentNullException("host");
-      if (!(socket is NoProxySocket) && !isTcp)
+      if (!(proxy is NoProxySocket) && !isTcp)
         throw new ArgumentException("UDP proxy is not supported now");
       if (port <= 0) throw new ArgumentException("Invalid port value", "port");
 
@@ -50,7 +50,7 @@ namespace PridaDex
       this.port = port;
       protocolType = isTcp ? ProtocolType.Tcp : ProtocolType.Udp;
       this.timeout = timeout;
-      this.socket = socket;
+      this.socket = proxy;
     }
 
     #region Adding support socket connection and errors events

@@ -15,15 +15,15 @@ namespace PridaDex
     /// <param name="host">The name of the server hosting the Smtp service.</param>
     /// <param name="port">The server port to receive Smtp requests on.</param>
     /// <param name="timeout">Socket receive timeout time in millisec</param>
-    /// <param name="socket">Socket used to reach the server, directly or through a proxy</param>
+    /// <param name="proxy">Socket used to reach the server, directly or through a proxy</param>
     /// <exception cref="ArgumentNullException">
-    /// If <paramref name="host"/> or <paramref name="socket"/> is <see langword="null"/>.
+    /// If <paramref name="host"/> or <paramref name="proxy"/> is <see langword="null"/>.
     /// </exception>
     /// <exception cref="ArgumentException">
     /// If <paramref name="port"/> is less than 1.
     /// </exception>
-    public EurekaSmtpClient(string host, int port, int timeout, ProxySocket socket)
-      : base(host, port, true, timeout, socket) { }
+    public EurekaSmtpClient(string host, int port, int timeout, ProxySocket proxy)
+      : base(host, port, true, timeout, proxy) { }
 
     /// <summary>
     /// Open the socket connection.
