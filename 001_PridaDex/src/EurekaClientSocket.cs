@@ -164,16 +164,16 @@ namespace PridaDex
       // goes out in full reports 0, 1024, 2048 and 2500.
       RaiseDataSentEvent(countSent, text.Length);
       //send data by 1K
-      int k;
+      int chunkLength;
       do
       {
-        k = Math.Min(text.Length - offset, 1024);
-        if (k > 0)
+        chunkLength = Math.Min(text.Length - offset, 1024);
+        if (chunkLength > 0)
         {
           // ASCII gives one byte per character, so the byte count equals the character count;
           // SendCommand compares the result with command.Length. Non-ASCII characters become '?'.
-          byte[] buffer = Encoding.ASCII.GetBytes(text.Substring(offset, k));
-          int sent = SendBuf(buffer, k);
+          byte[] buffer = Encoding.ASCII.GetBytes(text.Substring(offset, chunkLength));
+          int sent = SendBuf(buffer, chunkLength);
           countSent += sent;
           // The offset moves on by the bytes actually sent, so whatever a partial send leaves goes
           // out on the next pass.
@@ -183,7 +183,7 @@ namespace PridaDex
           if (sent == 0) break;
         }
       }
-      while (k > 0);
+      while (chunkLength > 0);
 
       return countSent;
     }
@@ -197,13 +197,13 @@ namespace PridaDex
       string text = "";
       // The timeout is in milliseconds. Polling every 1 ms stops at the first non-empty text, and
       // an empty string means the timeout ran out.
-      long finish = Environment.TickCount;
+      long start = Environment.TickCount;
       do
       {
         text = ReceiveText();
         if (text == "") Thread.Sleep(1);
       }
-      while (text == "" && Environment.TickCount - finish < timeout);
+      while (text == "" && Environment.TickCount - start < timeout);
 
       return text;
     }
@@ -238,7 +238,7 @@ namespace PridaDex
         if (count > 0)
         {
           byte[] buffer = new byte[count];
-                          int read = ReceiveBuf(buffer, count);
+                          ReceiveBuf(buffer, count);
           string textpack = Encoding.ASCII.GetString(buffer);
           // Trailing NUL characters are trimmed before the text is added to the result and the
           // log.
@@ -246,7 +246,7 @@ namespace PridaDex
                           log += (textpack.TrimEnd('\x00'));
 
           // if there is something remained, read it for a few millisec
-          long finish = Environment.TickCount;
+          long start = Environment.TickCount;
           // After each chunk this waits up to 1000 ms for more data, so a reply split across
           // packets comes back as one text. The outer loop ends only after a full second with
           // nothing available.
@@ -255,7 +255,7 @@ namespace PridaDex
                           count = ReceiveBuf(null, -1);
             Thread.Sleep(1);
           }
-          while (count == 0 && Environment.TickCount - finish < 1000);
+          while (count == 0 && Environment.TickCount - start < 1000);
         }
       }
       while (count != 0);
