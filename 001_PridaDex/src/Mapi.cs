@@ -126,9 +126,9 @@ internal class Mapi {
 
               	// MAPI_LOGON_UI lets MAPI prompt for a profile, and MAPI_NEW_SESSION keeps this
               	// session apart from any shared one.
-              	UInt32 SttLogon = Logon(IntPtr.Zero, null, null, MAPI_LOGON_UI | MAPI_NEW_SESSION, 0, ref session);
-				log += string.Format("Result = 0x{0:x}\r\n",SttLogon);
-				if (SttLogon == SUCCESS)
+              	UInt32 logonResult = Logon(IntPtr.Zero, null, null, MAPI_LOGON_UI | MAPI_NEW_SESSION, 0, ref session);
+				log += string.Format("Result = 0x{0:x}\r\n",logonResult);
+				if (logonResult == SUCCESS)
 				{
 					// Attach file names
 
@@ -149,18 +149,18 @@ internal class Mapi {
 					}
 
 					UInt32 i = 0;
-					for (Int32 count = 0; count < attFiles.Count && (i < documents.Length); count++)
+					for (Int32 index = 0; index < attFiles.Count && (i < documents.Length); index++)
 					{
 						// Null entries and paths that do not exist are skipped without error, and
 						// i counts only accepted files.
-						if (attFiles[count] != null)
+						if (attFiles[index] != null)
 						{
-							if (File.Exists(attFiles[count]))
+							if (File.Exists(attFiles[index]))
 							{
 								documents[i] = new MapiFileDesc
 								{
-									lpszFileName = Path.GetFileName(attFiles[count]),
-									lpszPathName = Path.GetFullPath(attFiles[count])
+									lpszFileName = Path.GetFileName(attFiles[index]),
+									lpszPathName = Path.GetFullPath(attFiles[index])
 								};
 
 								i++;
@@ -176,16 +176,16 @@ internal class Mapi {
 					Utility.ExtractList(mailTo, ref emails, new[] {',', ';'}, false, false);
 					MapiRecipDesc[] recipients = new MapiRecipDesc[emails.Count];
 
-					for (Int32 count = 0; count < emails.Count; count++)
+					for (Int32 index = 0; index < emails.Count; index++)
 					{
-						log += string.Format("MAPI ResolveName method for {0} is called.\r\n",emails[count]);
+						log += string.Format("MAPI ResolveName method for {0} is called.\r\n",emails[index]);
 
 						// Each address is used as the display name and, with an "SMTP:" prefix, as
 						// the address.
-						recipients[count] = new MapiRecipDesc
+						recipients[index] = new MapiRecipDesc
 						{
-							lpszName = emails[count],
-							lpszAddress = "SMTP:" + emails[count],
+							lpszName = emails[index],
+							lpszAddress = "SMTP:" + emails[index],
 							ulRecipClass = MAPI_TO
 						};
 					}
@@ -203,14 +203,14 @@ internal class Mapi {
 					log += "MAPI SendMail method is called.\r\n";
 
 					//send the mail
-					UInt32 SttSend = SendMail(session, IntPtr.Zero, message,
+					UInt32 result = SendMail(session, IntPtr.Zero, message,
 								MAPI_LOGON_UI | (showSendDialog ? MAPI_DIALOG : 0),
 								0);
 
 					// USER_ABORT counts as success, so cancelling the client's send dialog returns
 					// true.
-					success = (SttSend == SUCCESS) || (SttSend == USER_ABORT);
-					log += string.Format("Result = 0x{0:x}\r\n",SttSend);
+					success = (result == SUCCESS) || (result == USER_ABORT);
+					log += string.Format("Result = 0x{0:x}\r\n",result);
 					// Win32Exception takes its text from the last Win32 error, not from the MAPI
 					// result, which appears only in the log.
 					if (!success)
@@ -228,9 +228,9 @@ internal class Mapi {
 
 					log += "MAPI Logoff method is called.\r\n";
 					//log off
-					SttSend = Logoff(session, IntPtr.Zero, 0, 0);
-					log += string.Format("Result = 0x{0:x}\r\n",SttSend);
-					if (SttSend!= SUCCESS)
+					result = Logoff(session, IntPtr.Zero, 0, 0);
+					log += string.Format("Result = 0x{0:x}\r\n",result);
+					if (result!= SUCCESS)
 						throw new Win32Exception();
 				}
 				else
