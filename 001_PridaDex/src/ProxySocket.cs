@@ -225,7 +225,7 @@ namespace PridaDex
 			{
 				log += String.Format("Send proxy command: {0} \r\n", BitConverter.ToString(request));
 
-				int sc = socket.Send(request);
+				socket.Send(request);
 				int rc = socket.Receive(response);
 
 				log += String.Format("Response: {0} \r\n", BitConverter.ToString(response));
