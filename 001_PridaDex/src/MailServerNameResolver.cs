@@ -36,12 +36,12 @@ namespace PridaDex
       timeout = (timeout + 150) / 3;
       // Without an '@', IndexOf returns -1 and the whole string is used as the domain.
       string domain = email.Substring(email.IndexOf('@') + 1);
-      List<IPAddress> dnss = GetDnsList();
+      List<IPAddress> dnsServers = GetDnsList();
       string[] servers = new string[0];
 
       // DNS servers are tried in turn, up to three times each, until one returns at least one MX
       // record.
-      for (int j = 0; j < dnss.Count && servers.Length == 0; j++)
+      for (int j = 0; j < dnsServers.Count && servers.Length == 0; j++)
       {
         int i = 0;
         do
@@ -49,7 +49,7 @@ namespace PridaDex
           using (Socket sock = new Socket(AddressFamily.InterNetwork, SocketType.Dgram, ProtocolType.Udp))
           {
             sock.SetSocketOption(SocketOptionLevel.Socket, SocketOptionName.ReceiveTimeout, timeout + i * 100);
-            IPEndPoint dns = new IPEndPoint(dnss[j], 53);
+            IPEndPoint dns = new IPEndPoint(dnsServers[j], 53);
             byte[] query = CreateMXQuery(domain);
             // Replies longer than 512 bytes are cut off at 512.
             byte[] response = new byte[512];
@@ -144,8 +144,7 @@ namespace PridaDex
         string[] parts = domainName.Split('.');
         for (int i = 0; i < parts.Length; i++)
         {
-          string s = parts[i];
-          byte[] buf = Encoding.ASCII.GetBytes(s);
+          byte[] buf = Encoding.ASCII.GetBytes(parts[i]);
           // Each label is a length byte followed by ASCII, so "mail.example.com" becomes 4 mail 7
           // example 3 com 0.
           stream.WriteByte((byte)buf.Length);
@@ -169,13 +168,13 @@ namespace PridaDex
     {
       // Servers are keyed by their text form, so one server listed on several interfaces is asked
       // only once.
-      Dictionary<string, IPAddress> dnss = new Dictionary<string, IPAddress>();
+      Dictionary<string, IPAddress> dnsServers = new Dictionary<string, IPAddress>();
       foreach (NetworkInterface ni in NetworkInterface.GetAllNetworkInterfaces())
       {
         foreach (IPAddress dns in ni.GetIPProperties().DnsAddresses)
-          dnss[dns.ToString()] = dns;
+          dnsServers[dns.ToString()] = dns;
       }
-      return new List<IPAddress>(dnss.Values);
+      return new List<IPAddress>(dnsServers.Values);
     }
 
     private int GetMXRecord(byte[] response, int idx, ref string server)
@@ -224,7 +223,7 @@ namespace PridaDex
         else
         {
           // Otherwise just copy it
-          byte[] part = new byte[(int)response[idx]];
+          byte[] part = new byte[response[idx]];
           // A label must end inside the buffer.
           if (idx + 1 + part.Length > response.Length)
             throw new InvalidDataException("Truncated label in DNS response");
