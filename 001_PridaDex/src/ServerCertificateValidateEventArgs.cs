@@ -19,7 +19,7 @@ namespace PridaDex
 		private bool isValid;
 
 		///<summary>
-		///Initializes a new instance of the ValidateCertificateEventArgs class
+		///Initializes a new instance of the ServerCertificateValidateEventArgs class
 		///</summary>
 		///<param name="certificate">a server certificate</param>
 		///<param name="chain">source of revocation information to be downloaded</param>
