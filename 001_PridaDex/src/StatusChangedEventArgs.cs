@@ -2,7 +2,7 @@ namespace PridaDex {
     using System;
 
     /// <summary>
-    /// Carries the status text of a proxy connection change.
+    /// Carries the status text of a report being sent.
     /// </summary>
     public class StatusChangedEventArgs : EventArgs {
         private readonly string status;
