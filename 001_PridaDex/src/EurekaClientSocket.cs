@@ -26,9 +26,9 @@ namespace PridaDex
     /// <param name="port">Remote host port</param>
     /// <param name="isTcp">Connect via TCP, otherwise - UDP protocol will be used</param>
     /// <param name="timeout">Socket receive timeout</param>
-    /// <param name="socket">Socket used to reach the remote host, directly or through a proxy</param>
+    /// <param name="proxy">Socket used to reach the remote host, directly or through a proxy</param>
     /// <exception cref="ArgumentNullException">
-    /// If <paramref name="host"/> or <paramref name="socket"/> is <see langword="null"/>.
+    /// If <paramref name="host"/> or <paramref name="proxy"/> is <see langword="null"/>.
     /// </exception>
     /// <exception cref="ArgumentException">
     /// If <paramref name="port"/> is less than 1.
@@ -36,13 +36,13 @@ namespace PridaDex
     /// If <paramref name="isTcp"/> is <see langword="false"/> and a proxy is used.
     /// </exception>
     public EurekaClientSocket(string host, int port, bool isTcp,
-      int timeout, ProxySocket socket)
+      int timeout, ProxySocket proxy)
     {
       // Both the socket and the host are required, and UDP is accepted only with a direct
       // NoProxySocket.
-      if (socket == null) throw new ArgumentNullException("proxy");
+      if (proxy == null) throw new ArgumentNullException("proxy");
       if (host == null) throw new ArgumentNullException("host");
-      if (!(socket is NoProxySocket) && !isTcp)
+      if (!(proxy is NoProxySocket) && !isTcp)
         throw new ArgumentException("UDP proxy is not supported now");
       if (port <= 0) throw new ArgumentException("Invalid port value", "port");
 
@@ -50,7 +50,7 @@ namespace PridaDex
       this.port = port;
       protocolType = isTcp ? ProtocolType.Tcp : ProtocolType.Udp;
       this.timeout = timeout;
-      this.socket = socket;
+      this.socket = proxy;
     }
 
     #region Adding support socket connection and errors events
@@ -164,16 +164,16 @@ namespace PridaDex
       // goes out in full reports 0, 1024, 2048 and 2500.
       RaiseDataSentEvent(countSent, text.Length);
       //send data by 1K
-      int k;
+      int chunkLength;
       do
       {
-        k = Math.Min(text.Length - offset, 1024);
-        if (k > 0)
+        chunkLength = Math.Min(text.Length - offset, 1024);
+        if (chunkLength > 0)
         {
           // ASCII gives one byte per character, so the byte count equals the character count;
           // SendCommand compares the result with command.Length. Non-ASCII characters become '?'.
-          byte[] buffer = Encoding.ASCII.GetBytes(text.Substring(offset, k));
-          int sent = SendBuf(buffer, k);
+          byte[] buffer = Encoding.ASCII.GetBytes(text.Substring(offset, chunkLength));
+          int sent = SendBuf(buffer, chunkLength);
           countSent += sent;
           // The offset moves on by the bytes actually sent, so whatever a partial send leaves goes
           // out on the next pass.
@@ -183,7 +183,7 @@ namespace PridaDex
           if (sent == 0) break;
         }
       }
-      while (k > 0);
+      while (chunkLength > 0);
 
       return countSent;
     }
@@ -197,13 +197,13 @@ namespace PridaDex
       string text = "";
       // The timeout is in milliseconds. Polling every 1 ms stops at the first non-empty text, and
       // an empty string means the timeout ran out.
-      long finish = Environment.TickCount;
+      long start = Environment.TickCount;
       do
       {
         text = ReceiveText();
         if (text == "") Thread.Sleep(1);
       }
-      while (text == "" && Environment.TickCount - finish < timeout);
+      while (text == "" && Environment.TickCount - start < timeout);
 
       return text;
     }
@@ -238,7 +238,7 @@ namespace PridaDex
         if (count > 0)
         {
           byte[] buffer = new byte[count];
-                          int read = ReceiveBuf(buffer, count);
+                          ReceiveBuf(buffer, count);
           string textpack = Encoding.ASCII.GetString(buffer);
           // Trailing NUL characters are trimmed before the text is added to the result and the
           // log.
@@ -246,7 +246,7 @@ namespace PridaDex
                           log += (textpack.TrimEnd('\x00'));
 
           // if there is something remained, read it for a few millisec
-          long finish = Environment.TickCount;
+          long start = Environment.TickCount;
           // After each chunk this waits up to 1000 ms for more data, so a reply split across
           // packets comes back as one text. The outer loop ends only after a full second with
           // nothing available.
@@ -255,7 +255,7 @@ namespace PridaDex
                           count = ReceiveBuf(null, -1);
             Thread.Sleep(1);
           }
-          while (count == 0 && Environment.TickCount - finish < 1000);
+          while (count == 0 && Environment.TickCount - start < 1000);
         }
       }
       while (count != 0);
