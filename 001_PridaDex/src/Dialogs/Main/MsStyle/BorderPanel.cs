@@ -43,15 +43,12 @@ namespace PridaDex.Dialogs.Main.MsStyle
 			// In OnPaint method you should always call the 
 			// base class method to ensure the event is
 			// fired for any users of the class.
-			Graphics g;
 			Pen p;
-
-			g = e.Graphics;
 
 			p = new Pen(this.BorderColor, 1);
 			// Width - 1 and Height - 1 keep the right and bottom edges inside the client area; a
 			// 100x50 panel gets a rectangle from (0,0) to (99,49).
-			g.DrawRectangle(p, new Rectangle(0, 0, this.Width - 1, this.Height - 1));
+			e.Graphics.DrawRectangle(p, new Rectangle(0, 0, this.Width - 1, this.Height - 1));
 			p.Dispose();
 
 			// Raises Paint for subscribers after the border is drawn, so their drawing lands on
