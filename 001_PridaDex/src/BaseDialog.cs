@@ -66,14 +66,14 @@ namespace PridaDex
 
         public bool IsSendOptionShowed()
         {
-            return  (((int)ExceptionDialogOptions.edoShowAttachErrorOption & (int)ExceptData.InData.Options.ExceptionDialogOptions)!=0) && ExceptData.OutData.SendError && PridaDex.Dialogs.Main.DialogLauncher.CanSendAndSave(ExceptData);
+            return  ((ExceptData.InData.Options.ExceptionDialogOptions & ExceptionDialogOptions.edoShowAttachErrorOption) != 0) && ExceptData.OutData.SendError && PridaDex.Dialogs.Main.DialogLauncher.CanSendAndSave(ExceptData);
         }
         /// <summary>
         /// The screenshot option can only appear where the send option does.
         /// </summary>
         public bool IsSendScreenshotOptionShowed()
         {
-            return IsSendOptionShowed() & (((int)ExceptData.InData.Options.ExceptionDialogOptions & (int)ExceptionDialogOptions.edoShowAttachScreenshotOption)!=0);
+            return IsSendOptionShowed() & ((ExceptData.InData.Options.ExceptionDialogOptions & ExceptionDialogOptions.edoShowAttachScreenshotOption) != 0);
         }
 
         /// <summary>
@@ -106,7 +106,7 @@ namespace PridaDex
             // The second control follows the configured default here, not later clicks on the box.
             if (control is CheckBox)
             {
-                bool canSend = ((int)PridaDex.ExceptionDialogOptions.edoSendErrorReport & (int)ExceptData.InData.Options.ExceptionDialogOptions)!=0;
+                bool canSend = (ExceptData.InData.Options.ExceptionDialogOptions & ExceptionDialogOptions.edoSendErrorReport) != 0;
                 ((CheckBox)control).Checked = canSend;
                 secondControl.Enabled = canSend;
             }
@@ -117,13 +117,13 @@ namespace PridaDex
             control.Text = ExceptData.InData.Options.GetCustomText(MessageType.mtDialog_ScreenshotMessage);
             if (control is CheckBox)
             {
-                ((CheckBox)control).Checked = ((int)ExceptionDialogOptions.edoSendScreenshot & (int)ExceptData.InData.Options.ExceptionDialogOptions)!=0;
+                ((CheckBox)control).Checked = (ExceptData.InData.Options.ExceptionDialogOptions & ExceptionDialogOptions.edoSendScreenshot) != 0;
             }
         }
         public void ArrangeCopyControl(Control control)
         {
             control.Text = ExceptData.InData.Options.GetCustomText(MessageType.mtDialog_CopyMessage);
-            control.Visible = ((int)PridaDex.ExceptionDialogOptions.edoShowCopyErrorOption & (int)ExceptData.InData.Options.ExceptionDialogOptions)!=0;
+            control.Visible = (ExceptData.InData.Options.ExceptionDialogOptions & ExceptionDialogOptions.edoShowCopyErrorOption) != 0;
         }
         public void ArrangeSupportControl(Control control)
         {
@@ -133,7 +133,7 @@ namespace PridaDex
         }
         public void ArrangeHelpControl(Control control)
         {
-            control.Visible = ((int)PridaDex.ExceptionDialogOptions.edoShowCustomButton & (int)ExceptData.InData.Options.ExceptionDialogOptions)!=0;
+            control.Visible = (ExceptData.InData.Options.ExceptionDialogOptions & ExceptionDialogOptions.edoShowCustomButton) != 0;
             control.Text = ExceptData.InData.Options.GetCustomText(MessageType.mtDialog_CustomButtonCaption);
         }
 
@@ -142,7 +142,7 @@ namespace PridaDex
             // Dialogs built without ExceptData get no topmost mode and no auto-close.
             if (ExceptData == null)
                 return;
-            this.TopMost = ((int)ExceptionDialogOptions.edoShowInTopMostMode & (int)ExceptData.InData.Options.ExceptionDialogOptions)!=0;
+            this.TopMost = (ExceptData.InData.Options.ExceptionDialogOptions & ExceptionDialogOptions.edoShowInTopMostMode) != 0;
             // Zero or negative disables auto-close. Otherwise 30 seconds becomes an interval of
             // 30000 ms.
             if (ExceptData.InData.Options.AutoCloseDialogSecs > 0)
