@@ -246,7 +246,7 @@ namespace PridaDex.Dialogs.Main.NorteRen
 				EndPanel.Height -= SendErrorReportAttachScreenshot.Height;
 
 			//switch to the simple dialog unless the detailed mode is requested
-			if ((int)ExceptionDialogOptions.eoShowInDetailedMode != ((int)ExceptData.InData.Options.ExceptionDialogOptions & (int)ExceptionDialogOptions.eoShowInDetailedMode)) details_Click(null, null);
+			if ((ExceptData.InData.Options.ExceptionDialogOptions & ExceptionDialogOptions.edoShowInDetailedMode) != ExceptionDialogOptions.edoShowInDetailedMode) details_Click(null, null);
 		}
 
 		#endregion Form Events
@@ -271,14 +271,14 @@ namespace PridaDex.Dialogs.Main.NorteRen
 			ArrangeScreenshotControl(SendErrorReportAttachScreenshot);
 
 			// Flag test pattern: the masked value equals the flag only when that bit is set.
-			Details.Visible = (int)ExceptionDialogOptions.eoShowDetailsButton == ((int)ExceptData.InData.Options.ExceptionDialogOptions & (int)ExceptionDialogOptions.eoShowDetailsButton);
+			Details.Visible = (ExceptData.InData.Options.ExceptionDialogOptions & ExceptionDialogOptions.edoShowDetailsButton) == ExceptionDialogOptions.edoShowDetailsButton;
 
 			// Clearing also removes the designer's sample row.
 			ProcessesInfoList.Items.Clear();
 			TabProcesses.Text = ExceptData.InData.Options.GetCustomText(MessageType.mtDialog_ProcessesCaption);
 			// One option controls both the Processes and Modules tabs. Without it, both pages are
 			// removed.
-			if ((int)LogOptions.loProcessesInfo == ((int)ExceptData.InData.Options.LogOptions & (int)LogOptions.loProcessesInfo))
+			if ((ExceptData.InData.Options.LogOptions & LogOptions.loProcessesInfo) == LogOptions.loProcessesInfo)
 			{
 				//Processes Info
 				// Processes that have ended since the list was taken are already left out.
@@ -515,7 +515,7 @@ namespace PridaDex.Dialogs.Main.NorteRen
 			ExceptData.OutData.SendError = SendErrorReport.Checked;
 			ExceptData.OutData.SendScreenshot = SendErrorReportAttachScreenshot.Checked;
 			// Asks for reproduction steps only when the event-log option is set.
-			if ((int)LogOptions.loEventLog == ((int)ExceptData.InData.Options.LogOptions & (int)LogOptions.loEventLog))
+			if ((ExceptData.InData.Options.LogOptions & LogOptions.loEventLog) == LogOptions.loEventLog)
 			{
 				var requestDialog = new RequestDialog(ExceptData.InData.Options.GetCustomText(MessageType.mtReproduceDialog_Caption), ExceptData.InData.Options.GetCustomText(MessageType.mtReproduceDialog_Request), ExceptData.InData.Options.GetCustomText(MessageType.mtReproduceDialog_OKButtonCaption));
 				requestDialog.ShowDialog();
