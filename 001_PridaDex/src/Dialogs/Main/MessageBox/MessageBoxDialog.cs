@@ -386,7 +386,7 @@ namespace PridaDex.Dialogs.Main.MessageBox
             this.Controls.Add(this.BottomPanel);
             this.Controls.Add(this.ErrorMessageTop);
             this.Controls.Add(this.ErrorImage);
-            this.FormBorderStyle = ((FormBorderStyle)(FormBorderStyle.FixedDialog));
+            this.FormBorderStyle = System.Windows.Forms.FormBorderStyle.FixedDialog;
             this.Name = "MessageBoxDialog";
             this.StartPosition = System.Windows.Forms.FormStartPosition.CenterParent;
             this.Text = "ExceptionDialogAdvancedMessageBox";
