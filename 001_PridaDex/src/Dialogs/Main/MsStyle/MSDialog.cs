@@ -41,7 +41,7 @@ namespace PridaDex.Dialogs.Main.MsStyle
             // Save e-mail in AdvancedXML
             XmlFileData AdvancedXML = new XmlFileData(NorteRenMisc.GetRealFileName("Advanced.xml"));
             // An empty box is stored as well and replaces any earlier address.
-            AdvancedXML["UserEmail"] = this.Email.Text.ToString();
+            AdvancedXML["UserEmail"] = this.Email.Text;
             AdvancedXML.Save();
 
             this.ExceptData.OutData.UserEmail = Email.Text;
