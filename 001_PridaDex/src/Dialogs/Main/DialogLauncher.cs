@@ -39,8 +39,7 @@ namespace PridaDex.Dialogs.Main
         public static void RunSend(ExceptionData exceptData)
         {
             threadExceptData = exceptData;
-            bool runOnSeparateThread = RunOnSeparatedThread();
-            if (runOnSeparateThread)
+            if (RunOnSeparatedThread())
             {
                 // The thread gets its own report, so a later RunSend cannot swap it.
                 sendThread = new Thread(EntireSends);

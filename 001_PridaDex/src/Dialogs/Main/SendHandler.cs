@@ -868,10 +868,9 @@ namespace PridaDex.Dialogs.Main
             //=============================================================
             //Set sendig dialog position(if it needs)
             //=============================================================
-            var runOnSeparatedThread = RunOnSeparatedThread();
             // In web mode or separated-thread mode, the dialog becomes a tool window in the
             // bottom-right corner of the working area instead of being centred.
-            if (runOnSeparatedThread)
+            if (RunOnSeparatedThread())
             {
                 indicator.FormBorderStyle = FormBorderStyle.FixedToolWindow;
 
