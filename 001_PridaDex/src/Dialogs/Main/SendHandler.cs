@@ -155,7 +155,7 @@ namespace PridaDex.Dialogs.Main
             {
                 // The form belongs to the dialog thread, so closing is posted there. closeDialog
                 // sets the flag that lets the form accept the close.
-                indicator.BeginInvoke(new Close_Delegate(() => { indicator.closeDialog(); }));
+                indicator.BeginInvoke(new MethodInvoker(() => { indicator.closeDialog(); }));
             }
 
             // Temporary files are removed only after both sends have finished with them.
@@ -963,8 +963,6 @@ namespace PridaDex.Dialogs.Main
             srSent = 1,
             srError = 2
         }
-
-        private delegate void Close_Delegate();
 
         private string ConnectionTypeToString(ConnectionType connectionType)
         {
