@@ -39,10 +39,10 @@ namespace PridaDex
         /// <summary>
         /// This path does not increase the shared counter.
         /// </summary>
-        public BaseDialog(ExceptionData options) : base()
+        public BaseDialog(ExceptionData exceptData) : base()
         {
             InitializeComponent();
-            __ExceptData = options;
+            __ExceptData = exceptData;
         }
 
         protected override CreateParams CreateParams {
@@ -82,7 +82,7 @@ namespace PridaDex
         /// </summary>
         public bool ArrangeRestartControl(Control control)
         {
-            bool canMessage = ExceptData.InData.Options.TerminateBtnOperation != TerminateBtnOperation.tbNone & !(Times < ExceptData.InData.Options.ErrorsNumberToShowTerminateBtn);
+            bool canShowRestart = ExceptData.InData.Options.TerminateBtnOperation != TerminateBtnOperation.tbNone & !(Times < ExceptData.InData.Options.ErrorsNumberToShowTerminateBtn);
             switch (ExceptData.InData.Options.TerminateBtnOperation)
             {
                 case TerminateBtnOperation.tbRestart:
@@ -92,8 +92,8 @@ namespace PridaDex
                     control.Text = ExceptData.InData.Options.GetCustomText(MessageType.mtDialog_TerminateButtonCaption);
                     break;
             }
-            control.Visible = canMessage;
-            return canMessage;
+            control.Visible = canShowRestart;
+            return canShowRestart;
         }
         public void ArrangeErrorControl(Control control)
         {
