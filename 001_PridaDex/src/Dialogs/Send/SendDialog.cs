@@ -39,9 +39,9 @@ namespace PridaDex.Dialogs.Send
             Application.DoEvents();
         }
 
-        public SendDialog(ExceptionData options)
+        public SendDialog(ExceptionData exceptData)
         {
-            exceptData = options;
+            this.exceptData = exceptData;
             //
             // Required for Windows Form Designer support
             //
