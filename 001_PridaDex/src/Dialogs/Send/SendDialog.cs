@@ -58,13 +58,13 @@ namespace PridaDex.Dialogs.Send
         /// <summary>
         /// Makes the icon's light gray (240, 240, 240) background transparent.
         /// </summary>
-        private void emailSendDialog_Load(object sender, EventArgs e)
+        private void SendDialog_Load(object sender, EventArgs e)
         {
             ((Bitmap)pictureBox1.Image).MakeTransparent(Color.FromArgb(240, 240, 240));
             Text = exceptData.InData.Options.GetCustomText(MessageType.mtSendDialog_Caption);
         }
 
-        private void emailSendDialog_FormClosing(object sender, FormClosingEventArgs e)
+        private void SendDialog_FormClosing(object sender, FormClosingEventArgs e)
         {
             if (e.CloseReason == CloseReason.UserClosing)
                 e.Cancel = !canClose;
@@ -192,8 +192,8 @@ namespace PridaDex.Dialogs.Send
             this.ShowInTaskbar = false;
             this.StartPosition = System.Windows.Forms.FormStartPosition.CenterScreen;
             this.Text = "EmailSendDialogBase";
-            this.Load += new System.EventHandler(this.emailSendDialog_Load);
-            this.FormClosing += new System.Windows.Forms.FormClosingEventHandler(this.emailSendDialog_FormClosing);
+            this.Load += new System.EventHandler(this.SendDialog_Load);
+            this.FormClosing += new System.Windows.Forms.FormClosingEventHandler(this.SendDialog_FormClosing);
             ((System.ComponentModel.ISupportInitialize)(this.pictureBox1)).EndInit();
             this.ResumeLayout(false);
             this.PerformLayout();
