@@ -15,11 +15,11 @@ namespace PridaDex.Dialogs.Main.MsStyle
             InitializeComponent();
         }
 
-        public MSDialog(ExceptionData logData)
+        public MSDialog(ExceptionData exceptData)
         {
             InitializeComponent();
             // Must be set before UpdateLayout, which reads ExceptData.
-            ExceptData = logData;
+            ExceptData = exceptData;
 
             this.UpdateLayout();
         }
