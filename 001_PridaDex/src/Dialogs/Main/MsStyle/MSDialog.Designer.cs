@@ -350,7 +350,7 @@ namespace PridaDex.Dialogs.Main.MsStyle
             this.Name = "MSDialog";
             this.StartPosition = System.Windows.Forms.FormStartPosition.CenterScreen;
             this.Text = "Error occurred";
-            this.Load += new System.EventHandler(this.exceptionDialogSimple_Load);
+            this.Load += new System.EventHandler(this.MSDialog_Load);
             this.MainTable.ResumeLayout(false);
             this.TopMessagePanel.ResumeLayout(false);
             ((System.ComponentModel.ISupportInitialize)(this.ErrorImage)).EndInit();

@@ -110,7 +110,7 @@ namespace PridaDex.Dialogs.Main.MsStyle
             Close();
         }
 
-        private void exceptionDialogSimple_Load(object sender, EventArgs e)
+        private void MSDialog_Load(object sender, EventArgs e)
         {
             ((Bitmap)ErrorImage.Image).MakeTransparent(Color.FromArgb(255, 251, 82));
 
