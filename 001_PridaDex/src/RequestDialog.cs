@@ -26,14 +26,14 @@ namespace PridaDex {
     /// <summary>
     /// Initializes a new instance of the RequestDialog class.
     /// </summary>
-    public RequestDialog(string ReproduceCaption, string ReproduceText,
-    					 string OKText) {
+    public RequestDialog(string caption, string requestText,
+    					 string okText) {
       InitializeComponent();
       // InitializeComponent must run first, because it creates the controls whose texts are set
       // here.
-      this.Text = ReproduceCaption;
-      lblReproduce.Text = ReproduceText;
-      OK.Text = OKText;
+      this.Text = caption;
+      lblReproduce.Text = requestText;
+      OK.Text = okText;
     }
 
     public string ReproduceText {
