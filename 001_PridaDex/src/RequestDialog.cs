@@ -45,7 +45,7 @@ namespace PridaDex {
     /// <summary>
     /// OK sets OK and Escape sets Cancel, so callers can tell the two apart.
     /// </summary>
-    private void btnOK_Click(object sender, EventArgs e) {
+    private void OK_Click(object sender, EventArgs e) {
       DialogResult = DialogResult.OK;
       Close();
     }
@@ -93,7 +93,7 @@ namespace PridaDex {
       this.OK.TabIndex = 11;
       this.OK.Text = "&OK";
       this.OK.UseVisualStyleBackColor = true;
-      this.OK.Click += new System.EventHandler(this.btnOK_Click);
+      this.OK.Click += new System.EventHandler(this.OK_Click);
       // 
       // txtReproduce
       // 
