@@ -96,7 +96,7 @@ namespace PridaDex.Dialogs.Main.MessageBox
             ArrangeScreenshotControl(SendErrorReportAttachScreenshot);
         }
 
-        private void ExceptionDialogAdvancedMessageBox_Load(object sender, EventArgs e)
+        private void MessageBoxDialog_Load(object sender, EventArgs e)
         {
             //Setup the images...
             ((Bitmap)ErrorImage.Image).MakeTransparent(Color.FromArgb(255, 251, 82));
@@ -390,7 +390,7 @@ namespace PridaDex.Dialogs.Main.MessageBox
             this.Name = "MessageBoxDialog";
             this.StartPosition = System.Windows.Forms.FormStartPosition.CenterParent;
             this.Text = "ExceptionDialogAdvancedMessageBox";
-            this.Load += new System.EventHandler(this.ExceptionDialogAdvancedMessageBox_Load);
+            this.Load += new System.EventHandler(this.MessageBoxDialog_Load);
             ((System.ComponentModel.ISupportInitialize)(this.ErrorImage)).EndInit();
             this.BottomPanel.ResumeLayout(false);
             this.BottomPanel.PerformLayout();
