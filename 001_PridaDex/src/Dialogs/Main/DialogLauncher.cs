@@ -42,16 +42,16 @@ namespace PridaDex.Dialogs.Main
             if (RunOnSeparatedThread())
             {
                 // The thread gets its own report, so a later RunSend cannot swap it.
-                sendThread = new Thread(EntireSends);
+                sendThread = new Thread(RunSendHandler);
                 sendThread.Start(exceptData);
             }
             else
             {
-                EntireSends(exceptData);
+                RunSendHandler(exceptData);
             }
         }
 
-        private static void EntireSends(object exceptData)
+        private static void RunSendHandler(object exceptData)
         {
             SendHandler handler = new SendHandler((ExceptionData)exceptData);
             handler.SendMessage();
