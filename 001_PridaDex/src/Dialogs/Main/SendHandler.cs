@@ -132,11 +132,11 @@ namespace PridaDex.Dialogs.Main
             Application.DoEvents();
 
             //send email
-            var res1 = SendEmailMessage();
+            var emailResult = SendEmailMessage();
 
             // E-mail and web results are reported separately, so with both channels on the user
             // can see two message boxes.
-            CheckSuccessSent(res1);
+            CheckSuccessSent(emailResult);
 
             Application.DoEvents();
 
@@ -144,9 +144,9 @@ namespace PridaDex.Dialogs.Main
             string resMsg;
             HttpResponse resp;
             // The web sender fills resMsg and resp, but they are not used further here.
-            SendMsgResult res2 = SendWebMessage(out resMsg, out resp);
+            SendMsgResult webResult = SendWebMessage(out resMsg, out resp);
 
-            CheckSuccessSent(res2);
+            CheckSuccessSent(webResult);
 
             Application.DoEvents();
 
@@ -387,11 +387,11 @@ namespace PridaDex.Dialogs.Main
 
             // Read from the executing assembly, the one holding this handler, not from the
             // assembly that threw.
-            var aboutAssembly = 
+            var descriptionAttribute = 
                 (System.Reflection.AssemblyDescriptionAttribute)Attribute.GetCustomAttribute(
                     System.Reflection.Assembly.GetExecutingAssembly(), typeof(System.Reflection.AssemblyDescriptionAttribute));
 
-            Environment.SetEnvironmentVariable("_MainModuleDesc", aboutAssembly?.Description);
+            Environment.SetEnvironmentVariable("_MainModuleDesc", descriptionAttribute?.Description);
             // Keeps the part after the last backslash, e.g. "C:\App\Tool.dll" gives "Tool.dll".
             Environment.SetEnvironmentVariable("_MainModuleName", System.Reflection.Assembly.GetExecutingAssembly().Location.Substring(System.Reflection.Assembly.GetExecutingAssembly().Location.LastIndexOf("\\") + 1));
             Environment.SetEnvironmentVariable("_MainModuleVer", System.Reflection.Assembly.GetExecutingAssembly().GetName().Version.ToString());
