@@ -898,7 +898,7 @@ namespace PridaDex.Dialogs.Main
         }
 
 
-        private bool sendSmtpClient(string message, Smtp _smtp, bool useSSL)
+        private bool sendSmtpClient(string message, Smtp smtp, bool useSSL)
         {
             //Local function for SmtpClient
 
@@ -922,14 +922,14 @@ namespace PridaDex.Dialogs.Main
                 attachments,
                 null,
                 useSSL,
-                _smtp,
+                smtp,
                 ExceptData);
         }
 
         /// <summary>
         /// Unlike sendSmtpClient, this passes no host, port 25 and no credentials.
         /// </summary>
-        private bool sendSmtpServer(string message, Smtp _smtp)
+        private bool sendSmtpServer(string message, Smtp smtp)
         {
             //Local function for SmtpServer
 
@@ -949,7 +949,7 @@ namespace PridaDex.Dialogs.Main
                 attachments,
                 null,
                 false,
-                _smtp,
+                smtp,
                 ExceptData);
         }
 
