@@ -91,7 +91,7 @@ namespace PridaDex.Dialogs.Main
         /// Set on the dialog thread in CreateSendDialog and stays null when no dialog is shown. The
         /// tracker senders receive it as it is.
         /// </summary>
-        SendDialog indicator = null;
+        SendDialog sendDialog = null;
 
         /// <summary>
         /// An empty string means no file was made, and the cleanup in RunSendMessage skips it.
@@ -125,7 +125,7 @@ namespace PridaDex.Dialogs.Main
                 showThreadSend.Start();
                 // Waits for the form's handle: a close posted before it exists would be dropped
                 // and the dialog would stay open.
-                while (showThreadSend.IsAlive && (indicator == null || !indicator.IsHandleCreated))
+                while (showThreadSend.IsAlive && (sendDialog == null || !sendDialog.IsHandleCreated))
                     Thread.Sleep(10);
             }
 
@@ -151,11 +151,11 @@ namespace PridaDex.Dialogs.Main
             Application.DoEvents();
 
             //Close form
-            if (indicator != null && indicator.IsHandleCreated)
+            if (sendDialog != null && sendDialog.IsHandleCreated)
             {
                 // The form belongs to the dialog thread, so closing is posted there. closeDialog
                 // sets the flag that lets the form accept the close.
-                indicator.BeginInvoke(new MethodInvoker(() => { indicator.closeDialog(); }));
+                sendDialog.BeginInvoke(new MethodInvoker(() => { sendDialog.closeDialog(); }));
             }
 
             // Temporary files are removed only after both sends have finished with them.
@@ -657,7 +657,7 @@ namespace PridaDex.Dialogs.Main
                 case WebSendMode.wsmBugZilla:
                     // The tracker modes post zipFile directly instead of the attachment list. They
                     // get the dialog for progress, which may be null.
-                    var bssr = new HttpBugzillaSendReport<HttpConnection>(indicator);
+                    var bssr = new HttpBugzillaSendReport<HttpConnection>(sendDialog);
                     sendReportRes = bssr.PostBug(SystemInfo.GetProgramVersion(),
                         ExceptData.InData.Error.GetType().ToString(),
                         ExceptData.InData.ErrorMessage,
@@ -676,7 +676,7 @@ namespace PridaDex.Dialogs.Main
                     break;
 
                 case WebSendMode.wsmFogBugz:
-                    var fbsr = new HttpFogBugzSendReport<HttpConnection>(indicator);
+                    var fbsr = new HttpFogBugzSendReport<HttpConnection>(sendDialog);
                     sendReportRes = fbsr.PostBug(SystemInfo.GetProgramVersion(),
                         ExceptData.InData.Error.GetType().ToString(),
                         ExceptData.InData.ErrorMessage,
@@ -695,7 +695,7 @@ namespace PridaDex.Dialogs.Main
                     break;
 
                 case WebSendMode.wsmMantis:
-                    var msr = new HttpMantisSendReport<HttpConnection>(indicator);
+                    var msr = new HttpMantisSendReport<HttpConnection>(sendDialog);
                     sendReportRes = msr.PostBug(SystemInfo.GetProgramVersion(),
                         ExceptData.InData.Error.GetType().ToString(),
                         ExceptData.InData.ErrorMessage,
@@ -851,18 +851,18 @@ namespace PridaDex.Dialogs.Main
             //=============================================================
             //Set Event for SendDialog
             //=============================================================
-            indicator = new SendDialog(ExceptData);
+            sendDialog = new SendDialog(ExceptData);
 
             // Handlers are attached only here, so progress reported before this thread gets this
             // far is not shown.
-            StatusChanged += indicator.onStatusChanged;
-            DataSent += indicator.onDataSent;
+            StatusChanged += sendDialog.onStatusChanged;
+            DataSent += sendDialog.onDataSent;
 
-            _smtp.StatusChanged += indicator.onStatusChanged;
-            _smtp.DataSent += indicator.onDataSent;
+            _smtp.StatusChanged += sendDialog.onStatusChanged;
+            _smtp.DataSent += sendDialog.onDataSent;
             //=============================================================
 
-            indicator.Text = ExceptData.InData.Options.GetCustomText(MessageType.mtSendDialog_Caption);
+            sendDialog.Text = ExceptData.InData.Options.GetCustomText(MessageType.mtSendDialog_Caption);
 
 
             //=============================================================
@@ -872,14 +872,14 @@ namespace PridaDex.Dialogs.Main
             // bottom-right corner of the working area instead of being centred.
             if (RunOnSeparatedThread())
             {
-                indicator.FormBorderStyle = FormBorderStyle.FixedToolWindow;
+                sendDialog.FormBorderStyle = FormBorderStyle.FixedToolWindow;
 
                 // E.g. a working area ending at 1920×1040 with a 312×90 dialog gives Left 1608 and
                 // Top 950.
-                var screenBounds = Screen.GetWorkingArea(indicator);
+                var screenBounds = Screen.GetWorkingArea(sendDialog);
 
-                indicator.Left = screenBounds.Right - indicator.Width;
-                indicator.Top = screenBounds.Bottom - indicator.Height;
+                sendDialog.Left = screenBounds.Right - sendDialog.Width;
+                sendDialog.Top = screenBounds.Bottom - sendDialog.Height;
             }
             //=============================================================
 
@@ -887,7 +887,7 @@ namespace PridaDex.Dialogs.Main
             //=============================================================
             //Show sending dialog
             //=============================================================
-            Application.Run(indicator);
+            Application.Run(sendDialog);
             //=============================================================
         }
 
