@@ -350,10 +350,10 @@ namespace PridaDex.Dialogs.Main.NorteRen
 				var arrModules = new ProcessModule[modules.Count];
 				for (int i = 0; i < arrModules.Length; i++)
 					arrModules[i] = modules[i];
-				var moduleIds = new long[arrModules.Length];
+				var baseAddresses = new long[arrModules.Length];
 				for (int i = 0; i < arrModules.Length; i++)
-					moduleIds[i] = arrModules[i].BaseAddress.ToInt64();
-				Array.Sort(moduleIds, arrModules);
+					baseAddresses[i] = arrModules[i].BaseAddress.ToInt64();
+				Array.Sort(baseAddresses, arrModules);
 				foreach (var m in arrModules)
 				{
 					ListViewItem item = new ListViewItem(new string[7]);
@@ -383,7 +383,7 @@ namespace PridaDex.Dialogs.Main.NorteRen
 			CallStackInfoList.Items.Clear();
 			//Call Stack Info
 			Exception ex = ExceptData.InData.Error;
-			bool WarningRequiredNumbers = true;
+			bool showLineNumbersWarning = true;
 			while (ex != null)
 			{
 				// One group per exception in the chain, outermost first, keyed by the exception's
@@ -409,17 +409,17 @@ namespace PridaDex.Dialogs.Main.NorteRen
 					if (methodBase.DeclaringType == null) methodClassName = "[External]";
 					else methodClassName = methodBase.DeclaringType.Namespace + "." + methodBase.DeclaringType.Name;
 					ParameterInfo[] methodParameters = methodBase.GetParameters();
-					// Flag is true only before the first parameter, so ", " goes between
+					// isFirstParameter is true only before the first parameter, so ", " goes between
 					// parameters. The result looks like "Run(Int32 count, String name)".
-					bool Flag = true;
+					bool isFirstParameter = true;
 					methodName += "(";
 					foreach (ParameterInfo methodParameter in methodParameters)
 					{
-						if (!Flag)
+						if (!isFirstParameter)
 						{
 							methodName += ", ";
 						}
-						Flag = false;
+						isFirstParameter = false;
 						methodName += methodParameter.ParameterType.Name + " " + methodParameter.Name;
 					}
 					methodName += ")";
@@ -434,16 +434,16 @@ namespace PridaDex.Dialogs.Main.NorteRen
 					}
 					// A line number of 0 means the frame carries no line information.
 					string line = stackFrame.GetFileLineNumber().ToString();
-					WarningRequiredNumbers = WarningRequiredNumbers && (line == "0");
+					showLineNumbersWarning = showLineNumbersWarning && (line == "0");
 					string column = stackFrame.GetFileColumnNumber().ToString();
 					// Only an empty Source is replaced. The replacement is the app domain's
 					// friendly name, cut at the first ", ".
-					string message = ex.Source;
-					if (message == "")
+					string source = ex.Source;
+					if (source == "")
 					{
-						message = System.IO.Path.GetFileName(AppDomain.CurrentDomain.FriendlyName);
-						int n = message.IndexOf(", ");
-						if (n >= 0) message = message.Remove(n, message.Length - n);
+						source = System.IO.Path.GetFileName(AppDomain.CurrentDomain.FriendlyName);
+						int n = source.IndexOf(", ");
+						if (n >= 0) source = source.Remove(n, source.Length - n);
 					}
 
 					//CallStack Item
@@ -452,7 +452,7 @@ namespace PridaDex.Dialogs.Main.NorteRen
 					// This is the IL offset as eight hex digits, e.g. 26 becomes "0000001A", not a
 					// native address.
 					item.SubItems[0].Text = stackFrame.GetILOffset().ToString("X8");
-					item.SubItems[1].Text = message;
+					item.SubItems[1].Text = source;
 					item.SubItems[2].Text = fileName;
 					item.SubItems[3].Text = methodClassName;
 					item.SubItems[4].Text = methodName;
@@ -468,7 +468,7 @@ namespace PridaDex.Dialogs.Main.NorteRen
 				}
 				ex = ex.InnerException;
 			}
-			CallStackNumbersWarning.Visible = WarningRequiredNumbers;
+			CallStackNumbersWarning.Visible = showLineNumbersWarning;
 
 			// Shows the log text for the last index, Count - 1.
 			LogFileTextBox.Text = ExceptData.InData.Log.GetItemsGenerals(ExceptData.InData.Log.Count - 1);
@@ -486,22 +486,22 @@ namespace PridaDex.Dialogs.Main.NorteRen
 		/// </summary>
 		private void details_Click(object sender, EventArgs e)
 		{
-			var detailsDialog = new MessageBoxDialog(ExceptData);
-			detailsDialog.CheckBox_SendChecked = SendErrorReport.Checked;
-			detailsDialog.CheckBox_AttachScreenshotChecked = SendErrorReportAttachScreenshot.Checked;
-			detailsDialog.CheckBox_CopyToClipboardChecked = CopyToClipboard.Checked;
+			var messageBoxDialog = new MessageBoxDialog(ExceptData);
+			messageBoxDialog.CheckBox_SendChecked = SendErrorReport.Checked;
+			messageBoxDialog.CheckBox_AttachScreenshotChecked = SendErrorReportAttachScreenshot.Checked;
+			messageBoxDialog.CheckBox_CopyToClipboardChecked = CopyToClipboard.Checked;
 
 			Visible = false;
-			DialogResult resultDilog = detailsDialog.ShowDialog();
-			if (resultDilog == DialogResult.Cancel)
+			DialogResult result = messageBoxDialog.ShowDialog();
+			if (result == DialogResult.Cancel)
 				Visible = true;
 			else
-				DialogResult = resultDilog;
-			SendErrorReport.Checked = detailsDialog.CheckBox_SendChecked;
-			SendErrorReportAttachScreenshot.Checked = detailsDialog.CheckBox_AttachScreenshotChecked;
+				DialogResult = result;
+			SendErrorReport.Checked = messageBoxDialog.CheckBox_SendChecked;
+			SendErrorReportAttachScreenshot.Checked = messageBoxDialog.CheckBox_AttachScreenshotChecked;
 			// The screenshot option is usable only while sending is checked.
-			SendErrorReportAttachScreenshot.Enabled = detailsDialog.CheckBox_SendChecked;
-			CopyToClipboard.Checked = detailsDialog.CheckBox_CopyToClipboardChecked;
+			SendErrorReportAttachScreenshot.Enabled = messageBoxDialog.CheckBox_SendChecked;
+			CopyToClipboard.Checked = messageBoxDialog.CheckBox_CopyToClipboardChecked;
 		}
 
 		/// <summary>
@@ -581,13 +581,13 @@ namespace PridaDex.Dialogs.Main.NorteRen
 			string address = list.FocusedItem.SubItems[0].Text;
 			string module = list.FocusedItem.SubItems[1].Text;
 			string unit = list.FocusedItem.SubItems[2].Text;
-			string cClass = list.FocusedItem.SubItems[3].Text;
+			string className = list.FocusedItem.SubItems[3].Text;
 			string proc = list.FocusedItem.SubItems[4].Text;
 			string srcLine = list.FocusedItem.SubItems[5].Text;
 			int line = !String.IsNullOrEmpty(srcLine) ? Int32.Parse(srcLine.Split('[', ']')[0]) : 0;
 			int col = !String.IsNullOrEmpty(srcLine) ? Int32.Parse(srcLine.Split('[', ']')[1]) : 0;
 
-			PridaDex.Ipc.TcpSender.SendMessage(module, unit, cClass, proc, line, col);
+			PridaDex.Ipc.TcpSender.SendMessage(module, unit, className, proc, line, col);
 		}
 
 		/// <summary>
