@@ -197,7 +197,7 @@ namespace PridaDex.Dialogs.Main.NorteRen
 
 		#region Form Events
 
-		private void exceptionDialogAdvanced_Load(object sender, EventArgs e)
+		private void NorteRenDialog_Load(object sender, EventArgs e)
 		{
 			//Set transparent error icon
 			((Bitmap)ErrorImage.Image).MakeTransparent(Color.FromArgb(255, 251, 82));
@@ -508,7 +508,7 @@ namespace PridaDex.Dialogs.Main.NorteRen
 		/// The dialog is hidden first, so the reproduce prompt and the sending run without it on
 		/// screen. OutData is filled before RunSend reads it.
 		/// </summary>
-		private void oK_Click(object sender, EventArgs e)
+		private void OK_Click(object sender, EventArgs e)
 		{
 			Hide();
 			ExceptData.OutData.CopyToClipboard = CopyToClipboard.Checked;
@@ -774,7 +774,7 @@ namespace PridaDex.Dialogs.Main.NorteRen
 			this.OK.TabIndex = 5;
 			this.OK.Text = "&OK";
 			this.OK.UseVisualStyleBackColor = true;
-			this.OK.Click += new System.EventHandler(this.oK_Click);
+			this.OK.Click += new System.EventHandler(this.OK_Click);
 			// 
 			// BottomRightPanel
 			// 
@@ -1299,7 +1299,7 @@ namespace PridaDex.Dialogs.Main.NorteRen
 			this.Name = "NorteRenDialog";
 			this.ShowIcon = false;
 			this.StartPosition = System.Windows.Forms.FormStartPosition.Manual;
-			this.Load += new System.EventHandler(this.exceptionDialogAdvanced_Load);
+			this.Load += new System.EventHandler(this.NorteRenDialog_Load);
 			this.FormClosed += new System.Windows.Forms.FormClosedEventHandler(this.NorteRenDialog_FormClosed);
 			this.Move += new System.EventHandler(this.NorteRenDialog_Move);
 			this.Resize += new System.EventHandler(this.NorteRenDialog_Resize);
