@@ -635,13 +635,13 @@ namespace PridaDex.Dialogs.Main.NorteRen
 			this.CallStackNumbersWarning = new System.Windows.Forms.Label();
 			this.TabModules = new System.Windows.Forms.TabPage();
 			this.ModulesInfoList = new System.Windows.Forms.ListView();
-			this._Handle = new System.Windows.Forms.ColumnHeader();
+			this.ModuleHandle = new System.Windows.Forms.ColumnHeader();
 			this.ModuleName = new System.Windows.Forms.ColumnHeader();
 			this.Description = new System.Windows.Forms.ColumnHeader();
 			this.Version = new System.Windows.Forms.ColumnHeader();
-			this._Size = new System.Windows.Forms.ColumnHeader();
+			this.ModuleSize = new System.Windows.Forms.ColumnHeader();
 			this.Modified = new System.Windows.Forms.ColumnHeader();
-			this.Path = new System.Windows.Forms.ColumnHeader();
+			this.ModulePath = new System.Windows.Forms.ColumnHeader();
 			this.ModulesInfoTitle = new System.Windows.Forms.Label();
 			this.TabProcesses = new System.Windows.Forms.TabPage();
 			this.ProcessesInfoList = new System.Windows.Forms.ListView();
@@ -1029,13 +1029,13 @@ namespace PridaDex.Dialogs.Main.NorteRen
 			// ModulesInfoList
 			// 
 			this.ModulesInfoList.Columns.AddRange(new System.Windows.Forms.ColumnHeader[] {
-            this._Handle,
+            this.ModuleHandle,
             this.ModuleName,
             this.Description,
             this.Version,
-            this._Size,
+            this.ModuleSize,
             this.Modified,
-            this.Path});
+            this.ModulePath});
 			this.ModulesInfoList.Dock = System.Windows.Forms.DockStyle.Fill;
 			this.ModulesInfoList.FullRowSelect = true;
 			this.ModulesInfoList.Items.AddRange(new System.Windows.Forms.ListViewItem[] {
@@ -1057,10 +1057,10 @@ namespace PridaDex.Dialogs.Main.NorteRen
 			this.ModulesInfoList.UseCompatibleStateImageBehavior = false;
 			this.ModulesInfoList.View = System.Windows.Forms.View.Details;
 			// 
-			// _Handle
+			// ModuleHandle
 			// 
-			this._Handle.Text = "Handle";
-			this._Handle.Width = 100;
+			this.ModuleHandle.Text = "Handle";
+			this.ModuleHandle.Width = 100;
 			// 
 			// ModuleName
 			// 
@@ -1077,19 +1077,19 @@ namespace PridaDex.Dialogs.Main.NorteRen
 			this.Version.Text = "Version";
 			this.Version.Width = 80;
 			// 
-			// _Size
+			// ModuleSize
 			// 
-			this._Size.Text = "Size";
+			this.ModuleSize.Text = "Size";
 			// 
 			// Modified
 			// 
 			this.Modified.Text = "Modified";
 			this.Modified.Width = 100;
 			// 
-			// Path
+			// ModulePath
 			// 
-			this.Path.Text = "Path";
-			this.Path.Width = 350;
+			this.ModulePath.Text = "Path";
+			this.ModulePath.Width = 350;
 			// 
 			// ModulesInfoTitle
 			// 
@@ -1364,13 +1364,13 @@ namespace PridaDex.Dialogs.Main.NorteRen
 		private System.Windows.Forms.Label CallStackInfoTitle;
 		private System.Windows.Forms.TabPage TabModules;
 		private System.Windows.Forms.ListView ModulesInfoList;
-		private System.Windows.Forms.ColumnHeader _Handle;
+		private System.Windows.Forms.ColumnHeader ModuleHandle;
 		private System.Windows.Forms.ColumnHeader ModuleName;
 		private System.Windows.Forms.ColumnHeader Description;
 		private System.Windows.Forms.ColumnHeader Version;
-		private System.Windows.Forms.ColumnHeader _Size;
+		private System.Windows.Forms.ColumnHeader ModuleSize;
 		private System.Windows.Forms.ColumnHeader Modified;
-		private System.Windows.Forms.ColumnHeader Path;
+		private System.Windows.Forms.ColumnHeader ModulePath;
 		private System.Windows.Forms.Label ModulesInfoTitle;
 		private System.Windows.Forms.TabPage TabProcesses;
 		private System.Windows.Forms.ListView ProcessesInfoList;
