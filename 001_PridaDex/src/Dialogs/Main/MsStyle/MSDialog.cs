@@ -15,11 +15,11 @@ namespace PridaDex.Dialogs.Main.MsStyle
             InitializeComponent();
         }
 
-        public MSDialog(ExceptionData logData)
+        public MSDialog(ExceptionData exceptData)
         {
             InitializeComponent();
             // Must be set before UpdateLayout, which reads ExceptData.
-            ExceptData = logData;
+            ExceptData = exceptData;
 
             this.UpdateLayout();
         }
@@ -41,7 +41,7 @@ namespace PridaDex.Dialogs.Main.MsStyle
             // Save e-mail in AdvancedXML
             XmlFileData AdvancedXML = new XmlFileData(NorteRenMisc.GetRealFileName("Advanced.xml"));
             // An empty box is stored as well and replaces any earlier address.
-            AdvancedXML["UserEmail"] = this.Email.Text.ToString();
+            AdvancedXML["UserEmail"] = this.Email.Text;
             AdvancedXML.Save();
 
             this.ExceptData.OutData.UserEmail = Email.Text;
@@ -110,7 +110,7 @@ namespace PridaDex.Dialogs.Main.MsStyle
             Close();
         }
 
-        private void exceptionDialogSimple_Load(object sender, EventArgs e)
+        private void MSDialog_Load(object sender, EventArgs e)
         {
             ((Bitmap)ErrorImage.Image).MakeTransparent(Color.FromArgb(255, 251, 82));
 

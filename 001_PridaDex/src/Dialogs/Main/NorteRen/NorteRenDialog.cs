@@ -197,7 +197,7 @@ namespace PridaDex.Dialogs.Main.NorteRen
 
 		#region Form Events
 
-		private void exceptionDialogAdvanced_Load(object sender, EventArgs e)
+		private void NorteRenDialog_Load(object sender, EventArgs e)
 		{
 			//Set transparent error icon
 			((Bitmap)ErrorImage.Image).MakeTransparent(Color.FromArgb(255, 251, 82));
@@ -246,7 +246,7 @@ namespace PridaDex.Dialogs.Main.NorteRen
 				EndPanel.Height -= SendErrorReportAttachScreenshot.Height;
 
 			//switch to the simple dialog unless the detailed mode is requested
-			if ((int)ExceptionDialogOptions.eoShowInDetailedMode != ((int)ExceptData.InData.Options.ExceptionDialogOptions & (int)ExceptionDialogOptions.eoShowInDetailedMode)) details_Click(null, null);
+			if ((ExceptData.InData.Options.ExceptionDialogOptions & ExceptionDialogOptions.edoShowInDetailedMode) != ExceptionDialogOptions.edoShowInDetailedMode) details_Click(null, null);
 		}
 
 		#endregion Form Events
@@ -271,14 +271,14 @@ namespace PridaDex.Dialogs.Main.NorteRen
 			ArrangeScreenshotControl(SendErrorReportAttachScreenshot);
 
 			// Flag test pattern: the masked value equals the flag only when that bit is set.
-			Details.Visible = (int)ExceptionDialogOptions.eoShowDetailsButton == ((int)ExceptData.InData.Options.ExceptionDialogOptions & (int)ExceptionDialogOptions.eoShowDetailsButton);
+			Details.Visible = (ExceptData.InData.Options.ExceptionDialogOptions & ExceptionDialogOptions.edoShowDetailsButton) == ExceptionDialogOptions.edoShowDetailsButton;
 
 			// Clearing also removes the designer's sample row.
 			ProcessesInfoList.Items.Clear();
 			TabProcesses.Text = ExceptData.InData.Options.GetCustomText(MessageType.mtDialog_ProcessesCaption);
 			// One option controls both the Processes and Modules tabs. Without it, both pages are
 			// removed.
-			if ((int)LogOptions.loProcessesInfo == ((int)ExceptData.InData.Options.LogOptions & (int)LogOptions.loProcessesInfo))
+			if ((ExceptData.InData.Options.LogOptions & LogOptions.loProcessesInfo) == LogOptions.loProcessesInfo)
 			{
 				//Processes Info
 				// Processes that have ended since the list was taken are already left out.
@@ -350,10 +350,10 @@ namespace PridaDex.Dialogs.Main.NorteRen
 				var arrModules = new ProcessModule[modules.Count];
 				for (int i = 0; i < arrModules.Length; i++)
 					arrModules[i] = modules[i];
-				var moduleIds = new long[arrModules.Length];
+				var baseAddresses = new long[arrModules.Length];
 				for (int i = 0; i < arrModules.Length; i++)
-					moduleIds[i] = arrModules[i].BaseAddress.ToInt64();
-				Array.Sort(moduleIds, arrModules);
+					baseAddresses[i] = arrModules[i].BaseAddress.ToInt64();
+				Array.Sort(baseAddresses, arrModules);
 				foreach (var m in arrModules)
 				{
 					ListViewItem item = new ListViewItem(new string[7]);
@@ -383,7 +383,7 @@ namespace PridaDex.Dialogs.Main.NorteRen
 			CallStackInfoList.Items.Clear();
 			//Call Stack Info
 			Exception ex = ExceptData.InData.Error;
-			bool WarningRequiredNumbers = true;
+			bool showLineNumbersWarning = true;
 			while (ex != null)
 			{
 				// One group per exception in the chain, outermost first, keyed by the exception's
@@ -409,17 +409,17 @@ namespace PridaDex.Dialogs.Main.NorteRen
 					if (methodBase.DeclaringType == null) methodClassName = "[External]";
 					else methodClassName = methodBase.DeclaringType.Namespace + "." + methodBase.DeclaringType.Name;
 					ParameterInfo[] methodParameters = methodBase.GetParameters();
-					// Flag is true only before the first parameter, so ", " goes between
+					// isFirstParameter is true only before the first parameter, so ", " goes between
 					// parameters. The result looks like "Run(Int32 count, String name)".
-					bool Flag = true;
+					bool isFirstParameter = true;
 					methodName += "(";
 					foreach (ParameterInfo methodParameter in methodParameters)
 					{
-						if (!Flag)
+						if (!isFirstParameter)
 						{
 							methodName += ", ";
 						}
-						Flag = false;
+						isFirstParameter = false;
 						methodName += methodParameter.ParameterType.Name + " " + methodParameter.Name;
 					}
 					methodName += ")";
@@ -434,16 +434,16 @@ namespace PridaDex.Dialogs.Main.NorteRen
 					}
 					// A line number of 0 means the frame carries no line information.
 					string line = stackFrame.GetFileLineNumber().ToString();
-					WarningRequiredNumbers = WarningRequiredNumbers && (line == "0");
+					showLineNumbersWarning = showLineNumbersWarning && (line == "0");
 					string column = stackFrame.GetFileColumnNumber().ToString();
 					// Only an empty Source is replaced. The replacement is the app domain's
 					// friendly name, cut at the first ", ".
-					string message = ex.Source;
-					if (message == "")
+					string source = ex.Source;
+					if (source == "")
 					{
-						message = System.IO.Path.GetFileName(AppDomain.CurrentDomain.FriendlyName);
-						int n = message.IndexOf(", ");
-						if (n >= 0) message = message.Remove(n, message.Length - n);
+						source = System.IO.Path.GetFileName(AppDomain.CurrentDomain.FriendlyName);
+						int n = source.IndexOf(", ");
+						if (n >= 0) source = source.Remove(n, source.Length - n);
 					}
 
 					//CallStack Item
@@ -452,7 +452,7 @@ namespace PridaDex.Dialogs.Main.NorteRen
 					// This is the IL offset as eight hex digits, e.g. 26 becomes "0000001A", not a
 					// native address.
 					item.SubItems[0].Text = stackFrame.GetILOffset().ToString("X8");
-					item.SubItems[1].Text = message;
+					item.SubItems[1].Text = source;
 					item.SubItems[2].Text = fileName;
 					item.SubItems[3].Text = methodClassName;
 					item.SubItems[4].Text = methodName;
@@ -468,7 +468,7 @@ namespace PridaDex.Dialogs.Main.NorteRen
 				}
 				ex = ex.InnerException;
 			}
-			CallStackNumbersWarning.Visible = WarningRequiredNumbers;
+			CallStackNumbersWarning.Visible = showLineNumbersWarning;
 
 			// Shows the log text for the last index, Count - 1.
 			LogFileTextBox.Text = ExceptData.InData.Log.GetItemsGenerals(ExceptData.InData.Log.Count - 1);
@@ -486,36 +486,36 @@ namespace PridaDex.Dialogs.Main.NorteRen
 		/// </summary>
 		private void details_Click(object sender, EventArgs e)
 		{
-			var detailsDialog = new MessageBoxDialog(ExceptData);
-			detailsDialog.CheckBox_SendChecked = SendErrorReport.Checked;
-			detailsDialog.CheckBox_AttachScreenshotChecked = SendErrorReportAttachScreenshot.Checked;
-			detailsDialog.CheckBox_CopyToClipboardChecked = CopyToClipboard.Checked;
+			var messageBoxDialog = new MessageBoxDialog(ExceptData);
+			messageBoxDialog.CheckBox_SendChecked = SendErrorReport.Checked;
+			messageBoxDialog.CheckBox_AttachScreenshotChecked = SendErrorReportAttachScreenshot.Checked;
+			messageBoxDialog.CheckBox_CopyToClipboardChecked = CopyToClipboard.Checked;
 
 			Visible = false;
-			DialogResult resultDilog = detailsDialog.ShowDialog();
-			if (resultDilog == DialogResult.Cancel)
+			DialogResult result = messageBoxDialog.ShowDialog();
+			if (result == DialogResult.Cancel)
 				Visible = true;
 			else
-				DialogResult = resultDilog;
-			SendErrorReport.Checked = detailsDialog.CheckBox_SendChecked;
-			SendErrorReportAttachScreenshot.Checked = detailsDialog.CheckBox_AttachScreenshotChecked;
+				DialogResult = result;
+			SendErrorReport.Checked = messageBoxDialog.CheckBox_SendChecked;
+			SendErrorReportAttachScreenshot.Checked = messageBoxDialog.CheckBox_AttachScreenshotChecked;
 			// The screenshot option is usable only while sending is checked.
-			SendErrorReportAttachScreenshot.Enabled = detailsDialog.CheckBox_SendChecked;
-			CopyToClipboard.Checked = detailsDialog.CheckBox_CopyToClipboardChecked;
+			SendErrorReportAttachScreenshot.Enabled = messageBoxDialog.CheckBox_SendChecked;
+			CopyToClipboard.Checked = messageBoxDialog.CheckBox_CopyToClipboardChecked;
 		}
 
 		/// <summary>
 		/// The dialog is hidden first, so the reproduce prompt and the sending run without it on
 		/// screen. OutData is filled before RunSend reads it.
 		/// </summary>
-		private void oK_Click(object sender, EventArgs e)
+		private void OK_Click(object sender, EventArgs e)
 		{
 			Hide();
 			ExceptData.OutData.CopyToClipboard = CopyToClipboard.Checked;
 			ExceptData.OutData.SendError = SendErrorReport.Checked;
 			ExceptData.OutData.SendScreenshot = SendErrorReportAttachScreenshot.Checked;
 			// Asks for reproduction steps only when the event-log option is set.
-			if ((int)LogOptions.loEventLog == ((int)ExceptData.InData.Options.LogOptions & (int)LogOptions.loEventLog))
+			if ((ExceptData.InData.Options.LogOptions & LogOptions.loEventLog) == LogOptions.loEventLog)
 			{
 				var requestDialog = new RequestDialog(ExceptData.InData.Options.GetCustomText(MessageType.mtReproduceDialog_Caption), ExceptData.InData.Options.GetCustomText(MessageType.mtReproduceDialog_Request), ExceptData.InData.Options.GetCustomText(MessageType.mtReproduceDialog_OKButtonCaption));
 				requestDialog.ShowDialog();
@@ -581,13 +581,13 @@ namespace PridaDex.Dialogs.Main.NorteRen
 			string address = list.FocusedItem.SubItems[0].Text;
 			string module = list.FocusedItem.SubItems[1].Text;
 			string unit = list.FocusedItem.SubItems[2].Text;
-			string cClass = list.FocusedItem.SubItems[3].Text;
+			string className = list.FocusedItem.SubItems[3].Text;
 			string proc = list.FocusedItem.SubItems[4].Text;
 			string srcLine = list.FocusedItem.SubItems[5].Text;
 			int line = !String.IsNullOrEmpty(srcLine) ? Int32.Parse(srcLine.Split('[', ']')[0]) : 0;
 			int col = !String.IsNullOrEmpty(srcLine) ? Int32.Parse(srcLine.Split('[', ']')[1]) : 0;
 
-			PridaDex.Ipc.TcpSender.SendMessage(module, unit, cClass, proc, line, col);
+			PridaDex.Ipc.TcpSender.SendMessage(module, unit, className, proc, line, col);
 		}
 
 		/// <summary>
@@ -635,13 +635,13 @@ namespace PridaDex.Dialogs.Main.NorteRen
 			this.CallStackNumbersWarning = new System.Windows.Forms.Label();
 			this.TabModules = new System.Windows.Forms.TabPage();
 			this.ModulesInfoList = new System.Windows.Forms.ListView();
-			this._Handle = new System.Windows.Forms.ColumnHeader();
+			this.ModuleHandle = new System.Windows.Forms.ColumnHeader();
 			this.ModuleName = new System.Windows.Forms.ColumnHeader();
 			this.Description = new System.Windows.Forms.ColumnHeader();
 			this.Version = new System.Windows.Forms.ColumnHeader();
-			this._Size = new System.Windows.Forms.ColumnHeader();
+			this.ModuleSize = new System.Windows.Forms.ColumnHeader();
 			this.Modified = new System.Windows.Forms.ColumnHeader();
-			this.Path = new System.Windows.Forms.ColumnHeader();
+			this.ModulePath = new System.Windows.Forms.ColumnHeader();
 			this.ModulesInfoTitle = new System.Windows.Forms.Label();
 			this.TabProcesses = new System.Windows.Forms.TabPage();
 			this.ProcessesInfoList = new System.Windows.Forms.ListView();
@@ -774,7 +774,7 @@ namespace PridaDex.Dialogs.Main.NorteRen
 			this.OK.TabIndex = 5;
 			this.OK.Text = "&OK";
 			this.OK.UseVisualStyleBackColor = true;
-			this.OK.Click += new System.EventHandler(this.oK_Click);
+			this.OK.Click += new System.EventHandler(this.OK_Click);
 			// 
 			// BottomRightPanel
 			// 
@@ -1029,13 +1029,13 @@ namespace PridaDex.Dialogs.Main.NorteRen
 			// ModulesInfoList
 			// 
 			this.ModulesInfoList.Columns.AddRange(new System.Windows.Forms.ColumnHeader[] {
-            this._Handle,
+            this.ModuleHandle,
             this.ModuleName,
             this.Description,
             this.Version,
-            this._Size,
+            this.ModuleSize,
             this.Modified,
-            this.Path});
+            this.ModulePath});
 			this.ModulesInfoList.Dock = System.Windows.Forms.DockStyle.Fill;
 			this.ModulesInfoList.FullRowSelect = true;
 			this.ModulesInfoList.Items.AddRange(new System.Windows.Forms.ListViewItem[] {
@@ -1057,10 +1057,10 @@ namespace PridaDex.Dialogs.Main.NorteRen
 			this.ModulesInfoList.UseCompatibleStateImageBehavior = false;
 			this.ModulesInfoList.View = System.Windows.Forms.View.Details;
 			// 
-			// _Handle
+			// ModuleHandle
 			// 
-			this._Handle.Text = "Handle";
-			this._Handle.Width = 100;
+			this.ModuleHandle.Text = "Handle";
+			this.ModuleHandle.Width = 100;
 			// 
 			// ModuleName
 			// 
@@ -1077,19 +1077,19 @@ namespace PridaDex.Dialogs.Main.NorteRen
 			this.Version.Text = "Version";
 			this.Version.Width = 80;
 			// 
-			// _Size
+			// ModuleSize
 			// 
-			this._Size.Text = "Size";
+			this.ModuleSize.Text = "Size";
 			// 
 			// Modified
 			// 
 			this.Modified.Text = "Modified";
 			this.Modified.Width = 100;
 			// 
-			// Path
+			// ModulePath
 			// 
-			this.Path.Text = "Path";
-			this.Path.Width = 350;
+			this.ModulePath.Text = "Path";
+			this.ModulePath.Width = 350;
 			// 
 			// ModulesInfoTitle
 			// 
@@ -1299,7 +1299,7 @@ namespace PridaDex.Dialogs.Main.NorteRen
 			this.Name = "NorteRenDialog";
 			this.ShowIcon = false;
 			this.StartPosition = System.Windows.Forms.FormStartPosition.Manual;
-			this.Load += new System.EventHandler(this.exceptionDialogAdvanced_Load);
+			this.Load += new System.EventHandler(this.NorteRenDialog_Load);
 			this.FormClosed += new System.Windows.Forms.FormClosedEventHandler(this.NorteRenDialog_FormClosed);
 			this.Move += new System.EventHandler(this.NorteRenDialog_Move);
 			this.Resize += new System.EventHandler(this.NorteRenDialog_Resize);
@@ -1364,13 +1364,13 @@ namespace PridaDex.Dialogs.Main.NorteRen
 		private System.Windows.Forms.Label CallStackInfoTitle;
 		private System.Windows.Forms.TabPage TabModules;
 		private System.Windows.Forms.ListView ModulesInfoList;
-		private System.Windows.Forms.ColumnHeader _Handle;
+		private System.Windows.Forms.ColumnHeader ModuleHandle;
 		private System.Windows.Forms.ColumnHeader ModuleName;
 		private System.Windows.Forms.ColumnHeader Description;
 		private System.Windows.Forms.ColumnHeader Version;
-		private System.Windows.Forms.ColumnHeader _Size;
+		private System.Windows.Forms.ColumnHeader ModuleSize;
 		private System.Windows.Forms.ColumnHeader Modified;
-		private System.Windows.Forms.ColumnHeader Path;
+		private System.Windows.Forms.ColumnHeader ModulePath;
 		private System.Windows.Forms.Label ModulesInfoTitle;
 		private System.Windows.Forms.TabPage TabProcesses;
 		private System.Windows.Forms.ListView ProcessesInfoList;
