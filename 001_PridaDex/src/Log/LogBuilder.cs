@@ -46,7 +46,7 @@ namespace PridaDex.Log
 			}
 
 			LogItem item;
-			item = new LogItem(LogItem.CapitalizeForm);
+			item = new LogItem(LogItem.ReportFirstHeader);
 			
 			item.AddHeader(opt.GetCustomText(MessageType.mtLog_AppHeader));
 			item.AddItem(opt.GetCustomText(MessageType.mtLog_AppStartDate), SystemInfo.GetProgramStartTime().ToString(), opt.GetShowOption(ShowOption.soAppStartDate));

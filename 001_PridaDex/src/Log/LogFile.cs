@@ -287,7 +287,7 @@ namespace PridaDex.Log
 
 			// Создаём новый элемент для лога
 			LogItem item;
-			item = new LogItem(LogItem.CapitalizeFormat);
+			item = new LogItem(LogItem.AddedSectionFirstHeader);
 			item.AddHeader(sectionCaption);
 
 			// Добавляем в новый элемент поля

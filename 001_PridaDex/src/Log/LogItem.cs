@@ -16,8 +16,8 @@ namespace PridaDex.Log
 		/// Numbering bases: a report's general sections start at 1, so "1.3" is the version and
 		/// "2.7" the ID; a section added later follows the seven general ones as 8.
 		/// </summary>
-		public const int CapitalizeForm = 0;
-		public const int CapitalizeFormat = 7;
+		public const int ReportFirstHeader = 0;
+		public const int AddedSectionFirstHeader = 7;
 		private readonly int _firstHeader;
 		private int _headerNo;
 		private int _itemNo;
