@@ -56,17 +56,17 @@ namespace PridaDex.Log
 			_itemNo = 0;
 		}
 
-		public void AddItem(string item, string value, bool add)
+		public void AddItem(string label, string value, bool show)
 		{
 			_itemNo++;
 			// The number is used even when the item is skipped, so numbering keeps gaps, e.g. 2.1
 			// then 2.3.
-			if (!add)
+			if (!show)
 				return;
 
 			StringBuilder currentItem =
 				new StringBuilder("  ").Append(_headerNo.ToString()).Append('.').Append(_itemNo.ToString()).Append(" ")
-					.Append(item).Append(": ");
+					.Append(label).Append(": ");
 
 			value = Regex.Replace(value, @"(\r\n)|\r|\n", _new_line);
 
