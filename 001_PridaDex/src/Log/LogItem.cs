@@ -81,10 +81,9 @@ namespace PridaDex.Log
 			string s = Regex.Replace(value, ": ", ":_");
 			s = Regex.Replace(s, ":" + _new_line, ":_" + _new_line);
 
-			StringBuilder valueBuffer = new StringBuilder(s);
-			string[] lines = valueBuffer.ToString().Split(new[] { Environment.NewLine }, StringSplitOptions.None);
+			string[] lines = s.Split(new[] { Environment.NewLine }, StringSplitOptions.None);
 
-			valueBuffer = new StringBuilder("");
+			StringBuilder valueBuffer = new StringBuilder("");
 			for (int i = 0; i < lines.Length; i++)
 			{
 				// A blank line would end the section, so it is kept as ".".
