@@ -20,7 +20,7 @@ namespace PridaDex.Log
 		/// The finished LogFile is stored back into exceptData.InData.Log so that callers can show
 		/// or send the entry that was just written.
 		/// </summary>
-		public static void GenerateLogEnties(ref ExceptionData exceptData)
+		public static void GenerateLogEntries(ref ExceptionData exceptData)
 		{
 			NorteRenOptions opt = exceptData.InData.Options;
 			Exception exc = exceptData.InData.Error;

@@ -95,7 +95,7 @@ namespace PridaDex.Dialogs.Main
                 else
                     Screenshot.CreateFullScreenShot();
             }
-            Log.LogBuilder.GenerateLogEnties(ref exceptData);
+            Log.LogBuilder.GenerateLogEntries(ref exceptData);
 
             ExceptionHandler.Profile("Exception filter", false);
 
