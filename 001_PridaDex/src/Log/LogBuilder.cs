@@ -406,8 +406,7 @@ namespace PridaDex.Log
 					// A caption is drawn as a dashed band, then the padded text, then another
 					// band, each exactly length characters wide.
 					result = result + "|".PadRight(length - 1, '-') + "|" + _new_line;
-					string tmp1 = result;
-					result = tmp1 + "|" + data[i][0].PadRight(length - 2, ' ') + "|" + _new_line;
+					result = result + "|" + data[i][0].PadRight(length - 2, ' ') + "|" + _new_line;
 					result = result + "|".PadRight(length - 1, '-') + "|" + _new_line;
 				}
 				else
