@@ -127,7 +127,7 @@ namespace PridaDex.Log
 				                opt.GetCustomText(MessageType.mtCallStack_Procedure),
 				                opt.GetCustomText(MessageType.mtCallStack_Line) };
 
-			List<string[]> list = new List<string[]>();
+			List<string[]> callStackRows = new List<string[]>();
 
 			// Walks the chain of inner exceptions. Each exception adds a one-cell caption row
 			// followed by one row per stack frame.
@@ -135,7 +135,7 @@ namespace PridaDex.Log
 			while (exc != null)
 			{
 				// ----------------------------- exc message
-				list.Add(new string[] { exc.GetType() + " - " + exc.Message.Trim() });
+				callStackRows.Add(new string[] { exc.GetType() + " - " + exc.Message.Trim() });
 
 				//--------------------------------- calls
 				System.Diagnostics.StackTrace trace = new System.Diagnostics.StackTrace(exc, true);
@@ -154,11 +154,11 @@ namespace PridaDex.Log
 						// "[External]".
 						string className = (mb.DeclaringType == null) ? "[External]" : mb.DeclaringType.Namespace + "." + mb.DeclaringType.Name;
 
-						ParameterInfo[] props = mb.GetParameters();
+						ParameterInfo[] parameters = mb.GetParameters();
 						bool first = true;
 
 						procName += "(";
-						foreach (ParameterInfo param in props)
+						foreach (ParameterInfo param in parameters)
 						{
 							if (!first)
 							{
@@ -204,12 +204,12 @@ namespace PridaDex.Log
 						                                   procName,
 						                                   (line != "0" ? line + "[" + column + "]" : "") };
 
-						list.Add(newItem);
+						callStackRows.Add(newItem);
 					}
 					exc = exc.InnerException;
 			}
 
-			string values0 = "";
+			string modulesAndProcessesSections = "";
 			if ((exceptData.InData.Options.LogOptions & LogOptions.loSaveModulesAndProcessesSections) != 0)
 			{
 				// Сохранять все загруженные модули в лог?
@@ -256,7 +256,7 @@ namespace PridaDex.Log
 					i++;
 				}
 
-				string s1 = getGridSection(opt.GetCustomText(MessageType.mtDialog_ModulesHeader), headersMod, cols);
+				string modulesSection = getGridSection(opt.GetCustomText(MessageType.mtDialog_ModulesHeader), headersMod, cols);
 
 				// Сохранять все запущенные процессы?
 				string[] headersPro = new string[8] { opt.GetCustomText(MessageType.mtProcesses_ID),
@@ -338,20 +338,20 @@ namespace PridaDex.Log
 					i++;
 				}
 
-				string s2 = getGridSection(opt.GetCustomText(MessageType.mtDialog_ProcessesHeader), headersPro, cols);
+				string processesSection = getGridSection(opt.GetCustomText(MessageType.mtDialog_ProcessesHeader), headersPro, cols);
 
-				values0 = s1 + s2;
+				modulesAndProcessesSections = modulesSection + processesSection;
 			}
 
-			string values1 = getGridSection(opt.GetCustomText(MessageType.mtDialog_CallStackHeader), callStackCols, list.ToArray());
+			string callStackSection = getGridSection(opt.GetCustomText(MessageType.mtDialog_CallStackHeader), callStackCols, callStackRows.ToArray());
 
 			// The order within an entry is fixed: general fields, a blank line, the call stack,
 			// then modules and processes. LogFile's parsing relies on the general fields coming
 			// before the first grid.
-			string values = item.Value + _new_line + values1 + values0;
+			string entry = item.Value + _new_line + callStackSection + modulesAndProcessesSections;
 			// Append drops the oldest entries so that, together with this new one, at most
 			// ErrorsNumberToSave remain.
-			log.Append(values, opt.ErrorsNumberToSave);
+			log.Append(entry, opt.ErrorsNumberToSave);
 			log.Save();
 
 			exceptData.InData.Log = log;
