@@ -138,11 +138,10 @@ namespace PridaDex.Log
 			if (id == null || id.Length == 0)
 				return;
 
-		    string buf = _new_line;
 			string item = this._items[itemNumber];
 
 			// Search requested item
-			int searchPos = item.IndexOf(buf + "  " + id + " ");
+			int searchPos = item.IndexOf(_new_line + "  " + id + " ");
 			if (searchPos == -1)
 				return;
 
@@ -151,7 +150,7 @@ namespace PridaDex.Log
 				return;
 
 			searchPos += 2;
-			int endPos = item.IndexOf(buf, searchPos);
+			int endPos = item.IndexOf(_new_line, searchPos);
 			if (endPos == -1)
 				return;
 
