@@ -72,7 +72,7 @@ namespace PridaDex.Log
 			this._items.Clear();
 		}
 
-		private static bool searchItem(string id, string value, string source)
+		private static bool fieldHasValue(string id, string value, string source)
 		{
 			// Fields are lines that start with two spaces, then the id, then a space. The value
 			// runs from the first ": " to the end of that line.
@@ -95,7 +95,7 @@ namespace PridaDex.Log
 				{
 					// An entry matches if any single id/value pair matches. The pairs are ORed,
 					// not all required.
-					if (searchItem(ids[j], values[j], this._items[i]))
+					if (fieldHasValue(ids[j], values[j], this._items[i]))
 						return i;
 				}
 			}
