@@ -327,15 +327,15 @@ namespace PridaDex.Log
 
 		private static string GetItemGeneral(string item)
 		{
-			int line = item.IndexOf("-" + _new_line + "|");
+			int index = item.IndexOf("-" + _new_line + "|");
 
-			if (line == -1) return item.TrimEnd('\r', '\n');
+			if (index == -1) return item.TrimEnd('\r', '\n');
 
-			string result = item.Substring(0, line);
+			string result = item.Substring(0, index);
 
 			// Cuts back to the blank line before the first table, dropping its title and '-' line.
-			line = result.LastIndexOf(_new_line + _new_line);
-			return line == -1 ? "" : result.Substring(0, line);
+			index = result.LastIndexOf(_new_line + _new_line);
+			return index == -1 ? "" : result.Substring(0, index);
 		}
 	}
 }
