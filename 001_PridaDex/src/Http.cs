@@ -255,9 +255,8 @@ namespace PridaDex
 
 							if (Fields != null)
 							{
-								foreach (string field in Fields.Keys)
+								foreach (string key in Fields.Keys)
 								{
-									string key = field;
 									query += query == "" ? "?" : "&";
 									query += string.Format("{0}={1}",
 									            WebTools.UrlEncode(key),
@@ -276,9 +275,8 @@ namespace PridaDex
 
 							if (Fields != null)
 							{
-								foreach (string field in Fields.Keys)
+								foreach (string key in Fields.Keys)
 								{
-									string key = field;
 									if (postString != "") postString += "&";
 									postString += string.Format("{0}={1}",
 									                            key,
