@@ -595,52 +595,50 @@ namespace PridaDex
 				Dictionary<string, string> files,
 				Dictionary<string, string> fields,
 				string boundary,
-				out Queue Bytes)
+				out Queue bytes)
 		{
-			var food = new ASCIIEncoding();
-			var utfd = new UTF8Encoding();
+			var asciiEncoding = new ASCIIEncoding();
+			var utfEncoding = new UTF8Encoding();
 
-			Bytes = new Queue();
+			bytes = new Queue();
 
 			if (fields != null)
 			{
 				foreach (string key in fields.Keys)
 				{
-					string k = key;
-					Bytes.Enqueue(food.GetBytes(string.Format("--{0}\r\nContent-Disposition: form-data; name=\"{1}\";\r\n\r\n", 
+					bytes.Enqueue(asciiEncoding.GetBytes(string.Format("--{0}\r\nContent-Disposition: form-data; name=\"{1}\";\r\n\r\n", 
 						boundary, 
-						k)));
+						key)));
 
-					Bytes.Enqueue(utfd.GetBytes(fields[k]));
+					bytes.Enqueue(utfEncoding.GetBytes(fields[key]));
 				
-					Bytes.Enqueue(food.GetBytes("\r\n"));
+					bytes.Enqueue(asciiEncoding.GetBytes("\r\n"));
 				}
 			}
 
 			if (files != null)
 			{
-				foreach (string ffield in files.Keys)
+				foreach (string key in files.Keys)
 				{
-					string k = ffield;
 					
-					Bytes.Enqueue(food.GetBytes(string.Format("--{0}\r\nContent-Disposition: form-data; name=\"", boundary)));
+					bytes.Enqueue(asciiEncoding.GetBytes(string.Format("--{0}\r\nContent-Disposition: form-data; name=\"", boundary)));
 
-					Bytes.Enqueue(utfd.GetBytes(k));
+					bytes.Enqueue(utfEncoding.GetBytes(key));
 
-					Bytes.Enqueue(food.GetBytes("\"; filename=\""));
+					bytes.Enqueue(asciiEncoding.GetBytes("\"; filename=\""));
 
-					Bytes.Enqueue(utfd.GetBytes(System.IO.Path.GetFileName(files[k])));
+					bytes.Enqueue(utfEncoding.GetBytes(System.IO.Path.GetFileName(files[key])));
 				
-					Bytes.Enqueue(food.GetBytes("\";\r\nContent-Type: application/octet-stream\r\n\r\n"));
+					bytes.Enqueue(asciiEncoding.GetBytes("\";\r\nContent-Type: application/octet-stream\r\n\r\n"));
 
-					if (files[k] != "" && File.Exists(files[k]))
-						Bytes.Enqueue(File.ReadAllBytes(files[k]));
+					if (files[key] != "" && File.Exists(files[key]))
+						bytes.Enqueue(File.ReadAllBytes(files[key]));
 
-					Bytes.Enqueue(food.GetBytes("\r\n"));
+					bytes.Enqueue(asciiEncoding.GetBytes("\r\n"));
 				}
 			}
 
-			Bytes.Enqueue(food.GetBytes(string.Format("--{0}--\r\n", boundary)));
+			bytes.Enqueue(asciiEncoding.GetBytes(string.Format("--{0}--\r\n", boundary)));
 
 			return "";
 		}
