@@ -192,14 +192,14 @@ namespace PridaDex
 			if (fieldTitle == null)
 				throw new ArgumentNullException("fieldTitle");
 
-			string vd, vi;
-			if (WebTools.GetListValue(response.Html, listName, fieldTitle, out vd) == false)
+			string listValue, defaultValue;
+			if (WebTools.GetListValue(response.Html, listName, fieldTitle, out listValue) == false)
 			{
-				if (WebTools.GetListDefault(response.Html, listName, out vi))
-					Fields.Add(listName, vi);
+				if (WebTools.GetListDefault(response.Html, listName, out defaultValue))
+					Fields.Add(listName, defaultValue);
 			}
 			else
-				Fields.Add(listName, vd);
+				Fields.Add(listName, listValue);
 		}
 
 		public void AddCustomFields(Dictionary<string, string> customFields)
