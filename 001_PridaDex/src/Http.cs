@@ -389,9 +389,9 @@ namespace PridaDex
 						requestResponse.StatusText = webResp.StatusDescription;
 						requestResponse.Header = Encoding.ASCII.GetString(webResp.Headers.ToByteArray());
 
-						long contentLength1 = webResp.ContentLength;
-						if (contentLength1 == 0)
-							contentLength1 = 1;
+						long responseLength = webResp.ContentLength;
+						if (responseLength == 0)
+							responseLength = 1;
 
 						using (var respStream = webResp.GetResponseStream())
 						{
@@ -408,20 +408,20 @@ namespace PridaDex
 									data.Write(buffer, 0, count);
 									i += count;
 
-									if (updateStatus && contentLength1 != -1)
+									if (updateStatus && responseLength != -1)
 										SetSendState(SendState.Sending,
-										             (int) (50 + 50*i/contentLength1));
+										             (int) (50 + 50*i/responseLength));
 								}
 
 								requestResponse.Html = Encoding.UTF8.GetString(data.ToArray());
 							}
 						}
 
-						if (updateStatus && contentLength1 == -1)
+						if (updateStatus && responseLength == -1)
 							SetSendState(SendState.Sending, 100);
 
 
-						string hostValue = "";
+						string redirectBasePath = "";
 						findRedirect = webResp.StatusCode == HttpStatusCode.MovedPermanently
 										|| webResp.StatusCode == HttpStatusCode.Moved
 										|| webResp.StatusCode == HttpStatusCode.Redirect
@@ -431,10 +431,10 @@ namespace PridaDex
 						if (findRedirect)
 						{
 							Path = basePath + webResp.Headers["Location"];
-							WebTools.ElaborateWebPage(path, ref hostValue, ref requestResponse.ReplyPage, ref query);
+							WebTools.ElaborateWebPage(path, ref redirectBasePath, ref requestResponse.ReplyPage, ref query);
 
-							if (hostValue != "")
-								basePath = hostValue;
+							if (redirectBasePath != "")
+								basePath = redirectBasePath;
 
 							RequestMethod = RequestMethod.Get;
 							Fields.Clear();
