@@ -547,19 +547,19 @@ namespace PridaDex
 
 			try
 			{
-				string u = string.Format("http{0}://{1}:{2}",
+				string url = string.Format("http{0}://{1}:{2}",
 					(useHttps ? "s" : ""),
 					host,
 					port);
-				var wr = (HttpWebRequest) WebRequest.Create(u);
+				var request = (HttpWebRequest) WebRequest.Create(url);
 				WebProxy proxy = ProxySettings.GetWebProxy();
 				if (proxy != null)
-					wr.Proxy = proxy;
-				wr.Method = "GET";
+					request.Proxy = proxy;
+				request.Method = "GET";
 				if (userName != null && password != null)
-					wr.Credentials = new NetworkCredential(userName, password);
+					request.Credentials = new NetworkCredential(userName, password);
 
-				using (var w = (HttpWebResponse) wr.GetResponse())
+				using (var w = (HttpWebResponse) request.GetResponse())
 				{
 					SetSendState(SendState.Connected, 0);
 				}
