@@ -500,23 +500,23 @@ namespace PridaDex
 			string fieldValue = null;
 			WebTools.GetFieldValue(response.Html, fieldName, out fieldValue);
 
-			const string startGrp = " - ";
-			int ini = fieldValue.IndexOf(startGrp);
-			if (ini == -1)
+			const string separator = " - ";
+			int separatorIndex = fieldValue.IndexOf(separator);
+			if (separatorIndex == -1)
 				return false;
 
-			int start = startGrp.Length;
-			int end = fieldValue.IndexOf(']', ini);
+			int separatorLength = separator.Length;
+			int end = fieldValue.IndexOf(']', separatorIndex);
 			if (end == -1)
 				end = fieldValue.Length;
 
 			try
 			{
-				int num = int.Parse(fieldValue.Substring(ini + start, end - ini - start));
+				int num = int.Parse(fieldValue.Substring(separatorIndex + separatorLength, end - separatorIndex - separatorLength));
 				if (num < 9999)
 				{
 					num++;
-					fieldValue = fieldValue.Substring(0, ini + start) +
+					fieldValue = fieldValue.Substring(0, separatorIndex + separatorLength) +
 										CompleteNumber(num) +
 									fieldValue.Substring(end);
 				}
