@@ -513,7 +513,7 @@ namespace PridaDex
 			try
 			{
 				int num = int.Parse(fieldValue.Substring(separatorIndex + separatorLength, end - separatorIndex - separatorLength));
-				if (num < 9999)
+				if (num < WebTools.MaxBugOccurrences)
 				{
 					num++;
 					fieldValue = fieldValue.Substring(0, separatorIndex + separatorLength) +
@@ -653,7 +653,7 @@ namespace PridaDex
 
 		private string CompleteNumber(int number)
 		{
-			return string.Format("{0:d" + 9999.ToString().Length + "}",
+			return string.Format("{0:d" + WebTools.MaxBugOccurrences.ToString().Length + "}",
 								 number);
 		}
 
