@@ -862,7 +862,7 @@ namespace PridaDex
                             {
                                 #region 'Add new bug'
 
-                                string tokenTmp;
+                                string actionToken;
 
                                 http.SetSendState(SendState.SelectProject, 0);
 
@@ -873,9 +873,9 @@ namespace PridaDex
                                 if (http.SendRequest(ref response, false) && response.ReplyPage == "default.asp")
                                 {
                                     int pos = 0;
-                                    tokenTmp = WebTools.GetTagValue(response.Html, "sActionToken=", new[]{"\""}, ref pos);
-                                    if (tokenTmp != "")
-                                        http.SetRequest("default.asp?pre=preSubmitBug&sActionToken=" + tokenTmp, RequestMethod.BinaryPost);
+                                    actionToken = WebTools.GetTagValue(response.Html, "sActionToken=", new[]{"\""}, ref pos);
+                                    if (actionToken != "")
+                                        http.SetRequest("default.asp?pre=preSubmitBug&sActionToken=" + actionToken, RequestMethod.BinaryPost);
                                     else
                                         http.SetRequest("default.asp?pre=preSubmitBug", RequestMethod.BinaryPost);
 
@@ -934,7 +934,7 @@ namespace PridaDex
                             {
                                 #region 'Modify bug'
 
-                                string tokenTmp, caseTitle, caseID;
+                                string actionToken, caseTitle, caseID;
 
                                 http.SetSendState(SendState.Modifying, 0);
 
@@ -950,9 +950,9 @@ namespace PridaDex
                                     && http.IsSuccessfulSend("default.asp", "name=\"OK\"", ""))
                                 {
                                     int pos = 0;
-                                    tokenTmp = WebTools.GetTagValue(response.Html, "sActionToken=", new[] { "\"" }, ref pos);
-                                    if (tokenTmp != "")
-                                        http.SetRequest("default.asp?pre=preSubmitBug&sActionToken=" + tokenTmp, RequestMethod.BinaryPost);
+                                    actionToken = WebTools.GetTagValue(response.Html, "sActionToken=", new[] { "\"" }, ref pos);
+                                    if (actionToken != "")
+                                        http.SetRequest("default.asp?pre=preSubmitBug&sActionToken=" + actionToken, RequestMethod.BinaryPost);
                                     else
                                         http.SetRequest("default.asp?pre=preSubmitBug", RequestMethod.BinaryPost);
 
