@@ -28,8 +28,8 @@ namespace PridaDex {
                 result = new HttpConnection(baseUrl, proxyUrl, exceptData);
             }
             else {
-                ConstructorInfo ct = typeof(T).GetConstructor(new Type[] {typeof(string), typeof(string)});
-                result = (HttpConnectionBase)ct.Invoke(new object[]{baseUrl, proxyUrl});
+                ConstructorInfo constructor = typeof(T).GetConstructor(new Type[] {typeof(string), typeof(string)});
+                result = (HttpConnectionBase)constructor.Invoke(new object[]{baseUrl, proxyUrl});
             }
 
             // Every connection, however built, gets the data passed to the constructor, which may
