@@ -240,9 +240,9 @@ namespace PridaDex {
                                 string bugText1 = WebTools.ParserHtml(response.Html, "<td style=\"white-space: nowrap\">", 5);
                                 // Takes the first show_bug.cgi?id= link in the result list as the
                                 // bug to modify.
-                                string bugID1 = WebTools.ParserHtml(response.Html, "show_bug.cgi?id=", 1);
+                                string foundBugID = WebTools.ParserHtml(response.Html, "show_bug.cgi?id=", 1);
                                 cn.SetRequest("show_bug.cgi", RequestMethod.Get);
-                                cn.AddField("id", bugID1);
+                                cn.AddField("id", foundBugID);
                                 if(
                                     cn.SendRequest(ref response, false) &&
                                     (
