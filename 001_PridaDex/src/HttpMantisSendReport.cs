@@ -201,11 +201,10 @@ public override
 								// issue updated is the first one listed.
 								string substring = WebTools.ParserHtml(response.Html, modifyString, 1);
 								//<a href="bug_update_page.php?bug_id=0000975"><img border="0" src="images/update.gif" alt="?" /></a>
-								string modifyString2 = "bug_update_page.php?bug_id=";
 								// The id is read up to the next space, quote, bracket or
 								// ampersand, for example "0000975" from
 								// "bug_update_page.php?bug_id=0000975".
-								string substring2 = WebTools.ParserHtml(response.Html, modifyString2, 1);
+								string substring2 = WebTools.ParserHtml(response.Html, "bug_update_page.php?bug_id=", 1);
 								// Special case Mantis 1.2.x
 								if(substring2 == "") substring2 = WebTools.ParserHtml(response.Html, "bug_update_advanced_page.php?bug_id=", 1);
 								// By default we't assume that the link corresponds with the last bug number
