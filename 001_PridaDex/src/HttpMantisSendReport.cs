@@ -204,14 +204,14 @@ public override
 								// The id is read up to the next space, quote, bracket or
 								// ampersand, for example "0000975" from
 								// "bug_update_page.php?bug_id=0000975".
-								string substring2 = WebTools.ParserHtml(response.Html, "bug_update_page.php?bug_id=", 1);
+								string foundBugID = WebTools.ParserHtml(response.Html, "bug_update_page.php?bug_id=", 1);
 								// Special case Mantis 1.2.x
-								if(substring2 == "") substring2 = WebTools.ParserHtml(response.Html, "bug_update_advanced_page.php?bug_id=", 1);
+								if(foundBugID == "") foundBugID = WebTools.ParserHtml(response.Html, "bug_update_advanced_page.php?bug_id=", 1);
 								// By default we't assume that the link corresponds with the last bug number
 								http.SetRequest("bug_update_page.php", RequestMethod.Get);
 								// An empty id still sends the request; failure then shows up as a
 								// missing severity field in the reply.
-								http.AddField("bug_id", substring2);
+								http.AddField("bug_id", foundBugID);
 								
 								result = http.SendRequest(ref response);
 								if(result && (http.IsSuccessfulSend("bug_update_page.php", "name=\"severity\"", "") ||
@@ -239,7 +239,7 @@ public override
 										{
 											http.AddFieldValue("bug_update_token");
 											// page fields
-											http.AddField("bug_id", substring2);
+											http.AddField("bug_id", foundBugID);
 											http.AddFieldValue("update_mode");
 											// Every list, text area and hidden field is copied
 											// back from the update page so the post keeps the
