@@ -268,9 +268,6 @@ public class WebTools
                 request.Credentials = CredentialCache.DefaultCredentials;
             }
 
-            byte[] tailerBuffer = new byte[1024];
-
-
             // Write the stream
             if (length > 0)
             {
