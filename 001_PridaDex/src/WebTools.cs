@@ -237,9 +237,8 @@ public class WebTools
             long length = 0;
             // The body is built fully in memory first so its exact length can be set as
             // ContentLength before writing.
-            foreach (Object o in streamToSend)
+            foreach (byte[] bytesToSend in streamToSend)
             {
-                byte[] bytesToSend = (byte[])o;
                 length += bytesToSend.Length;
             }
 
@@ -273,9 +272,8 @@ public class WebTools
             {
                 using (Stream requestStream = request.GetRequestStream())
                 //Write the body of the request
-                foreach (Object o in streamToSend)
+                foreach (byte[] buffer in streamToSend)
                 {
-                    byte[] buffer = (byte[])o;
                     requestStream.Write(buffer, 0, buffer.Length);
                 }
             }
