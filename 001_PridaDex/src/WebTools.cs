@@ -246,10 +246,10 @@ public class WebTools
                 progressProc(ConnectionType.Connection, length, 0);
 
             //Create uri
-            Uri u = new Uri(string.Format("http{0}://{1}{2}", useHttps ? "s" : "", host, port == 0 ? "" : (":" + port)));
-            Uri u1 = new Uri(u, path);
+            Uri baseUri = new Uri(string.Format("http{0}://{1}{2}", useHttps ? "s" : "", host, port == 0 ? "" : (":" + port)));
+            Uri requestUri = new Uri(baseUri, path);
             // Create the request and set parameters
-            HttpWebRequest request = (HttpWebRequest)HttpWebRequest.Create(u1);
+            HttpWebRequest request = (HttpWebRequest)HttpWebRequest.Create(requestUri);
             request.Method = "POST";
             request.UserAgent = WebTools.Sender;
             request.ContentLength = length;
