@@ -164,28 +164,28 @@ public class WebTools
 
         // A missing scheme is added only for parsing; the rebuilt url is left without one, as it
         // came in.
-        bool pr = url.IndexOf("://") != -1;
-        if (!pr)
+        bool hasProtocol = url.IndexOf("://") != -1;
+        if (!hasProtocol)
             url = "http://" + url;
 
         string protocol = null;
-        string us = null;
-        string pw = null;
-        string add = null;
-        string pa = null;
-        int po = 0;
+        string parsedUserID = null;
+        string parsedPassword = null;
+        string parsedHost = null;
+        string parsedPath = null;
+        int parsedPort = 0;
 
-        if (!ElaborateUrl(url, ref protocol, ref us, ref pw, ref add, ref pa, ref po))
+        if (!ElaborateUrl(url, ref protocol, ref parsedUserID, ref parsedPassword, ref parsedHost, ref parsedPath, ref parsedPort))
             throw new ArgumentException("Invalid URL format", "url");
 
         // Example: "host/dir" with user "u", password "p" and port 8080 becomes
         // "u:p@host:8080/dir". Port 0 omits the port, and a null password gives "u@".
         url =
-            (pr ? protocol + "://" : "") +
+            (hasProtocol ? protocol + "://" : "") +
             (userID == null ? "" : (password == null ? (userID + "@") : (userID + ":" + password + "@"))) +
-            add +
+            parsedHost +
             (port == 0 ? "" : ":" + port) +
-            (pa == "" ? "" : "/" + pa);
+            (parsedPath == "" ? "" : "/" + parsedPath);
     }
 
     /// <summary>
