@@ -115,15 +115,15 @@ public class WebTools
             return false;
         }
 
-        string accesSection = null;
+        string userInfo = null;
         // User data is the text before an "@" that comes before the first "/", split on ":" into
         // user and password; with no ":" the whole part is the user.
-        if (url.IndexOf('@') < url.IndexOf('/')) SearchWord("@", ref url, ref accesSection);
-        if (accesSection != null)
+        if (url.IndexOf('@') < url.IndexOf('/')) SearchWord("@", ref url, ref userInfo);
+        if (userInfo != null)
         {
-            SearchWord(":", ref accesSection, ref userID);
-            if (userID == null) userID = accesSection;
-            else password = accesSection;
+            SearchWord(":", ref userInfo, ref userID);
+            if (userID == null) userID = userInfo;
+            else password = userInfo;
         }
         // The host runs up to the first "/" after the user part, for example "host:8080" from
         // "user@host:8080/path/".
