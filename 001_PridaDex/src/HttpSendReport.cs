@@ -213,8 +213,8 @@ namespace PridaDex {
                                         if(attachedFile != "") {
                                             cn.Files.Add("data", attachedFile);
                                         }
-                                        // The true argument sends this request in binary form,
-                                        // needed for the file upload.
+                                        // The true argument is updateStatus, so the upload shows its
+                                        // progress; the BinaryPost set above is what sends the file.
                                         if(
                                             cn.SendRequest(ref response, true) &&
                                             cn.IsSuccessfulSend("attachment.cgi", "attachment.cgi", "")
