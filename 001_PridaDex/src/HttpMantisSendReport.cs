@@ -177,8 +177,8 @@ public override
 									// attachment handling
 									if(attachedFile != null) http.Files.Add("file", attachedFile);
 
-									// The second argument makes this request carry the attached
-									// file, matching the BinaryPost method set above.
+									// The second argument is updateStatus, so the send shows its
+									// progress; the BinaryPost set above is what carries the file.
 									result = http.SendRequest(ref response, true);
 									// Success is judged by a link to the new issue's view page in
 									// the reply.
