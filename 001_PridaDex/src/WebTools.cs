@@ -52,7 +52,7 @@ public class WebTools
     #region Class methods
 
     /// <summary>
-    /// Set network proxy.
+    /// Set whether FTP uploads use passive mode.
     /// </summary>
     public static void SetFtpPassiveMode(bool passiveMode)
     {
