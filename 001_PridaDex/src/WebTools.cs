@@ -682,9 +682,10 @@ public class WebTools
     /// <summary>
     /// Retrieves the value of a specific tag within an html page
     /// </summary>
-    /// <param name="html">html code source page</param>
-    /// <param name="fieldName">name withouth quotes</param>
-    /// <param name="value">value associated to tag</param>
+    /// <param name="data">html code source page</param>
+    /// <param name="tagStart">text the value follows, matched ignoring case</param>
+    /// <param name="tagsEnd">delimiters, any of which ends the value</param>
+    /// <param name="index">where the search starts; moved to where the value ends when tagStart is found</param>
     internal static string GetTagValue(string data, string tagStart, string[] tagsEnd, ref int index)
     {
         System.Text.StringBuilder tagData = new System.Text.StringBuilder();
