@@ -915,7 +915,7 @@ public class WebTools
 
     /// <summary>
     /// Search 'value="
-    /// return '-1' if not found
+    /// return "" if not found
     /// </summary>
     internal static string GetOptionsDefault(string html)
     {
@@ -944,7 +944,7 @@ public class WebTools
 
     /// <summary>
     /// Search 'value=" that correspond with tHtmlTarget.
-    /// return '-1' if not found
+    /// return "" if not found
     /// </summary>
     internal static string GetOptionsValue(string html, string fieldTitle)
     {
