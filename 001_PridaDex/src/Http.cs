@@ -192,14 +192,14 @@ namespace PridaDex
 			if (fieldTitle == null)
 				throw new ArgumentNullException("fieldTitle");
 
-			string vd, vi;
-			if (WebTools.GetListValue(response.Html, listName, fieldTitle, out vd) == false)
+			string listValue, defaultValue;
+			if (WebTools.GetListValue(response.Html, listName, fieldTitle, out listValue) == false)
 			{
-				if (WebTools.GetListDefault(response.Html, listName, out vi))
-					Fields.Add(listName, vi);
+				if (WebTools.GetListDefault(response.Html, listName, out defaultValue))
+					Fields.Add(listName, defaultValue);
 			}
 			else
-				Fields.Add(listName, vd);
+				Fields.Add(listName, listValue);
 		}
 
 		public void AddCustomFields(Dictionary<string, string> customFields)
@@ -255,9 +255,8 @@ namespace PridaDex
 
 							if (Fields != null)
 							{
-								foreach (string field in Fields.Keys)
+								foreach (string key in Fields.Keys)
 								{
-									string key = field;
 									query += query == "" ? "?" : "&";
 									query += string.Format("{0}={1}",
 									            WebTools.UrlEncode(key),
@@ -276,9 +275,8 @@ namespace PridaDex
 
 							if (Fields != null)
 							{
-								foreach (string field in Fields.Keys)
+								foreach (string key in Fields.Keys)
 								{
-									string key = field;
 									if (postString != "") postString += "&";
 									postString += string.Format("{0}={1}",
 									                            key,
@@ -391,9 +389,9 @@ namespace PridaDex
 						requestResponse.StatusText = webResp.StatusDescription;
 						requestResponse.Header = Encoding.ASCII.GetString(webResp.Headers.ToByteArray());
 
-						long contentLength1 = webResp.ContentLength;
-						if (contentLength1 == 0)
-							contentLength1 = 1;
+						long responseLength = webResp.ContentLength;
+						if (responseLength == 0)
+							responseLength = 1;
 
 						using (var respStream = webResp.GetResponseStream())
 						{
@@ -410,20 +408,20 @@ namespace PridaDex
 									data.Write(buffer, 0, count);
 									i += count;
 
-									if (updateStatus && contentLength1 != -1)
+									if (updateStatus && responseLength != -1)
 										SetSendState(SendState.Sending,
-										             (int) (50 + 50*i/contentLength1));
+										             (int) (50 + 50*i/responseLength));
 								}
 
 								requestResponse.Html = Encoding.UTF8.GetString(data.ToArray());
 							}
 						}
 
-						if (updateStatus && contentLength1 == -1)
+						if (updateStatus && responseLength == -1)
 							SetSendState(SendState.Sending, 100);
 
 
-						string hostValue = "";
+						string redirectBasePath = "";
 						findRedirect = webResp.StatusCode == HttpStatusCode.MovedPermanently
 										|| webResp.StatusCode == HttpStatusCode.Moved
 										|| webResp.StatusCode == HttpStatusCode.Redirect
@@ -433,10 +431,10 @@ namespace PridaDex
 						if (findRedirect)
 						{
 							Path = basePath + webResp.Headers["Location"];
-							WebTools.ElaborateWebPage(path, ref hostValue, ref requestResponse.ReplyPage, ref query);
+							WebTools.ElaborateWebPage(path, ref redirectBasePath, ref requestResponse.ReplyPage, ref query);
 
-							if (hostValue != "")
-								basePath = hostValue;
+							if (redirectBasePath != "")
+								basePath = redirectBasePath;
 
 							RequestMethod = RequestMethod.Get;
 							Fields.Clear();
@@ -502,23 +500,23 @@ namespace PridaDex
 			string fieldValue = null;
 			WebTools.GetFieldValue(response.Html, fieldName, out fieldValue);
 
-			const string startGrp = " - ";
-			int ini = fieldValue.IndexOf(startGrp);
-			if (ini == -1)
+			const string separator = " - ";
+			int separatorIndex = fieldValue.IndexOf(separator);
+			if (separatorIndex == -1)
 				return false;
 
-			int start = startGrp.Length;
-			int end = fieldValue.IndexOf(']', ini);
+			int separatorLength = separator.Length;
+			int end = fieldValue.IndexOf(']', separatorIndex);
 			if (end == -1)
 				end = fieldValue.Length;
 
 			try
 			{
-				int num = int.Parse(fieldValue.Substring(ini + start, end - ini - start));
-				if (num < 9999)
+				int num = int.Parse(fieldValue.Substring(separatorIndex + separatorLength, end - separatorIndex - separatorLength));
+				if (num < WebTools.MaxBugOccurrences)
 				{
 					num++;
-					fieldValue = fieldValue.Substring(0, ini + start) +
+					fieldValue = fieldValue.Substring(0, separatorIndex + separatorLength) +
 										CompleteNumber(num) +
 									fieldValue.Substring(end);
 				}
@@ -549,19 +547,19 @@ namespace PridaDex
 
 			try
 			{
-				string u = string.Format("http{0}://{1}:{2}",
+				string url = string.Format("http{0}://{1}:{2}",
 					(useHttps ? "s" : ""),
 					host,
 					port);
-				var wr = (HttpWebRequest) WebRequest.Create(u);
+				var request = (HttpWebRequest) WebRequest.Create(url);
 				WebProxy proxy = ProxySettings.GetWebProxy();
 				if (proxy != null)
-					wr.Proxy = proxy;
-				wr.Method = "GET";
+					request.Proxy = proxy;
+				request.Method = "GET";
 				if (userName != null && password != null)
-					wr.Credentials = new NetworkCredential(userName, password);
+					request.Credentials = new NetworkCredential(userName, password);
 
-				using (var w = (HttpWebResponse) wr.GetResponse())
+				using (var w = (HttpWebResponse) request.GetResponse())
 				{
 					SetSendState(SendState.Connected, 0);
 				}
@@ -597,52 +595,50 @@ namespace PridaDex
 				Dictionary<string, string> files,
 				Dictionary<string, string> fields,
 				string boundary,
-				out Queue Bytes)
+				out Queue bytes)
 		{
-			var food = new ASCIIEncoding();
-			var utfd = new UTF8Encoding();
+			var asciiEncoding = new ASCIIEncoding();
+			var utfEncoding = new UTF8Encoding();
 
-			Bytes = new Queue();
+			bytes = new Queue();
 
 			if (fields != null)
 			{
 				foreach (string key in fields.Keys)
 				{
-					string k = key;
-					Bytes.Enqueue(food.GetBytes(string.Format("--{0}\r\nContent-Disposition: form-data; name=\"{1}\";\r\n\r\n", 
+					bytes.Enqueue(asciiEncoding.GetBytes(string.Format("--{0}\r\nContent-Disposition: form-data; name=\"{1}\";\r\n\r\n", 
 						boundary, 
-						k)));
+						key)));
 
-					Bytes.Enqueue(utfd.GetBytes(fields[k]));
+					bytes.Enqueue(utfEncoding.GetBytes(fields[key]));
 				
-					Bytes.Enqueue(food.GetBytes("\r\n"));
+					bytes.Enqueue(asciiEncoding.GetBytes("\r\n"));
 				}
 			}
 
 			if (files != null)
 			{
-				foreach (string ffield in files.Keys)
+				foreach (string key in files.Keys)
 				{
-					string k = ffield;
 					
-					Bytes.Enqueue(food.GetBytes(string.Format("--{0}\r\nContent-Disposition: form-data; name=\"", boundary)));
+					bytes.Enqueue(asciiEncoding.GetBytes(string.Format("--{0}\r\nContent-Disposition: form-data; name=\"", boundary)));
 
-					Bytes.Enqueue(utfd.GetBytes(k));
+					bytes.Enqueue(utfEncoding.GetBytes(key));
 
-					Bytes.Enqueue(food.GetBytes("\"; filename=\""));
+					bytes.Enqueue(asciiEncoding.GetBytes("\"; filename=\""));
 
-					Bytes.Enqueue(utfd.GetBytes(System.IO.Path.GetFileName(files[k])));
+					bytes.Enqueue(utfEncoding.GetBytes(System.IO.Path.GetFileName(files[key])));
 				
-					Bytes.Enqueue(food.GetBytes("\";\r\nContent-Type: application/octet-stream\r\n\r\n"));
+					bytes.Enqueue(asciiEncoding.GetBytes("\";\r\nContent-Type: application/octet-stream\r\n\r\n"));
 
-					if (files[k] != "" && File.Exists(files[k]))
-						Bytes.Enqueue(File.ReadAllBytes(files[k]));
+					if (files[key] != "" && File.Exists(files[key]))
+						bytes.Enqueue(File.ReadAllBytes(files[key]));
 
-					Bytes.Enqueue(food.GetBytes("\r\n"));
+					bytes.Enqueue(asciiEncoding.GetBytes("\r\n"));
 				}
 			}
 
-			Bytes.Enqueue(food.GetBytes(string.Format("--{0}--\r\n", boundary)));
+			bytes.Enqueue(asciiEncoding.GetBytes(string.Format("--{0}--\r\n", boundary)));
 
 			return "";
 		}
@@ -657,7 +653,7 @@ namespace PridaDex
 
 		private string CompleteNumber(int number)
 		{
-			return string.Format("{0:d" + 9999.ToString().Length + "}",
+			return string.Format("{0:d" + WebTools.MaxBugOccurrences.ToString().Length + "}",
 								 number);
 		}
 
@@ -866,7 +862,7 @@ namespace PridaDex
                             {
                                 #region 'Add new bug'
 
-                                string tokenTmp;
+                                string actionToken;
 
                                 http.SetSendState(SendState.SelectProject, 0);
 
@@ -877,9 +873,9 @@ namespace PridaDex
                                 if (http.SendRequest(ref response, false) && response.ReplyPage == "default.asp")
                                 {
                                     int pos = 0;
-                                    tokenTmp = WebTools.GetTagValue(response.Html, "sActionToken=", new[]{"\""}, ref pos);
-                                    if (tokenTmp != "")
-                                        http.SetRequest("default.asp?pre=preSubmitBug&sActionToken=" + tokenTmp, RequestMethod.BinaryPost);
+                                    actionToken = WebTools.GetTagValue(response.Html, "sActionToken=", new[]{"\""}, ref pos);
+                                    if (actionToken != "")
+                                        http.SetRequest("default.asp?pre=preSubmitBug&sActionToken=" + actionToken, RequestMethod.BinaryPost);
                                     else
                                         http.SetRequest("default.asp?pre=preSubmitBug", RequestMethod.BinaryPost);
 
@@ -938,7 +934,7 @@ namespace PridaDex
                             {
                                 #region 'Modify bug'
 
-                                string tokenTmp, caseTitle, caseID;
+                                string actionToken, caseTitle, caseID;
 
                                 http.SetSendState(SendState.Modifying, 0);
 
@@ -954,9 +950,9 @@ namespace PridaDex
                                     && http.IsSuccessfulSend("default.asp", "name=\"OK\"", ""))
                                 {
                                     int pos = 0;
-                                    tokenTmp = WebTools.GetTagValue(response.Html, "sActionToken=", new[] { "\"" }, ref pos);
-                                    if (tokenTmp != "")
-                                        http.SetRequest("default.asp?pre=preSubmitBug&sActionToken=" + tokenTmp, RequestMethod.BinaryPost);
+                                    actionToken = WebTools.GetTagValue(response.Html, "sActionToken=", new[] { "\"" }, ref pos);
+                                    if (actionToken != "")
+                                        http.SetRequest("default.asp?pre=preSubmitBug&sActionToken=" + actionToken, RequestMethod.BinaryPost);
                                     else
                                         http.SetRequest("default.asp?pre=preSubmitBug", RequestMethod.BinaryPost);
 

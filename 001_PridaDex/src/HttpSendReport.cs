@@ -28,8 +28,8 @@ namespace PridaDex {
                 result = new HttpConnection(baseUrl, proxyUrl, exceptData);
             }
             else {
-                ConstructorInfo ct = typeof(T).GetConstructor(new Type[] {typeof(string), typeof(string)});
-                result = (HttpConnectionBase)ct.Invoke(new object[]{baseUrl, proxyUrl});
+                ConstructorInfo constructor = typeof(T).GetConstructor(new Type[] {typeof(string), typeof(string)});
+                result = (HttpConnectionBase)constructor.Invoke(new object[]{baseUrl, proxyUrl});
             }
 
             // Every connection, however built, gets the data passed to the constructor, which may
@@ -213,8 +213,8 @@ namespace PridaDex {
                                         if(attachedFile != "") {
                                             cn.Files.Add("data", attachedFile);
                                         }
-                                        // The true argument sends this request in binary form,
-                                        // needed for the file upload.
+                                        // The true argument is updateStatus, so the upload shows its
+                                        // progress; the BinaryPost set above is what sends the file.
                                         if(
                                             cn.SendRequest(ref response, true) &&
                                             cn.IsSuccessfulSend("attachment.cgi", "attachment.cgi", "")
@@ -240,9 +240,9 @@ namespace PridaDex {
                                 string bugText1 = WebTools.ParserHtml(response.Html, "<td style=\"white-space: nowrap\">", 5);
                                 // Takes the first show_bug.cgi?id= link in the result list as the
                                 // bug to modify.
-                                string bugID1 = WebTools.ParserHtml(response.Html, "show_bug.cgi?id=", 1);
+                                string foundBugID = WebTools.ParserHtml(response.Html, "show_bug.cgi?id=", 1);
                                 cn.SetRequest("show_bug.cgi", RequestMethod.Get);
-                                cn.AddField("id", bugID1);
+                                cn.AddField("id", foundBugID);
                                 if(
                                     cn.SendRequest(ref response, false) &&
                                     (

@@ -52,7 +52,7 @@ public class WebTools
     #region Class methods
 
     /// <summary>
-    /// Set network proxy.
+    /// Set whether FTP uploads use passive mode.
     /// </summary>
     public static void SetFtpPassiveMode(bool passiveMode)
     {
@@ -115,15 +115,15 @@ public class WebTools
             return false;
         }
 
-        string accesSection = null;
+        string userInfo = null;
         // User data is the text before an "@" that comes before the first "/", split on ":" into
         // user and password; with no ":" the whole part is the user.
-        if (url.IndexOf('@') < url.IndexOf('/')) SearchWord("@", ref url, ref accesSection);
-        if (accesSection != null)
+        if (url.IndexOf('@') < url.IndexOf('/')) SearchWord("@", ref url, ref userInfo);
+        if (userInfo != null)
         {
-            SearchWord(":", ref accesSection, ref userID);
-            if (userID == null) userID = accesSection;
-            else password = accesSection;
+            SearchWord(":", ref userInfo, ref userID);
+            if (userID == null) userID = userInfo;
+            else password = userInfo;
         }
         // The host runs up to the first "/" after the user part, for example "host:8080" from
         // "user@host:8080/path/".
@@ -164,28 +164,28 @@ public class WebTools
 
         // A missing scheme is added only for parsing; the rebuilt url is left without one, as it
         // came in.
-        bool pr = url.IndexOf("://") != -1;
-        if (!pr)
+        bool hasProtocol = url.IndexOf("://") != -1;
+        if (!hasProtocol)
             url = "http://" + url;
 
         string protocol = null;
-        string us = null;
-        string pw = null;
-        string add = null;
-        string pa = null;
-        int po = 0;
+        string parsedUserID = null;
+        string parsedPassword = null;
+        string parsedHost = null;
+        string parsedPath = null;
+        int parsedPort = 0;
 
-        if (!ElaborateUrl(url, ref protocol, ref us, ref pw, ref add, ref pa, ref po))
+        if (!ElaborateUrl(url, ref protocol, ref parsedUserID, ref parsedPassword, ref parsedHost, ref parsedPath, ref parsedPort))
             throw new ArgumentException("Invalid URL format", "url");
 
         // Example: "host/dir" with user "u", password "p" and port 8080 becomes
         // "u:p@host:8080/dir". Port 0 omits the port, and a null password gives "u@".
         url =
-            (pr ? protocol + "://" : "") +
+            (hasProtocol ? protocol + "://" : "") +
             (userID == null ? "" : (password == null ? (userID + "@") : (userID + ":" + password + "@"))) +
-            add +
+            parsedHost +
             (port == 0 ? "" : ":" + port) +
-            (pa == "" ? "" : "/" + pa);
+            (parsedPath == "" ? "" : "/" + parsedPath);
     }
 
     /// <summary>
@@ -237,9 +237,8 @@ public class WebTools
             long length = 0;
             // The body is built fully in memory first so its exact length can be set as
             // ContentLength before writing.
-            foreach (Object o in streamToSend)
+            foreach (byte[] bytesToSend in streamToSend)
             {
-                byte[] bytesToSend = (byte[])o;
                 length += bytesToSend.Length;
             }
 
@@ -247,10 +246,10 @@ public class WebTools
                 progressProc(ConnectionType.Connection, length, 0);
 
             //Create uri
-            Uri u = new Uri(string.Format("http{0}://{1}{2}", useHttps ? "s" : "", host, port == 0 ? "" : (":" + port)));
-            Uri u1 = new Uri(u, path);
+            Uri baseUri = new Uri(string.Format("http{0}://{1}{2}", useHttps ? "s" : "", host, port == 0 ? "" : (":" + port)));
+            Uri requestUri = new Uri(baseUri, path);
             // Create the request and set parameters
-            HttpWebRequest request = (HttpWebRequest)HttpWebRequest.Create(u1);
+            HttpWebRequest request = (HttpWebRequest)HttpWebRequest.Create(requestUri);
             request.Method = "POST";
             request.UserAgent = WebTools.Sender;
             request.ContentLength = length;
@@ -268,17 +267,13 @@ public class WebTools
                 request.Credentials = CredentialCache.DefaultCredentials;
             }
 
-            byte[] tailerBuffer = new byte[1024];
-
-
             // Write the stream
             if (length > 0)
             {
                 using (Stream requestStream = request.GetRequestStream())
                 //Write the body of the request
-                foreach (Object o in streamToSend)
+                foreach (byte[] buffer in streamToSend)
                 {
-                    byte[] buffer = (byte[])o;
                     requestStream.Write(buffer, 0, buffer.Length);
                 }
             }
@@ -687,9 +682,10 @@ public class WebTools
     /// <summary>
     /// Retrieves the value of a specific tag within an html page
     /// </summary>
-    /// <param name="html">html code source page</param>
-    /// <param name="fieldName">name withouth quotes</param>
-    /// <param name="value">value associated to tag</param>
+    /// <param name="data">html code source page</param>
+    /// <param name="tagStart">text the value follows, matched ignoring case</param>
+    /// <param name="tagsEnd">delimiters, any of which ends the value</param>
+    /// <param name="index">where the search starts; moved to where the value ends when tagStart is found</param>
     internal static string GetTagValue(string data, string tagStart, string[] tagsEnd, ref int index)
     {
         System.Text.StringBuilder tagData = new System.Text.StringBuilder();
@@ -919,7 +915,7 @@ public class WebTools
 
     /// <summary>
     /// Search 'value="
-    /// return '-1' if not found
+    /// return "" if not found
     /// </summary>
     internal static string GetOptionsDefault(string html)
     {
@@ -948,7 +944,7 @@ public class WebTools
 
     /// <summary>
     /// Search 'value=" that correspond with tHtmlTarget.
-    /// return '-1' if not found
+    /// return "" if not found
     /// </summary>
     internal static string GetOptionsValue(string html, string fieldTitle)
     {

@@ -72,7 +72,7 @@ namespace PridaDex.Log
 			this._items.Clear();
 		}
 
-		private static bool searchItem(string id, string value, string source)
+		private static bool fieldHasValue(string id, string value, string source)
 		{
 			// Fields are lines that start with two spaces, then the id, then a space. The value
 			// runs from the first ": " to the end of that line.
@@ -95,7 +95,7 @@ namespace PridaDex.Log
 				{
 					// An entry matches if any single id/value pair matches. The pairs are ORed,
 					// not all required.
-					if (searchItem(ids[j], values[j], this._items[i]))
+					if (fieldHasValue(ids[j], values[j], this._items[i]))
 						return i;
 				}
 			}
@@ -138,11 +138,10 @@ namespace PridaDex.Log
 			if (id == null || id.Length == 0)
 				return;
 
-		    string buf = _new_line;
 			string item = this._items[itemNumber];
 
 			// Search requested item
-			int searchPos = item.IndexOf(buf + "  " + id + " ");
+			int searchPos = item.IndexOf(_new_line + "  " + id + " ");
 			if (searchPos == -1)
 				return;
 
@@ -151,7 +150,7 @@ namespace PridaDex.Log
 				return;
 
 			searchPos += 2;
-			int endPos = item.IndexOf(buf, searchPos);
+			int endPos = item.IndexOf(_new_line, searchPos);
 			if (endPos == -1)
 				return;
 
@@ -287,7 +286,7 @@ namespace PridaDex.Log
 
 			// Создаём новый элемент для лога
 			LogItem item;
-			item = new LogItem(LogItem.CapitalizeFormat);
+			item = new LogItem(LogItem.AddedSectionFirstHeader);
 			item.AddHeader(sectionCaption);
 
 			// Добавляем в новый элемент поля

@@ -16,8 +16,8 @@ namespace PridaDex.Log
 		/// Numbering bases: a report's general sections start at 1, so "1.3" is the version and
 		/// "2.7" the ID; a section added later follows the seven general ones as 8.
 		/// </summary>
-		public const int CapitalizeForm = 0;
-		public const int CapitalizeFormat = 7;
+		public const int ReportFirstHeader = 0;
+		public const int AddedSectionFirstHeader = 7;
 		private readonly int _firstHeader;
 		private int _headerNo;
 		private int _itemNo;
@@ -56,17 +56,17 @@ namespace PridaDex.Log
 			_itemNo = 0;
 		}
 
-		public void AddItem(string item, string value, bool add)
+		public void AddItem(string label, string value, bool show)
 		{
 			_itemNo++;
 			// The number is used even when the item is skipped, so numbering keeps gaps, e.g. 2.1
 			// then 2.3.
-			if (!add)
+			if (!show)
 				return;
 
 			StringBuilder currentItem =
 				new StringBuilder("  ").Append(_headerNo.ToString()).Append('.').Append(_itemNo.ToString()).Append(" ")
-					.Append(item).Append(": ");
+					.Append(label).Append(": ");
 
 			value = Regex.Replace(value, @"(\r\n)|\r|\n", _new_line);
 
@@ -81,10 +81,9 @@ namespace PridaDex.Log
 			string s = Regex.Replace(value, ": ", ":_");
 			s = Regex.Replace(s, ":" + _new_line, ":_" + _new_line);
 
-			StringBuilder valueBuffer = new StringBuilder(s);
-			string[] lines = valueBuffer.ToString().Split(new[] { Environment.NewLine }, StringSplitOptions.None);
+			string[] lines = s.Split(new[] { Environment.NewLine }, StringSplitOptions.None);
 
-			valueBuffer = new StringBuilder("");
+			StringBuilder valueBuffer = new StringBuilder("");
 			for (int i = 0; i < lines.Length; i++)
 			{
 				// A blank line would end the section, so it is kept as ".".
