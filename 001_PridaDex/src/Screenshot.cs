@@ -215,17 +215,12 @@ namespace PridaDex
 				// side give 3840x1080, copied from the box's origin.
 				bounds = Rectangle.Union(bounds, screen.Bounds);
 			}
-			int multiWidth = bounds.Width;
-			int multiHeight = bounds.Height;
-
-			Size s = new Size(multiWidth, multiHeight);
-
-			bmpScreenshot = new Bitmap(multiWidth, multiHeight,
+			bmpScreenshot = new Bitmap(bounds.Width, bounds.Height,
 				PixelFormat.Format32bppArgb);
 
 			gfxScreenshot = Graphics.FromImage(bmpScreenshot);
 
-			gfxScreenshot.CopyFromScreen(bounds.X, bounds.Y, 0, 0, s, CopyPixelOperation.SourceCopy);
+			gfxScreenshot.CopyFromScreen(bounds.X, bounds.Y, 0, 0, bounds.Size, CopyPixelOperation.SourceCopy);
 
 			bmpScreenshot = new ImageQuantizer(255, 8).Quantize(bmpScreenshot);
 
